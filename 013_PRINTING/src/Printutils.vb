@@ -221,7 +221,6 @@ Public Module Printutils
             If Right(tmpString, 2) = ", " Then
                 tmpString = Left(tmpString, Len(tmpString) - 2) & " "
             End If
-            tmpString = tmpString & " &#273&#7891ng ch&#7861n."
             tmpString = UCase(Left(tmpString, 1)) & Right(tmpString, Len(tmpString) - 1)
         End If
         bang_chu_LAO = tmpString

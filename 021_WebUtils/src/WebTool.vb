@@ -200,6 +200,10 @@ Public Module WebTool
             ebang_chu = ""
             Exit Function
         End If
+        If Number < 0 Then
+            tien_doc = ebang_chu(-Number)
+            Return "Âm " & LCase(Left(tien_doc, 1)) & Mid(tien_doc, 2)
+        End If
         Dim bst As String
         Dim bs1 As String
         bst = Number
@@ -230,13 +234,13 @@ Public Module WebTool
 
                 ch_so = Mid(bst, (i - 1) * 3 + 1, 3)
                 ' An all-zero group adds no words and no rank, so 1000000 reads "Một triệu
-                ' đồng ".
+                ' đồng ", except the billions below a thousand billions.
                 If (CDbl(ch_so) <> 0) Then
                     ' CDbl drops leading zeros, so "005" arrives as 5. Start False then makes
                     ' it "không trăm linh năm".
                     tien_doc = tien_doc & DocSoCoBaChuSo(CDbl(ch_so), False) & DocHang(tram - i)
                 Else
-                    tien_doc = tien_doc & DocSoCoBaChuSo(CDbl(ch_so), False)
+                    tien_doc = tien_doc & DocSoCoBaChuSo(CDbl(ch_so), False) & IIf(tram - i = 3, DocHang(3), "")
                 End If
 
             Next
@@ -261,7 +265,7 @@ Public Module WebTool
     End Function
     Private Function DocHang(ByVal Hang As Integer) As String
         Select Case Hang
-            Case 1 : Return " nghìn"
+            Case 1, 4 : Return " nghìn"
             Case 2 : Return " triệu"
             Case 3 : Return " tỷ"
             Case Else : Return ""
@@ -351,7 +355,7 @@ Public Module WebTool
         End Select
         Select Case Dvi
             Case 1
-                ' After tens of two or more, 1 reads "mốt", 4 reads "tư" and 5 reads "lăm".
+                ' After tens of two or more, 1 reads "mốt" and 4 reads "tư"; after any tens 5 reads "lăm".
                 If Chuc = 0 Or Chuc = 1 Then
                     StrTmp &= " một"
                 Else
@@ -368,7 +372,7 @@ Public Module WebTool
                     StrTmp &= " tư"
                 End If
             Case 5
-                If Chuc = 0 Or Chuc = 1 Then
+                If Chuc = 0 Then
                     StrTmp &= " năm"
                 Else
                     StrTmp &= " lăm"

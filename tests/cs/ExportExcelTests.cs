@@ -1,0 +1,29 @@
+using System.IO;
+using System.Text;
+using OfficeOpenXml;
+using Xunit;
+
+public class ExportExcelTests
+{
+    static ExcelWorksheet Read(byte[] xlsx) => new ExcelPackage(new MemoryStream(xlsx)).Workbook.Worksheets[1];
+
+    [Fact]
+    public void TableWithMergedCellsAndNumbersBecomesASheet()
+    {
+        var html = "<b>Sales</b><table border=\"1\"><tr class=\"trhdr\"><td rowspan=\"2\">Item</td><td colspan=\"2\">Qty</td></tr>"
+                 + "<tr><td>Day 1</td><td>Day 2</td></tr>"
+                 + "<tr><td>Diesel</td><td align=\"right\">1.234,5</td><td align=\"right\">(20)</td></tr></table>";
+        var sheet = Read(new ExportExcel.TableToExcel().process(html, "."));
+        Assert.Equal("Sales", sheet.Cells[2, 1].Value);
+        Assert.Equal("Item", sheet.Cells[3, 1].Value);
+        Assert.True(sheet.Cells[3, 1, 4, 1].Merge);
+        Assert.Equal("Qty", sheet.Cells[3, 2].Value);
+        Assert.True(sheet.Cells[3, 2, 3, 3].Merge);
+        Assert.Equal("Day 1", sheet.Cells[4, 2].Value);
+        Assert.Equal("Day 2", sheet.Cells[4, 3].Value);
+        Assert.Equal("Diesel", sheet.Cells[5, 1].Value);
+        Assert.Equal(1234.5, sheet.Cells[5, 2].Value);
+        Assert.Equal(-20.0, sheet.Cells[5, 3].Value);
+        Assert.True(sheet.Cells[3, 1].Style.Font.Bold);
+    }
+}
