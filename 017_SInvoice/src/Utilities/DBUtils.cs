@@ -16,13 +16,8 @@ namespace SInvoice.Utilities
         public static void createConnectionString()
         {
             
-            string _provider = "Provider=SQLOledb";
-            string _datasource = "Server=203.0.113.10";
-            string _database = "Database=SAMPLE_ERP_DB";
-            string _user = "User ID=sa";
-            string _pass = "Password=<DB_PASSWORD>";
-
-            connectionString = _provider + ";" + _datasource + ";" + _database + ";" + _user + ";" + _pass;
+            // The site's setting (web.config appSettings "ConnectionString").
+            connectionString = System.Configuration.ConfigurationManager.AppSettings["ConnectionString"];
 
         }
 

@@ -1,0 +1,363 @@
+// Stand-in for the ADODB (ActiveX Data Objects) COM library, which needs Windows and OLE DB.
+// Only the types and members the parts call. It runs the code's SQL Server statements on
+// PostgreSQL through Npgsql; stubs/sqlserver/compat.sql supplies the T-SQL functions and
+// operators, and SqlDialect rewrites the few forms PostgreSQL cannot take (TOP n, SET NOCOUNT
+// ON, Rownum<n).
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data.Common;
+using System.Reflection;
+using System.Text;
+using System.Text.RegularExpressions;
+using Npgsql;
+
+namespace ADODB
+{
+    public enum CursorTypeEnum { adOpenUnspecified = -1, adOpenForwardOnly = 0, adOpenKeyset = 1, adOpenDynamic = 2, adOpenStatic = 3 }
+    public enum LockTypeEnum { adLockUnspecified = -1, adLockReadOnly = 1, adLockPessimistic = 2, adLockOptimistic = 3, adLockBatchOptimistic = 4 }
+    public enum ObjectStateEnum { adStateClosed = 0, adStateOpen = 1 }
+    public enum ConnectOptionEnum { adConnectUnspecified = -1, adAsyncConnect = 16 }
+    public enum CommandTypeEnum { adCmdUnspecified = -1, adCmdText = 1 }
+    public enum ParameterDirectionEnum { adParamUnknown = 0, adParamInput = 1, adParamOutput = 2, adParamInputOutput = 3, adParamReturnValue = 4 }
+    public enum DataTypeEnum { adEmpty = 0, adSmallInt = 2, adInteger = 3, adDouble = 5, adCurrency = 6, adDate = 7, adBoolean = 11, adDecimal = 14, adBigInt = 20, adChar = 129, adWChar = 130, adNumeric = 131, adVarChar = 200, adLongVarChar = 201, adVarWChar = 202, adLongVarWChar = 203 }
+
+    public class Connection
+    {
+        internal NpgsqlConnection Db;
+        public string ConnectionString { get; set; } = "";
+        public int CommandTimeout { get; set; } = 30;
+        public int State => Db != null && Db.State == System.Data.ConnectionState.Open ? 1 : 0;
+
+        public void Open(string ConnectionString = "", string UserID = "", string Password = "", int Options = -1)
+        {
+            if (!string.IsNullOrEmpty(ConnectionString)) this.ConnectionString = ConnectionString;
+            Db = new NpgsqlConnection(ToNpgsql(this.ConnectionString, UserID, Password));
+            Db.Open();
+        }
+
+        public Recordset Execute(string CommandText, out object RecordsAffected, int Options = -1)
+        {
+            var rs = new Recordset { ActiveConnection = this };
+            RecordsAffected = rs.Run(CommandText, null);
+            return rs;
+        }
+
+        public Recordset Execute(string CommandText)
+        {
+            object n;
+            return Execute(CommandText, out n);
+        }
+
+        public void Close()
+        {
+            if (Db != null) Db.Close();
+            Db = null;
+        }
+
+        // "Provider=SQLOLEDB;Server=host[,port];Database=db;User ID=u;Password=p" to Npgsql's form.
+        static string ToNpgsql(string ado, string user, string password)
+        {
+            var b = new NpgsqlConnectionStringBuilder { Pooling = true };
+            foreach (var part in ado.Split(';'))
+            {
+                int eq = part.IndexOf('=');
+                if (eq < 0) continue;
+                string key = part.Substring(0, eq).Trim().ToLowerInvariant(), val = part.Substring(eq + 1).Trim();
+                switch (key)
+                {
+                    case "server": case "data source": case "host":
+                        var hp = val.Split(',', ':');
+                        b.Host = hp[0];
+                        if (hp.Length > 1) b.Port = int.Parse(hp[1]);
+                        break;
+                    case "port": b.Port = int.Parse(val); break;
+                    case "database": case "initial catalog": b.Database = val; break;
+                    case "user id": case "uid": case "user": b.Username = val; break;
+                    case "password": case "pwd": b.Password = val; break;
+                }
+            }
+            if (!string.IsNullOrEmpty(user)) b.Username = user;
+            if (!string.IsNullOrEmpty(password)) b.Password = password;
+            return b.ConnectionString;
+        }
+    }
+
+    public class ConnectionClass : Connection { }
+
+    public class Recordset : IEnumerable
+    {
+        object activeConnection;
+        List<object[]> rows = new List<object[]>();
+        int pos;
+        bool open;
+        public Fields Fields { get; private set; } = new Fields(null, new string[0]);
+
+        public object ActiveConnection
+        {
+            get { return activeConnection; }
+            set { activeConnection = value; }
+        }
+
+        public int State => open ? 1 : 0;
+        public bool EOF => !open || pos >= rows.Count;
+        public bool BOF => !open || pos < 0 || rows.Count == 0;
+        public int RecordCount => open ? rows.Count : -1;
+
+        public Field this[object Index] => Fields[Index];
+
+        public void Open(object Source = null, object ActiveConnection = null, CursorTypeEnum CursorType = CursorTypeEnum.adOpenUnspecified, LockTypeEnum LockType = LockTypeEnum.adLockUnspecified, int Options = -1)
+        {
+            if (open) throw new InvalidOperationException("Operation is not allowed when the object is open.");
+            if (ActiveConnection != null && !(ActiveConnection is Missing)) this.ActiveConnection = ActiveConnection;
+            var cmd = Source as Command;
+            if (cmd != null)
+            {
+                if (this.ActiveConnection == null) this.ActiveConnection = cmd.ActiveConnection;
+                Run(cmd.CommandText, cmd.Parameters);
+            }
+            else
+                Run(Convert.ToString(Source), null);
+        }
+
+        // Runs the statement(s); keeps the first result set that has columns. Returns rows affected.
+        internal int Run(string sql, Parameters parameters)
+        {
+            var conn = Connection();
+            using (var cmd = new NpgsqlCommand(SqlDialect.Rewrite(sql, parameters), conn.Db))
+            {
+                cmd.CommandTimeout = conn.CommandTimeout;
+                if (parameters != null)
+                    for (int i = 0; i < parameters.Count; i++)
+                        cmd.Parameters.AddWithValue("p" + (i + 1), parameters[i].Value ?? DBNull.Value);
+                using (var reader = cmd.ExecuteReader())
+                {
+                    do
+                    {
+                        if (reader.FieldCount > 0)
+                        {
+                            var names = new string[reader.FieldCount];
+                            for (int i = 0; i < names.Length; i++) names[i] = reader.GetName(i);
+                            rows = new List<object[]>();
+                            while (reader.Read())
+                            {
+                                var row = new object[names.Length];
+                                reader.GetValues(row);
+                                rows.Add(row);
+                            }
+                            Fields = new Fields(this, names);
+                            pos = 0;
+                            open = true;
+                            return -1;
+                        }
+                    } while (reader.NextResult());
+                    return reader.RecordsAffected;
+                }
+            }
+        }
+
+        Connection Connection()
+        {
+            var c = activeConnection as Connection;
+            if (c == null && activeConnection is string s && s != "")
+            {
+                c = new Connection();
+                c.Open(s);
+                activeConnection = c;
+            }
+            if (c == null || c.Db == null) throw new InvalidOperationException("The connection cannot be used to perform this operation. It is either closed or invalid in this context.");
+            return c;
+        }
+
+        internal object Value(int column)
+        {
+            if (EOF) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
+            return rows[pos][column];
+        }
+
+        public void MoveNext() { if (pos < rows.Count) pos++; }
+        public void MoveFirst() { pos = 0; }
+        public void Move(int NumRecords, object Start = null) { pos = Math.Max(0, Math.Min(rows.Count, pos + NumRecords)); }
+
+        // Rows from the current one on, as Object(field, row); the position moves past them.
+        public object GetRows(int Rows = -1, object Start = null, object Fields = null)
+        {
+            if (EOF) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
+            int n = Rows < 0 ? rows.Count - pos : Math.Min(Rows, rows.Count - pos);
+            var a = new object[this.Fields.Count, n];
+            for (int r = 0; r < n; r++)
+                for (int f = 0; f < this.Fields.Count; f++) a[f, r] = rows[pos + r][f];
+            pos += n;
+            return a;
+        }
+
+        public void Close()
+        {
+            open = false;
+            rows = new List<object[]>();
+            pos = 0;
+        }
+
+        public IEnumerator GetEnumerator() => Fields.GetEnumerator();
+    }
+
+    public class RecordsetClass : Recordset { }
+
+    public class Fields : IEnumerable
+    {
+        readonly Recordset rs;
+        readonly string[] names;
+        internal Fields(Recordset rs, string[] names) { this.rs = rs; this.names = names; }
+        public int Count => names.Length;
+
+        public Field this[object Index]
+        {
+            get
+            {
+                if (Index is string name)
+                {
+                    for (int i = 0; i < names.Length; i++)
+                        if (string.Equals(names[i], name, StringComparison.OrdinalIgnoreCase)) return new Field(rs, names[i], i);
+                    throw new IndexOutOfRangeException("Item cannot be found in the collection corresponding to the requested name or ordinal: " + name);
+                }
+                int k = Convert.ToInt32(Index);
+                if (k < 0 || k >= names.Length) throw new IndexOutOfRangeException("Item cannot be found in the collection corresponding to the requested name or ordinal: " + k);
+                return new Field(rs, names[k], k);
+            }
+        }
+
+
+        public IEnumerator GetEnumerator()
+        {
+            for (int i = 0; i < names.Length; i++) yield return new Field(rs, names[i], i);
+        }
+    }
+
+    // A column of the current row. It converts to its value, as the code uses RS("x") for the value.
+    public class Field : IConvertible
+    {
+        readonly Recordset rs;
+        readonly int index;
+        internal Field(Recordset rs, string name, int index) { this.rs = rs; Name = name; this.index = index; }
+        public string Name { get; }
+        public object Value => rs.Value(index);
+        public override string ToString() => Convert.ToString(Value);
+
+        TypeCode IConvertible.GetTypeCode() => Convert.GetTypeCode(Value);
+        bool IConvertible.ToBoolean(IFormatProvider p) => Convert.ToBoolean(Value, p);
+        byte IConvertible.ToByte(IFormatProvider p) => Convert.ToByte(Value, p);
+        char IConvertible.ToChar(IFormatProvider p) => Convert.ToChar(Value, p);
+        DateTime IConvertible.ToDateTime(IFormatProvider p) => Convert.ToDateTime(Value, p);
+        decimal IConvertible.ToDecimal(IFormatProvider p) => Convert.ToDecimal(Value, p);
+        double IConvertible.ToDouble(IFormatProvider p) => Convert.ToDouble(Value, p);
+        short IConvertible.ToInt16(IFormatProvider p) => Convert.ToInt16(Value, p);
+        int IConvertible.ToInt32(IFormatProvider p) => Convert.ToInt32(Value, p);
+        long IConvertible.ToInt64(IFormatProvider p) => Convert.ToInt64(Value, p);
+        sbyte IConvertible.ToSByte(IFormatProvider p) => Convert.ToSByte(Value, p);
+        float IConvertible.ToSingle(IFormatProvider p) => Convert.ToSingle(Value, p);
+        string IConvertible.ToString(IFormatProvider p) => Convert.ToString(Value, p);
+        object IConvertible.ToType(Type t, IFormatProvider p) => Convert.ChangeType(Value, t, p);
+        ushort IConvertible.ToUInt16(IFormatProvider p) => Convert.ToUInt16(Value, p);
+        uint IConvertible.ToUInt32(IFormatProvider p) => Convert.ToUInt32(Value, p);
+        ulong IConvertible.ToUInt64(IFormatProvider p) => Convert.ToUInt64(Value, p);
+    }
+
+    public class Command
+    {
+        public string CommandText { get; set; } = "";
+        public object ActiveConnection { get; set; }
+        public CommandTypeEnum CommandType { get; set; } = CommandTypeEnum.adCmdText;
+        public Parameters Parameters { get; } = new Parameters();
+
+        public Parameter CreateParameter(string Name = "", DataTypeEnum Type = DataTypeEnum.adEmpty, ParameterDirectionEnum Direction = ParameterDirectionEnum.adParamInput, int Size = 0, object Value = null)
+            => new Parameter { Name = Name, Type = Type, Direction = Direction, Size = Size, Value = Value };
+
+        public Recordset Execute()
+        {
+            var rs = new Recordset();
+            rs.Open(this);
+            return rs;
+        }
+    }
+
+    public class CommandClass : Command { }
+
+    public class Parameters : IEnumerable
+    {
+        readonly List<Parameter> list = new List<Parameter>();
+        public int Count => list.Count;
+        public void Append(object Object) => list.Add((Parameter)Object);
+        public Parameter this[object Index] => Index is string n ? list.Find(p => string.Equals(p.Name, n, StringComparison.OrdinalIgnoreCase)) : list[Convert.ToInt32(Index)];
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+    }
+
+    public class Parameter
+    {
+        public string Name { get; set; }
+        public DataTypeEnum Type { get; set; }
+        public ParameterDirectionEnum Direction { get; set; }
+        public int Size { get; set; }
+        public object Value { get; set; }
+    }
+
+    // The T-SQL (and Oracle Rownum) forms that PostgreSQL cannot take through functions.
+    static class SqlDialect
+    {
+        static readonly Regex NoCount = new Regex(@"\bSET\s+NOCOUNT\s+(ON|OFF)\s*;?", RegexOptions.IgnoreCase);
+        static readonly Regex Top = new Regex(@"\bSELECT(\s+DISTINCT)?\s+TOP\s*\(?\s*(\d+)\s*\)?(?=\s)", RegexOptions.IgnoreCase);
+        static readonly Regex Rownum = new Regex(@"\s+(WHERE|AND)\s+ROWNUM\s*<\s*(\d+)(\s+AND\b)?", RegexOptions.IgnoreCase);
+
+        public static string Rewrite(string sql, Parameters parameters)
+        {
+            sql = NoCount.Replace(sql, "");
+            for (Match m = Top.Match(sql); m.Success; m = Top.Match(sql))
+            {
+                sql = sql.Substring(0, m.Index) + "SELECT" + m.Groups[1].Value + sql.Substring(m.Index + m.Length);
+                int end = ScopeEnd(sql, m.Index);
+                sql = sql.Substring(0, end).TrimEnd() + " LIMIT " + m.Groups[2].Value + sql.Substring(end);
+            }
+            for (Match m = Rownum.Match(sql); m.Success; m = Rownum.Match(sql))
+            {
+                int limit = int.Parse(m.Groups[2].Value) - 1;
+                bool where = m.Groups[1].Value.ToUpperInvariant() == "WHERE";
+                string keep = m.Groups[3].Success ? (where ? " WHERE" : " AND") : "";
+                // An unaliased derived table ("From (...) Where Rownum<n") needs a name here.
+                if (where && keep == "" && sql.Substring(0, m.Index).TrimEnd().EndsWith(")")) keep = " AS rownum_q";
+                sql = sql.Substring(0, m.Index) + keep + sql.Substring(m.Index + m.Length);
+                int end = ScopeEnd(sql, m.Index);
+                sql = sql.Substring(0, end).TrimEnd() + " LIMIT " + limit + sql.Substring(end);
+            }
+            if (parameters != null && parameters.Count > 0) sql = Placeholders(sql);
+            return sql;
+        }
+
+        // Where the query that holds position i ends: its closing parenthesis, a ';' or the end.
+        static int ScopeEnd(string sql, int i)
+        {
+            int depth = 0;
+            for (; i < sql.Length; i++)
+            {
+                char c = sql[i];
+                if (c == '\'') { i = sql.IndexOf('\'', i + 1); if (i < 0) return sql.Length; }
+                else if (c == '(') depth++;
+                else if (c == ')') { if (depth == 0) return i; depth--; }
+                else if (c == ';' && depth == 0) return i;
+            }
+            return sql.Length;
+        }
+
+        // ADO's positional '?' to @p1, @p2 ... outside string literals.
+        static string Placeholders(string sql)
+        {
+            var sb = new StringBuilder();
+            int n = 0;
+            bool quoted = false;
+            foreach (char c in sql)
+            {
+                if (c == '\'') quoted = !quoted;
+                if (c == '?' && !quoted) sb.Append("@p").Append(++n); else sb.Append(c);
+            }
+            return sb.ToString();
+        }
+    }
+}

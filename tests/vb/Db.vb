@@ -1,0 +1,30 @@
+Imports System.Configuration
+
+''' <summary>
+''' The test database (PostgreSQL started by ./test) through the ADODB stand-in, as the parts use it.
+''' </summary>
+Public Module Db
+    ' Read before any test sets HttpContext.Current: from then on Mono reads settings as a web site's.
+    Public ReadOnly ConnectionString As String = ConfigurationManager.AppSettings("ConnectionString")
+
+    Public Function Connect() As ADODB.Connection
+        Dim c As New ADODB.Connection()
+        c.Open(ConnectionString)
+        Return c
+    End Function
+
+    ''' <summary>A closed recordset on a new connection.</summary>
+    Public Function NewRS() As ADODB.Recordset
+        Dim rs As New ADODB.Recordset()
+        rs.ActiveConnection = Connect()
+        Return rs
+    End Function
+
+    Public Sub Exec(ByVal ParamArray statements() As String)
+        Dim c = Connect()
+        For Each s In statements
+            c.Execute(s)
+        Next
+        c.Close()
+    End Sub
+End Module
