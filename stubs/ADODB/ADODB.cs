@@ -4,9 +4,7 @@
 // operators, and SqlDialect rewrites the few forms PostgreSQL cannot take (TOP n, SET NOCOUNT
 // ON, Rownum<n).
 using System;
-using System.Collections;
 using System.Collections.Generic;
-using System.Data.Common;
 using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
@@ -14,39 +12,28 @@ using Npgsql;
 
 namespace ADODB
 {
-    public enum CursorTypeEnum { adOpenUnspecified = -1, adOpenForwardOnly = 0, adOpenKeyset = 1, adOpenDynamic = 2, adOpenStatic = 3 }
-    public enum LockTypeEnum { adLockUnspecified = -1, adLockReadOnly = 1, adLockPessimistic = 2, adLockOptimistic = 3, adLockBatchOptimistic = 4 }
-    public enum ObjectStateEnum { adStateClosed = 0, adStateOpen = 1 }
-    public enum ConnectOptionEnum { adConnectUnspecified = -1, adAsyncConnect = 16 }
-    public enum CommandTypeEnum { adCmdUnspecified = -1, adCmdText = 1 }
-    public enum ParameterDirectionEnum { adParamUnknown = 0, adParamInput = 1, adParamOutput = 2, adParamInputOutput = 3, adParamReturnValue = 4 }
-    public enum DataTypeEnum { adEmpty = 0, adSmallInt = 2, adInteger = 3, adDouble = 5, adCurrency = 6, adDate = 7, adBoolean = 11, adDecimal = 14, adBigInt = 20, adChar = 129, adWChar = 130, adNumeric = 131, adVarChar = 200, adLongVarChar = 201, adVarWChar = 202, adLongVarWChar = 203 }
+    public enum CursorTypeEnum { adOpenUnspecified = -1 }
+    public enum LockTypeEnum { adLockUnspecified = -1 }
+    public enum ObjectStateEnum { adStateClosed = 0 }
+    public enum ConnectOptionEnum { adConnectUnspecified = -1 }
+    public enum ParameterDirectionEnum { adParamInput = 1 }
+    public enum DataTypeEnum { adVarWChar = 202 }
 
     public class Connection
     {
         internal NpgsqlConnection Db;
-        public string ConnectionString { get; set; } = "";
-        public int CommandTimeout { get; set; } = 30;
-        public int State => Db != null && Db.State == System.Data.ConnectionState.Open ? 1 : 0;
 
-        public void Open(string ConnectionString = "", string UserID = "", string Password = "", int Options = -1)
+        public void Open(string ConnectionString, string UserID = "", string Password = "", int Options = -1)
         {
-            if (!string.IsNullOrEmpty(ConnectionString)) this.ConnectionString = ConnectionString;
-            Db = new NpgsqlConnection(ToNpgsql(this.ConnectionString, UserID, Password));
+            Db = new NpgsqlConnection(ToNpgsql(ConnectionString, UserID, Password));
             Db.Open();
-        }
-
-        public Recordset Execute(string CommandText, out object RecordsAffected, int Options = -1)
-        {
-            var rs = new Recordset { ActiveConnection = this };
-            RecordsAffected = rs.Run(CommandText, null);
-            return rs;
         }
 
         public Recordset Execute(string CommandText)
         {
-            object n;
-            return Execute(CommandText, out n);
+            var rs = new Recordset { ActiveConnection = this };
+            rs.Run(CommandText, null);
+            return rs;
         }
 
         public void Close()
@@ -85,7 +72,7 @@ namespace ADODB
 
     public class ConnectionClass : Connection { }
 
-    public class Recordset : IEnumerable
+    public class Recordset
     {
         object activeConnection;
         List<object[]> rows = new List<object[]>();
@@ -101,8 +88,6 @@ namespace ADODB
 
         public int State => open ? 1 : 0;
         public bool EOF => !open || pos >= rows.Count;
-        public bool BOF => !open || pos < 0 || rows.Count == 0;
-        public int RecordCount => open ? rows.Count : -1;
 
         public Field this[object Index] => Fields[Index];
 
@@ -120,16 +105,15 @@ namespace ADODB
                 Run(Convert.ToString(Source), null);
         }
 
-        // Runs the statement(s); keeps the first result set that has columns. Returns rows affected.
-        internal int Run(string sql, Parameters parameters)
+        // Runs the statement(s); keeps the first result set that has columns.
+        internal void Run(string sql, Parameters parameters)
         {
             var conn = Connection();
             using (var cmd = new NpgsqlCommand(SqlDialect.Rewrite(sql, parameters), conn.Db))
             {
-                cmd.CommandTimeout = conn.CommandTimeout;
                 if (parameters != null)
                     for (int i = 0; i < parameters.Count; i++)
-                        cmd.Parameters.AddWithValue("p" + (i + 1), parameters[i].Value ?? DBNull.Value);
+                        cmd.Parameters.AddWithValue("p" + (i + 1), parameters.List[i].Value ?? DBNull.Value);
                 using (var reader = cmd.ExecuteReader())
                 {
                     do
@@ -148,10 +132,9 @@ namespace ADODB
                             Fields = new Fields(this, names);
                             pos = 0;
                             open = true;
-                            return -1;
+                            return;
                         }
                     } while (reader.NextResult());
-                    return reader.RecordsAffected;
                 }
             }
         }
@@ -176,17 +159,15 @@ namespace ADODB
         }
 
         public void MoveNext() { if (pos < rows.Count) pos++; }
-        public void MoveFirst() { pos = 0; }
-        public void Move(int NumRecords, object Start = null) { pos = Math.Max(0, Math.Min(rows.Count, pos + NumRecords)); }
 
-        // Rows from the current one on, as Object(field, row); the position moves past them.
-        public object GetRows(int Rows = -1, object Start = null, object Fields = null)
+        // The rows from the current one on, as Object(field, row); the position moves past them.
+        public object GetRows()
         {
             if (EOF) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
-            int n = Rows < 0 ? rows.Count - pos : Math.Min(Rows, rows.Count - pos);
-            var a = new object[this.Fields.Count, n];
+            int n = rows.Count - pos;
+            var a = new object[Fields.Count, n];
             for (int r = 0; r < n; r++)
-                for (int f = 0; f < this.Fields.Count; f++) a[f, r] = rows[pos + r][f];
+                for (int f = 0; f < Fields.Count; f++) a[f, r] = rows[pos + r][f];
             pos += n;
             return a;
         }
@@ -197,13 +178,11 @@ namespace ADODB
             rows = new List<object[]>();
             pos = 0;
         }
-
-        public IEnumerator GetEnumerator() => Fields.GetEnumerator();
     }
 
     public class RecordsetClass : Recordset { }
 
-    public class Fields : IEnumerable
+    public class Fields
     {
         readonly Recordset rs;
         readonly string[] names;
@@ -226,69 +205,33 @@ namespace ADODB
             }
         }
 
-
-        public IEnumerator GetEnumerator()
-        {
-            for (int i = 0; i < names.Length; i++) yield return new Field(rs, names[i], i);
-        }
     }
 
-    // A column of the current row. It converts to its value, as the code uses RS("x") for the value.
-    public class Field : IConvertible
+    // A column of the current row.
+    public class Field
     {
         readonly Recordset rs;
         readonly int index;
         internal Field(Recordset rs, string name, int index) { this.rs = rs; Name = name; this.index = index; }
         public string Name { get; }
         public object Value => rs.Value(index);
-        public override string ToString() => Convert.ToString(Value);
-
-        TypeCode IConvertible.GetTypeCode() => Convert.GetTypeCode(Value);
-        bool IConvertible.ToBoolean(IFormatProvider p) => Convert.ToBoolean(Value, p);
-        byte IConvertible.ToByte(IFormatProvider p) => Convert.ToByte(Value, p);
-        char IConvertible.ToChar(IFormatProvider p) => Convert.ToChar(Value, p);
-        DateTime IConvertible.ToDateTime(IFormatProvider p) => Convert.ToDateTime(Value, p);
-        decimal IConvertible.ToDecimal(IFormatProvider p) => Convert.ToDecimal(Value, p);
-        double IConvertible.ToDouble(IFormatProvider p) => Convert.ToDouble(Value, p);
-        short IConvertible.ToInt16(IFormatProvider p) => Convert.ToInt16(Value, p);
-        int IConvertible.ToInt32(IFormatProvider p) => Convert.ToInt32(Value, p);
-        long IConvertible.ToInt64(IFormatProvider p) => Convert.ToInt64(Value, p);
-        sbyte IConvertible.ToSByte(IFormatProvider p) => Convert.ToSByte(Value, p);
-        float IConvertible.ToSingle(IFormatProvider p) => Convert.ToSingle(Value, p);
-        string IConvertible.ToString(IFormatProvider p) => Convert.ToString(Value, p);
-        object IConvertible.ToType(Type t, IFormatProvider p) => Convert.ChangeType(Value, t, p);
-        ushort IConvertible.ToUInt16(IFormatProvider p) => Convert.ToUInt16(Value, p);
-        uint IConvertible.ToUInt32(IFormatProvider p) => Convert.ToUInt32(Value, p);
-        ulong IConvertible.ToUInt64(IFormatProvider p) => Convert.ToUInt64(Value, p);
     }
 
     public class Command
     {
         public string CommandText { get; set; } = "";
         public object ActiveConnection { get; set; }
-        public CommandTypeEnum CommandType { get; set; } = CommandTypeEnum.adCmdText;
         public Parameters Parameters { get; } = new Parameters();
 
-        public Parameter CreateParameter(string Name = "", DataTypeEnum Type = DataTypeEnum.adEmpty, ParameterDirectionEnum Direction = ParameterDirectionEnum.adParamInput, int Size = 0, object Value = null)
+        public Parameter CreateParameter(string Name, DataTypeEnum Type, ParameterDirectionEnum Direction, int Size, object Value)
             => new Parameter { Name = Name, Type = Type, Direction = Direction, Size = Size, Value = Value };
-
-        public Recordset Execute()
-        {
-            var rs = new Recordset();
-            rs.Open(this);
-            return rs;
-        }
     }
 
-    public class CommandClass : Command { }
-
-    public class Parameters : IEnumerable
+    public class Parameters
     {
-        readonly List<Parameter> list = new List<Parameter>();
-        public int Count => list.Count;
-        public void Append(object Object) => list.Add((Parameter)Object);
-        public Parameter this[object Index] => Index is string n ? list.Find(p => string.Equals(p.Name, n, StringComparison.OrdinalIgnoreCase)) : list[Convert.ToInt32(Index)];
-        public IEnumerator GetEnumerator() => list.GetEnumerator();
+        internal readonly List<Parameter> List = new List<Parameter>();
+        public int Count => List.Count;
+        public void Append(object Object) => List.Add((Parameter)Object);
     }
 
     public class Parameter
