@@ -166,11 +166,11 @@ namespace ExportExcel
             {
                 int rowIndex = 1;
 
-                // "table" matches only tables directly under the document node, while //b and
-                // //font match at any depth.
-                if (htmlDoc.DocumentNode.SelectNodes("table|//b|//font") != null)
+                // Tables at any depth that are not inside another table (a whole page keeps them
+                // under body), and //b and //font at any depth.
+                if (htmlDoc.DocumentNode.SelectNodes("//table[not(ancestor::table)]|//b|//font") != null)
                 {
-                    foreach (HtmlNode node in htmlDoc.DocumentNode.SelectNodes("table|//b|//font"))
+                    foreach (HtmlNode node in htmlDoc.DocumentNode.SelectNodes("//table[not(ancestor::table)]|//b|//font"))
                     {
 
                         if (node.InnerText != "")

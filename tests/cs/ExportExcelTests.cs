@@ -26,4 +26,14 @@ public class ExportExcelTests
         Assert.Equal(-20.0, sheet.Cells[5, 3].Value);
         Assert.True(sheet.Cells[3, 1].Style.Font.Bold);
     }
+
+    [Fact]
+    public void WholePageExportsTheTablesUnderItsBody()
+    {
+        var html = "<html><body><b>Pumps</b><div><table><tr><td>P1</td><td align=\"right\">2,000</td></tr></table></div></body></html>";
+        var sheet = Read(new ExportExcel.TableToExcel().process(html, ","));
+        Assert.Equal("Pumps", sheet.Cells[2, 1].Value);
+        Assert.Equal("P1", sheet.Cells[3, 1].Value);
+        Assert.Equal(2000.0, sheet.Cells[3, 2].Value);
+    }
 }

@@ -1,15 +1,10 @@
-Imports System.Configuration
-
 ''' <summary>
 ''' The test database (PostgreSQL started by ./test) through the ADODB stand-in, as the parts use it.
 ''' </summary>
 Public Module Db
-    ' Read before any test sets HttpContext.Current: from then on Mono reads settings as a web site's.
-    Public ReadOnly ConnectionString As String = ConfigurationManager.AppSettings("ConnectionString")
-
     Public Function Connect() As ADODB.Connection
-        Dim c As New ADODB.Connection()
-        c.Open(ConnectionString)
+        Dim c As ADODB.Connection = Nothing
+        BOSG.mdef.OpenDB(c)
         Return c
     End Function
 
