@@ -208,7 +208,7 @@ Public Class IssueConsole
             End If
 
             '====================Hiển thị FormPosted nếu là Category cách 2 ====================================
-            If (mRS.rsvalue("Category") = "100" Or mRS.rsvalue("Category") = "101") Then
+            If (mdef.StrNull(mRS.rsvalue("Category")) = "100" Or mdef.StrNull(mRS.rsvalue("Category")) = "101") Then
                 bMessage.Append("<p><b>Form posted</b><br>: " & System.Web.HttpUtility.HtmlEncode(mdef.StrNull(mRS.rsvalue("FormString"))) & "<p><b>Debug Info</b><br>: " & System.Web.HttpUtility.HtmlEncode(BosBase.BUtils.AyDeCompress(mdef.StrNull(mRS.rsvalue("Debuginfo")))))
             End If
             'Display issue history

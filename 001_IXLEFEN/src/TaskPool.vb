@@ -184,7 +184,7 @@ Public Class TaskPool
             sBld.Append("</td>")
         Next
         If pageno = 1 Then
-            totrow = CInt(mRS.rowCount)
+            totrow = CInt(mRS.rowCount) + 1
             HttpContext.Current.Session("ixlefenPool_iRecordCount") = totrow
         Else
             totrow = CInt(HttpContext.Current.Session("ixlefenPool_iRecordCount"))
@@ -206,7 +206,7 @@ Public Class TaskPool
                 For k = 1 To UBound(Status)
                     If mRS.rsvalue("iStatus") = Status(k) Then Exit For
                 Next
-                sBld.Append(Split("||Re-opened||Đang xử lý||Hoàn thành||Treo||Hủy", "||")(k))
+                sBld.Append(Split("||Re-opened||Đang xử lý||Hoàn thành||Treo||Hủy||", "||")(k))
             End If
             mRS.MoveNext()
         Loop
@@ -224,7 +224,7 @@ Public Class TaskPool
         sBld.Append("<br><form name='bosfrm'><table><tr><td>Từ ngày: <td>" & UIDate("fromCal", fromCal, " onkeyPress=""nfocus(event, 'toCal');""", "cfocus(\'toCal\');") & "đến ngày: " & UIDate("toCal", toCal, " onkeyPress=""if(isEnterOnly(event)){this.value=dateprompt(this);document.bosfrm.submit()}""", "document.bosfrm.submit()") & "&nbsp; <img src='../img/Go.gif' id='goimg' class='imggo' onClick='document.bosfrm.submit()' Title = 'Ctrl-Enter'>" & inputHiddenVal("pool", mPool) & "</table></form>")
         sBld.Append("<br><table cellpadding=5 cellspacing=0><tr style='font-weight:bold;color:#999999'><td><td>Issue<td>User<td>Ghi chú ...<td>Status")
 
-        mRS.Open("Select Distinct CAL.I, CalDate, Date2, CalText, Issue.C As IssueID, Users.C As UserID, CalStatus From CAL Left Join MD.Users On UserID=Users.I Inner Join Issue On FK=Issue.I Inner Join " & Replace(c_issues_fetch, "[=WHERE]", "") & "Inner Join P2User On Pulled.I=P2User.FK Where CalDate>=" & LocalSetting.DateParse(fromCal) & " And Issue.D<=" & LocalSetting.DateParse(toCal) + CLng(86399) & " And P2User.U=" & mUserID & " Order By CalDate")
+        mRS.Open("Select Distinct CAL.I, CalDate, Date2, CalText, Issue.C As IssueID, Users.C As UserID, CalStatus From CAL Left Join MD.Users On UserID=Users.I Inner Join Issue On FK=Issue.I Inner Join " & Replace(c_issues_fetch, "[=WHERE]", "") & "Inner Join P2User On Pulled.I=P2User.FK Where CalDate>=" & LocalSetting.DateParse(fromCal) & " And CalDate<=" & LocalSetting.DateParse(toCal) + CLng(86399) & " And P2User.U=" & mUserID & " Order By CalDate")
         Do While Not mRS.EOF()
             i = i + 1
             curPoint = mRS.rsvalue("CalDate")

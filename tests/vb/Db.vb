@@ -15,6 +15,11 @@ Public Module Db
         Return rs
     End Function
 
+    ''' <summary>Runs a file of statements of the test folder.</summary>
+    Public Sub Seed(ByVal file As String)
+        Exec(System.IO.File.ReadAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file)))
+    End Sub
+
     Public Sub Exec(ByVal ParamArray statements() As String)
         Dim c = Connect()
         For Each s In statements

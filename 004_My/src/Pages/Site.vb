@@ -87,7 +87,7 @@ Public Class LoginPage
         Session("U_POS") = rs.Fields("POS").Value & ""
         Session("U_POSNAME") = rs.Fields("POSCode").Value & ""
         Session("U_Company") = rs.Fields("Company").Value & ""
-        Session("DBYEAR") = BOSG.mdef.Settings("DBYEAR")
+        Session("DBYEAR") = BosBase.BUtils.Settings("DBYEAR")
         Response.Write("<html><body><p>Signed in: " & HttpUtility.HtmlEncode(Field("u") & " - " & rs.Fields("N").Value) & "</p></body></html>")
         rs.Close()
     End Sub
