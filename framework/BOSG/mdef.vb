@@ -117,4 +117,14 @@ Public Module mdef
     Public Function inputHiddenVal(ByVal name As String, ByVal value As String) As String
         Return "<input type=hidden name='" & name & "' value=""" & HttpUtility.HtmlAttributeEncode(value) & """>"
     End Function
+
+    ''' <summary>The current request's field, Nothing when absent.</summary>
+    Public Function frmitem(ByVal name As String) As String
+        Return HttpContext.Current.Request(name)
+    End Function
+
+    ''' <summary>The value of name in a query string "a=1&amp;b=2", "" when it is not there.</summary>
+    Public Function ExtractQueryParam(ByVal qs As String, ByVal name As String) As String
+        Return If(HttpUtility.ParseQueryString(If(qs, "").TrimStart("?"c))(name), "")
+    End Function
 End Module

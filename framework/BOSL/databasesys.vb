@@ -21,4 +21,9 @@ Public Module databasesys
     Public Function SQLCharConvert(ByVal s As String) As String
         Return "N'" & Replace(s, "'", "''") & "'"
     End Function
+
+    ''' <summary>The remainder of the expression divided by n.</summary>
+    Public Function SQLModulo(ByVal expr As String, ByVal n As Long) As String
+        Return "(" & expr & ") % " & n
+    End Function
 End Module

@@ -71,4 +71,9 @@ Public Module localsetting
     Private Function AyPack(ByVal d As Date) As Long
         Return (d.Year - 1976) * 35942400L + d.Month * 2764800L + d.Day * 86400L + d.Hour * 3600L + d.Minute * 60L + d.Second
     End Function
+
+    ''' <summary>"d/M/yyyy" as a Date (the inverse of AyDate(d)).</summary>
+    Public Function ConvDate(ByVal s As String) As Date
+        Return Date.ParseExact(Trim(s & ""), "d/M/yyyy", Globalization.CultureInfo.InvariantCulture)
+    End Function
 End Module
