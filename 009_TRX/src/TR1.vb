@@ -208,7 +208,7 @@ Public Module TR1
         Dim ValAr() As String = Split(Vals, "||")
         Dim i As Integer
         Dim TxtAr() As String = Split(Texts, "||")
-        s.Append("<script language='javascript'>var " & Target & RefTab & "_text = new Array(""""")
+        s.Append("<script language='javascript'>var " & Target & Replace(RefTab, ".", "") & "_text = new Array(""""")
         For i = 0 To UBound(ValAr)
             ' Texts is paired with Vals by position and needs at least as many items.
             s.Append(", """ & JsStr(ValAr(i)) & " - " & JsStr(TxtAr(i)) & """")
