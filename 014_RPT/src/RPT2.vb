@@ -719,7 +719,7 @@ Public Class RPT2
             i1 = InStr(processedPrn, "{@FUNC:") : If i1 > 0 Then i2 = InStr(i1 + 7, processedPrn, "}") : thisF = Mid(processedPrn, i1 + 7, i2 - i1 - 7) Else thisF = ""
             If InStr(processedPrn, "[PREPARE]") > 0 Then
                 tempStr = ExtractToken(processedPrn, "PREPARE")
-                i4 = Prepare(tempStr, RS1, Sessioni("U_ID"), Sessioni("U_POS"), Sessioni("DBYEAR"), HttpContext.Current.Server.UrlDecode(HttpContext.Current.Request.QueryString.ToString()))
+                i4 = Prepare(tempStr, RS1.ActiveConnection, RS, Sessioni("U_ID"), Sessioni("U_POS"), Sessioni("DBYEAR"), HttpContext.Current.Server.UrlDecode(HttpContext.Current.Request.QueryString.ToString()))
                 If i4 > 0 Then
                     RS1.Open("Select N From MD.ErrMsgs where C='" & CStr(i4) & "'")
                     If Not RS1.EOF Then

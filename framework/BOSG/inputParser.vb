@@ -31,4 +31,12 @@ Public Module inputParser
         End While
         Return s
     End Function
+
+    ''' <summary>
+    ''' parseQry for SQL whose function tokens (fStart FUNC sep arg fEnd) have been expanded by the
+    ''' caller; a function token it does not know stays as it is.
+    ''' </summary>
+    Public Function parseQry(ByRef q As String, ByVal fStart As String, ByVal fEnd As String, ByVal sep As String) As String
+        Return parseQry(q)
+    End Function
 End Module

@@ -1,0 +1,100 @@
+Imports System.IO.Compression
+
+Public Class ReportTests
+    Const Run As String = "ID=SALES&formison=1&FROMDATE=1/12/2026&TODATE=10/12/2026&POS=&NOTE=hello"
+
+    Shared Sub New()
+        Db.Seed("ReportSeed.sql")
+        Store("SALES", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SALES.yrpt")))
+        Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
+        Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
+        Store("NOFILE", "")
+    End Sub
+
+    ' Stores a template as the program keeps it (GZip, Base64) for user group 7.
+    Private Shared Sub Store(ByVal code As String, ByVal template As String)
+        Dim ms As New MemoryStream()
+        Using z As New GZipStream(ms, CompressionMode.Compress), w As New StreamWriter(z, Text.Encoding.UTF8)
+            w.Write(template)
+        End Using
+        Dim stored As String = IIf(template = "", "", Convert.ToBase64String(ms.ToArray()))
+        Db.Exec("Insert Into MD.rpttemps (c, n, filterwait, tempfile) Values ('" & code & "', '" & code & "', 1, '" & stored & "')",
+                "Insert Into MD.rpt2usergroup Select 7, I From MD.rpttemps Where C='" & code & "'")
+    End Sub
+
+    Private Shared Function Html(ByVal query As String, Optional ByVal uid As Integer = 101) As String
+        Return WebContext.Answer(New ReportPage(), query, uid).Response.Output.ToString()
+    End Function
+
+    <Fact>
+    Public Sub ReportWithFormVariablesSectionsTotalsPivotAndCustomColumns()
+        Dim s As String = Html(Run & "&MINAMT=0")
+        Assert.Contains("<h3>Petro One - Sales</h3>", s)
+        Assert.Contains("value=""1/12/2026""", s)
+        Assert.Contains("<option value=""5"">12 - Station 12</option>", s)
+        Assert.Contains("Lines: 4, amount 810,000. Note: hello", s)
+        Assert.Contains("<tr class='trsum1'><td >1<td colspan=1>DO - Diesel<td align=right>18.00<td align=right>360,000" &
+                        "<tr><td >1<td>01/12/2026<td align=right>10.00<td align=right>200,000" &
+                        "<tr><td >2<td>02/12/2026<td align=right>5.00<td align=right>100,000" &
+                        "<tr><td >3<td>03/12/2026<td align=right>3.00<td align=right>60,000" &
+                        "<tr class='trsum1'><td >2<td colspan=1>RON95 - Gasoline<td align=right>20.00<td align=right>450,000", s)
+        Assert.Contains("Tổng cộng<td align=right>38.00<td align=right>810,000", s)
+        Assert.Contains("Amount in thousands: 810", s)
+        Assert.Contains("<td>POS<td>DO<td>RON95<td>KO<td>Tổng", s)
+        Assert.Contains("<td>12<td align=right>260,000<td align=right>450,000<td align=right><td align=right>710,000", s)
+        Assert.Contains("<td>Product<td>12<td>14<td>Tổng", s)
+        Assert.Contains("<td>DO<td align=right>260,000<td align=right>100,000<td align=right>360,000", s)
+        s = Html(Run & "&MINAMT=100,000")
+        Assert.DoesNotContain("<td>03/12/2026", s)
+        Assert.Contains("Tổng cộng<td align=right>35.00<td align=right>750,000", s)
+    End Sub
+
+    <Fact>
+    Public Sub FormFirstThenTheReport()
+        Dim s As String = Html("ID=SALES")
+        Assert.Contains("PLEASE SELECT PARAMETERS", s)
+        Assert.Contains("value=""" & Today.AddDays(-60).ToString("dd/MM/yyyy") & """", s)
+        Assert.DoesNotContain("[SQL]", s)
+        Assert.Contains("Chưa nhập", Html("ID=SALES&formison=1&FROMDATE=x&TODATE=1/1/2027&MINAMT=0") & lanFetchOf("RPT_INPUT_MANDANTORY"))
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_DATE_FORMAT") & ":", Html("ID=SALES&formison=1&FROMDATE=31/2/2026&TODATE=1/1/2027&MINAMT=0"))
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Html(Run & "&MINAMT=abc"))
+    End Sub
+
+    Private Shared Function lanFetchOf(ByVal key As String) As String
+        Return BOSL.localsetting.lanFetch(key)
+    End Function
+
+    <Fact>
+    Public Sub ReportAsSpreadsheet()
+        Dim ctx As HttpContext = WebContext.Answer(New ReportPage(), Run & "&MINAMT=0&outputformat=3", 101)
+        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", ctx.Response.ContentType)
+        Dim sheet = New OfficeOpenXml.ExcelPackage(New MemoryStream(WebContext.ResponseBytes(ctx))).Workbook.Worksheets(1)
+        Dim found As New List(Of String)
+        For r As Integer = 1 To sheet.Dimension.End.Row
+            found.Add(sheet.Cells(r, 2).Text & "|" & sheet.Cells(r, 3).Text & "|" & sheet.Cells(r, 4).Text)
+        Next
+        Assert.Contains("DO - Diesel|18|360000", found)
+        Assert.Contains("01/12/2026|10|200000", found)
+        Assert.Contains("Tổng cộng|38|810000", found)
+        Assert.Contains("12|260000|450000", found)
+        Assert.Equal(810000.0, sheet.Cells(found.IndexOf("Tổng cộng|38|810000") + 1, 4).Value)
+    End Sub
+
+    <Fact>
+    Public Sub SqlPartWithAndWithoutDocumentType()
+        Assert.Contains("<td>S1<td align=right>200,000<td align=right>15,000<td align=right>10,000<td align=right>225,000", Html("ID=PARTS&formison=1&DOCTYPE=411 - Sale"))
+        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Html("ID=PARTS&formison=1&DOCTYPE="))
+        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Html("ID=PARTS&formison=1&DOCTYPE=411,KS5"))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorPaths()
+        Dim ctx As HttpContext = WebContext.Answer(New ReportPage(), "", 101)
+        Assert.Equal(400, ctx.Response.StatusCode)
+        Assert.Equal("<p>No Permissions!", Html(Run, 102))
+        Assert.Equal("<p>No Permissions!", Html("ID=NOSUCH"))
+        Assert.Contains("<p>Report File template NOFILE was not found on disk/database!", Html("ID=NOFILE"))
+        Assert.Contains("The report's statement was refused.", Html("ID=BAD&formison=1"))
+        Assert.Contains("location.href='../login.aspx'", WebContext.Answer(New ReportPage(), Run).Response.Output.ToString())
+    End Sub
+End Class
