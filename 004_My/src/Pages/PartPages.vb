@@ -46,7 +46,14 @@ Public Class WebUtilsPage
             Case "datespirit" : Response.Write(DateSpirit(s))
             Case "timespirit" : Response.Write(TimeSpirit(s))
             Case "vnptdate" : Response.Write(VNPTDate2AyDate(s))
-            Case Else : Fail(400, "do=encode|decode|number|errmsg|words|token|datetime|datespirit|timespirit|vnptdate")
+            Case "smssend"
+                Dim er As String = "", host As String = BosBase.BUtils.Settings("SMSHost"), pos As String = IIf(Field("pos") = "", Session("U_Company") & "." & Session("U_POSNAME"), Field("pos"))
+                Response.Write(CallJSONService(host, Field("schedule"), pos, Field("brand"), Field("phone"), Field("msg"), 10000, er) & IIf(er = "", "", vbLf & er))
+            Case "smsstatus"
+                Dim er As String = "", host As String = BosBase.BUtils.Settings("SMSStatusHost")
+                Dim found As String = CallJSONServiceGet(host, CInt(Val(IIf(Field("status") = "", "-1", Field("status")))), Field("from"), Field("to"), CInt(Val(IIf(Field("limit") = "", "100", Field("limit")))), 10000, er)
+                Response.Write(IIf(found = "-1", "-1" & vbLf & er, Join(If(SplitJSON(found), New String() {}), vbLf)))
+            Case Else : Fail(400, "do=encode|decode|number|errmsg|words|token|datetime|datespirit|timespirit|vnptdate|smssend|smsstatus")
         End Select
     End Sub
 End Class
