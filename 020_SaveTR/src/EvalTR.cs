@@ -510,7 +510,7 @@ public sealed partial class EvalTR
 			}
 		}
 
-		if (mdef.SetORIndex((object)Strings.UCase(trTypeCode), "V422", "V423", "411", "412") > 0)
+		if (mdef.SetORIndex((object)Strings.UCase(trTypeCode), "V422", "V423", "411", "412") >= 0)
 		{
 			if (IsEdit)
 			{
