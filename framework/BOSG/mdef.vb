@@ -66,7 +66,7 @@ Public Module mdef
 
     ''' <summary>A number as typed, without its thousands separators.</summary>
     Public Function RemNumSepr(ByVal s As String) As String
-        Return Replace(s, ",", "")
+        Return Replace(s & "", ",", "") & ""
     End Function
 
     ''' <summary>s without its last n characters.</summary>

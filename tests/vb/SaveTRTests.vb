@@ -51,6 +51,7 @@ Public Class SaveTRTests
     <Fact>
     Public Sub SaleNeedsALineAndOrderedSalesKeepToTheOrder()
         Assert.Equal("@;Cần nhập hàng hóa vào tab(Tiền hàng)!", Check("T=411", "0="))
+        Assert.Equal("OK creditarea=CN30", Check("T=411&srcG=KH01&creditarea=CN30&amount=0", "0=DO"))
         Assert.StartsWith("@;Không được phép xuất hàng do lượng còn đơn hàng ORD1 là 40", Check("T=412&srcG=KH01 - Company A&RefIG__1=21", "0=DO;6=50"))
         Assert.Equal("OK", Check("T=412&srcG=KH01 - Company A&RefIG__1=21", "0=DO;6=30"))
         Assert.Equal("@;Chứng từ 412 bán hàng toàn quốc không được phép sửa!", Check("T=412&edit=1&srcG=KH01&RefIG__1=21", "0=DO;6=30"))
