@@ -921,6 +921,8 @@ labelsum:
                             IIf(frmitem("PRODUCT") = "", "", " And waterID=(Select I From MD.P Where C='" & Replace(ExtractCodePart(frmitem("PRODUCT")), "'", "''") & "')") & _
                             IIf(frmitem("POS") = "", "", " And DstID In (Select I From POS Where C In (" & SQLCodeList(frmitem("POS")) & "))")
                 Conn.Execute(SQLCMDCheck(sqlStr))
+            Case Else
+                Return HQFuncs.Prepare2(Selector, Conn, RS, UID, UPOS, DBYEAR, QryStr)
         End Select
 
     End Function

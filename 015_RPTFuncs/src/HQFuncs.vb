@@ -18,7 +18,7 @@ Public Function Prepare2(ByRef Selector As String, ByRef Conn As Connection, ByR
         Case "AR_AGED0", "AR_AGED1", "AR_AGED2"
             Dim SqlStr As String
             Dim sql1 As String
-            SqlStr = "Select C,CustCode, Sum(Dr-Cr) From L2_AR Where D<=[=DATE]" & IIf(Selector = "AR_AGED1", " And CC=" & frmitem("CC"), IIf(Selector = "AR_AGED0", " And C=" & frmitem("POS"), " And CC In (" & frmitem("CC") & ")")) & " Group By C,CustCode UNION "
+            SqlStr = "Select C,CustCode, Sum(Dr-Cr) From L2_AR Where D<=[=DATE]" & IIf(Selector = "AR_AGED1", " And CC=" & frmitem("CC"), IIf(Selector = "AR_AGED0", " And C=" & frmitem("POS"), " And CC In (" & frmitem("CC") & ")")) & " Group By C,CustCode UNION ALL "
 
             Dim DATEFROM As String = swapDate(frmitem("FROMDONLY"))
             Dim DATETO As String = swapDate(frmitem("TODONLY"))
@@ -58,7 +58,7 @@ Public Function Prepare2(ByRef Selector As String, ByRef Conn As Connection, ByR
             End If
             Dim j As Integer
             For i = 1 To MSC
-                RS.Open(Left(SubSQL(i), Len(SubSQL(i)) - 6) & " Order By 1,2")
+                RS.Open(Left(SubSQL(i), Len(SubSQL(i)) - 10) & " Order By 1,2")
                 j = 1
                 While Not RS.EOF
                     For X = j To UCount

@@ -12,7 +12,7 @@ Public Class ReportTests
     End Sub
 
     ' Stores a template as the program keeps it (GZip, Base64) for user group 7.
-    Private Shared Sub Store(ByVal code As String, ByVal template As String)
+    Friend Shared Sub Store(ByVal code As String, ByVal template As String)
         Dim ms As New MemoryStream()
         Using z As New GZipStream(ms, CompressionMode.Compress), w As New StreamWriter(z, Text.Encoding.UTF8)
             w.Write(template)
@@ -22,8 +22,11 @@ Public Class ReportTests
                 "Insert Into MD.rpt2usergroup Select 7, I From MD.rpttemps Where C='" & code & "'")
     End Sub
 
-    Private Shared Function Html(ByVal query As String, Optional ByVal uid As Integer = 101) As String
-        Return WebContext.Answer(New ReportPage(), query, uid).Response.Output.ToString()
+    Friend Shared Function Html(ByVal query As String, Optional ByVal uid As Integer = 101) As String
+        Dim ctx As HttpContext = WebContext.NewContext(query)
+        ctx.Session("U_ID") = uid : ctx.Session("DBYEAR") = "2011"
+        Call New ReportPage().ProcessRequest(ctx)
+        Return ctx.Response.Output.ToString()
     End Function
 
     <Fact>
