@@ -83,6 +83,7 @@ labelsum:
         xb1Cnt = 0
         Do While i <= xbCnt
             xb1Set(0, xb1Cnt) = xbSet(0, i)
+            xb1Set(2, xb1Cnt) = xbSet(2, i)
             Do While i < xbCnt
                 If xbSet(1, i) = xbSet(0, i + 1) - 1 Then
                     i += 1
@@ -104,6 +105,7 @@ labelsum:
         xb1Cnt = 0
         Do While i <= xbCnt
             xb1Set(0, xb1Cnt) = xbSet(0, i)
+            xb1Set(2, xb1Cnt) = xbSet(2, i)
             Do While i < xbCnt
                 If xbSet(1, i) = xbSet(0, i + 1) - 1 Then
                     i += 1
@@ -202,6 +204,7 @@ labelsum:
                 For i = 0 To inCnt
                     tmpSet(0, i) = inSet(0, i)
                     tmpSet(1, i) = inSet(1, i)
+                    tmpSet(2, i) = inSet(2, i)
                 Next
             End If
             bulbSort(tmpSet, inCnt)
@@ -225,10 +228,13 @@ labelsum:
             If lowIdx > -1 Then
                 Dim t1 As Integer = outSet(0, i)
                 Dim t2 As Integer = outSet(1, i)
+                Dim t3 As Integer = outSet(2, i)
                 outSet(0, i) = outSet(0, lowIdx)
                 outSet(1, i) = outSet(1, lowIdx)
+                outSet(2, i) = outSet(2, lowIdx)
                 outSet(0, lowIdx) = t1
                 outSet(1, lowIdx) = t2
+                outSet(2, lowIdx) = t3
             End If
 
         Next i

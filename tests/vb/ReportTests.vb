@@ -1,37 +1,17 @@
-Imports System.IO.Compression
-
 Public Class ReportTests
     Const Run As String = "ID=SALES&formison=1&FROMDATE=1/12/2026&TODATE=10/12/2026&POS=&NOTE=hello"
 
     Shared Sub New()
         Db.Seed("ReportSeed.sql")
-        Store("SALES", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SALES.yrpt")))
-        Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
-        Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
-        Store("NOFILE", "")
+        Reports.Store("SALES", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SALES.yrpt")))
+        Reports.Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
+        Reports.Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
+        Reports.Store("NOFILE", "")
     End Sub
-
-    ' Stores a template as the program keeps it (GZip, Base64) for user group 7.
-    Friend Shared Sub Store(ByVal code As String, ByVal template As String)
-        Dim ms As New MemoryStream()
-        Using z As New GZipStream(ms, CompressionMode.Compress), w As New StreamWriter(z, Text.Encoding.UTF8)
-            w.Write(template)
-        End Using
-        Dim stored As String = IIf(template = "", "", Convert.ToBase64String(ms.ToArray()))
-        Db.Exec("Insert Into MD.rpttemps (c, n, filterwait, tempfile) Values ('" & code & "', '" & code & "', 1, '" & stored & "')",
-                "Insert Into MD.rpt2usergroup Select 7, I From MD.rpttemps Where C='" & code & "'")
-    End Sub
-
-    Friend Shared Function Html(ByVal query As String, Optional ByVal uid As Integer = 101) As String
-        Dim ctx As HttpContext = WebContext.NewContext(query)
-        ctx.Session("U_ID") = uid : ctx.Session("DBYEAR") = "2011"
-        Call New ReportPage().ProcessRequest(ctx)
-        Return ctx.Response.Output.ToString()
-    End Function
 
     <Fact>
     Public Sub ReportWithFormVariablesSectionsTotalsPivotAndCustomColumns()
-        Dim s As String = Html(Run & "&MINAMT=0")
+        Dim s As String = Reports.Html(Run & "&MINAMT=0")
         Assert.Contains("<h3>Petro One - Sales</h3>", s)
         Assert.Contains("value=""1/12/2026""", s)
         Assert.Contains("<option value=""5"">12 - Station 12</option>", s)
@@ -47,20 +27,20 @@ Public Class ReportTests
         Assert.Contains("<td>12<td align=right>260,000<td align=right>450,000<td align=right><td align=right>710,000", s)
         Assert.Contains("<td>Product<td>12<td>14<td>Tổng", s)
         Assert.Contains("<td>DO<td align=right>260,000<td align=right>100,000<td align=right>360,000", s)
-        s = Html(Run & "&MINAMT=100,000")
+        s = Reports.Html(Run & "&MINAMT=100,000")
         Assert.DoesNotContain("<td>03/12/2026", s)
         Assert.Contains("Tổng cộng<td align=right>35.00<td align=right>750,000", s)
     End Sub
 
     <Fact>
     Public Sub FormFirstThenTheReport()
-        Dim s As String = Html("ID=SALES")
+        Dim s As String = Reports.Html("ID=SALES")
         Assert.Contains("PLEASE SELECT PARAMETERS", s)
         Assert.Contains("value=""" & Today.AddDays(-60).ToString("dd/MM/yyyy") & """", s)
         Assert.DoesNotContain("[SQL]", s)
-        Assert.Contains("Chưa nhập", Html("ID=SALES&formison=1&FROMDATE=x&TODATE=1/1/2027&MINAMT=0") & lanFetchOf("RPT_INPUT_MANDANTORY"))
-        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_DATE_FORMAT") & ":", Html("ID=SALES&formison=1&FROMDATE=31/2/2026&TODATE=1/1/2027&MINAMT=0"))
-        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Html(Run & "&MINAMT=abc"))
+        Assert.Contains("Chưa nhập", Reports.Html("ID=SALES&formison=1&FROMDATE=x&TODATE=1/1/2027&MINAMT=0") & lanFetchOf("RPT_INPUT_MANDANTORY"))
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_DATE_FORMAT") & ":", Reports.Html("ID=SALES&formison=1&FROMDATE=31/2/2026&TODATE=1/1/2027&MINAMT=0"))
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html(Run & "&MINAMT=abc"))
     End Sub
 
     Private Shared Function lanFetchOf(ByVal key As String) As String
@@ -85,19 +65,19 @@ Public Class ReportTests
 
     <Fact>
     Public Sub SqlPartWithAndWithoutDocumentType()
-        Assert.Contains("<td>S1<td align=right>200,000<td align=right>15,000<td align=right>10,000<td align=right>225,000", Html("ID=PARTS&formison=1&DOCTYPE=411 - Sale"))
-        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Html("ID=PARTS&formison=1&DOCTYPE="))
-        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Html("ID=PARTS&formison=1&DOCTYPE=411,KS5"))
+        Assert.Contains("<td>S1<td align=right>200,000<td align=right>15,000<td align=right>10,000<td align=right>225,000", Reports.Html("ID=PARTS&formison=1&DOCTYPE=411 - Sale"))
+        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Reports.Html("ID=PARTS&formison=1&DOCTYPE="))
+        Assert.Contains("<td>S1<td align=right><td align=right><td align=right><td align=right>", Reports.Html("ID=PARTS&formison=1&DOCTYPE=411,KS5"))
     End Sub
 
     <Fact>
     Public Sub ErrorPaths()
         Dim ctx As HttpContext = WebContext.Answer(New ReportPage(), "", 101)
         Assert.Equal(400, ctx.Response.StatusCode)
-        Assert.Equal("<p>No Permissions!", Html(Run, 102))
-        Assert.Equal("<p>No Permissions!", Html("ID=NOSUCH"))
-        Assert.Contains("<p>Report File template NOFILE was not found on disk/database!", Html("ID=NOFILE"))
-        Assert.Contains("The report's statement was refused.", Html("ID=BAD&formison=1"))
+        Assert.Equal("<p>No Permissions!", Reports.Html(Run, 102))
+        Assert.Equal("<p>No Permissions!", Reports.Html("ID=NOSUCH"))
+        Assert.Contains("<p>Report File template NOFILE was not found on disk/database!", Reports.Html("ID=NOFILE"))
+        Assert.Contains("The report's statement was refused.", Reports.Html("ID=BAD&formison=1"))
         Assert.Contains("location.href='../login.aspx'", WebContext.Answer(New ReportPage(), Run).Response.Output.ToString())
     End Sub
 End Class
