@@ -194,6 +194,7 @@ labelsum:
 
     Private Sub SetProcess(ByRef isIn As Boolean, ByRef isDiff As Boolean, ByRef inSet(,) As Object, ByRef diffSet(,) As Object, ByRef outSet1(,) As Integer, ByRef outCnt1 As Integer, ByRef ErrSet(,) As Integer, ByRef ErrCnt As Integer)
         Dim inCnt, i As Integer
+        ErrCnt = 0
         If isIn Then
             Dim tmpSet(3, cc_outSet) As Integer
 
