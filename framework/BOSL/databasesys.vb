@@ -26,4 +26,21 @@ Public Module databasesys
     Public Function SQLModulo(ByVal expr As String, ByVal n As Long) As String
         Return "(" & expr & ") % " & n
     End Function
+
+    ''' <summary>
+    ''' Runs a statement of the e-invoice services; with writeLog it is also kept in SQLLog with the
+    ''' table, the operation and the record it was for.
+    ''' </summary>
+    Public Sub SQLExec(ByRef RS As ADODB.Recordset, ByRef sql As String, ByRef writeLog As Boolean, ByRef seqName As String, ByRef schemaName As String, ByRef tabName As String, ByRef recId As Long, ByRef op As String)
+        RS.Open(sql)
+        If RS.State <> 0 Then RS.Close()
+        If Not writeLog Then Return
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = RS.ActiveConnection
+        cmd.CommandText = "Insert Into SQLLog (idret, tab, op, stmt, sysd, status) Values (?, ?, ?, ?, ?, 0)"
+        For Each v As Object In New Object() {recId, tabName & "", op & "", sql, localsetting.SQLgetDate()}
+            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 0, v))
+        Next
+        RS.Open(cmd)
+    End Sub
 End Module

@@ -62,9 +62,13 @@ Public Module localsetting
         Return DateParse(s)
     End Function
 
-    ''' <summary>The date d (today when none is given) as "dd/MM/yyyy".</summary>
-    Public Function AyDate(Optional ByRef d As Date = Nothing) As String
-        If d = Nothing Then Return Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+    ''' <summary>Today as "dd/MM/yyyy".</summary>
+    Public Function AyDate() As String
+        Return AyDate(Now)
+    End Function
+
+    ''' <summary>The date d as "dd/MM/yyyy".</summary>
+    Public Function AyDate(ByRef d As Date) As String
         Return d.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
     End Function
 
