@@ -16,3 +16,7 @@ CREATE FUNCTION charindex(text, text, integer) RETURNS integer LANGUAGE sql IMMU
 
 -- The one-row table of the Oracle forms.
 CREATE VIEW dual AS SELECT 'X'::varchar(1) AS dummy;
+
+-- T-SQL compares a text column with a number by converting (C=101, paramClass=79).
+CREATE FUNCTION tsql_text_eq_num(text, numeric) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = $2::text';
+CREATE OPERATOR = (LEFTARG = text, RIGHTARG = numeric, FUNCTION = tsql_text_eq_num);

@@ -1,6 +1,6 @@
 -- Report rows of the tests: products, POS, sales lines (T='411', D the program's dates), user 101 in group 7 with report SALES.
 Delete From MD.P; Delete From POS; Delete From T2011; Delete From MD.rpttemps; Delete From MD.rpt2usergroup; Delete From MD.u2g;
-Delete From MD.rptSQL; Delete From MD.UserGroup; Delete From MD.ErrMsgs; Delete From MD.sysparams; Delete From MD.MenuItem; Delete From MD.MenuItem2UserGroup;
+Delete From MD.rptSQL Where C='POSLIST'; Delete From MD.UserGroup; Delete From MD.ErrMsgs; Delete From MD.sysparams Where C='COMPANYNAME'; Delete From MD.MenuItem; Delete From MD.MenuItem2UserGroup;
 Insert Into MD.P (c, n, i) Values ('DO', 'Diesel', 1), ('RON95', 'Gasoline', 2), ('KO', 'Kerosene', 3);
 Insert Into POS (c, n, i) Values ('12', 'Station 12', 5), ('14', 'Station 14', 6);
 Insert Into T2011 (b, n, t, d, dstid, waterid, dir, amt, i6, i) Values
