@@ -58,6 +58,9 @@ Public Class VNPTTests
         Assert.Contains("<key>", view)
         Assert.Matches("<THHDVu>(<!\[CDATA\[)?Diesel", view)
         Assert.StartsWith("OK|1|", Page("variant=TNNQ&do=cancelmtt&B=104"))
+        ' The other variant's cash-register invoice leaves none of its template's placeholders.
+        Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=TNNQ&do=createmtt&B=108&wshift=2"))
+        Assert.DoesNotContain("[NMua:", WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=TNNQ&do=export&B=108"))))
         Assert.StartsWith("5|", Page("variant=ES&do=checkmtt&B=104"))
     End Sub
 
