@@ -1203,7 +1203,7 @@ namespace BRITENIX.Tools.VNPT
         public static string createInvVNPT(string sqlCommand, string trType, string trTab, string batch, string sysU, string posID, string companyID, string wShiftID, Connection conn, ref string log)
         {
             StringBuilder sbLog = new StringBuilder();
-            EInvoiceService tmp = new EInvoiceService(sysU, posID, companyID, wShiftID, conn, sbLog);
+            EInvoiceServiceForSELRITRO tmp = new EInvoiceServiceForSELRITRO(sysU, posID, companyID, wShiftID, conn, sbLog);
             string retValue = tmp.CreateInvoice(trType, batch,  sqlCommand, trTab, sbLog);
             log = sbLog.ToString();
             return retValue;

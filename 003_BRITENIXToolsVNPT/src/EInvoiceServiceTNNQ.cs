@@ -1294,7 +1294,7 @@ namespace BRITENIX.Tools.VNPT
         public static string createInvVNPT(string sqlCommand, string trType, string trTab, string batch, string sysU, string posID, string companyID, string wShiftID, ADODB.Connection conn, ref string log)
         {
             StringBuilder sbLog = new StringBuilder();
-            EInvoiceService Coms = new EInvoiceService(sysU, posID, companyID, wShiftID, conn, sbLog);
+            EInvoiceServiceTNNQ Coms = new EInvoiceServiceTNNQ(sysU, posID, companyID, wShiftID, conn, sbLog);
             string result = Coms.CreateInvoice(trType, batch, sqlCommand, trTab, sbLog);
             log = sbLog.ToString();
             return result;

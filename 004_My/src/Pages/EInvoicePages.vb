@@ -1,7 +1,7 @@
 Imports BRITENIX.Tools.VNPT
 
 ''' <summary>
-''' EINV/VNPT.aspx?variant=ES|TNNQ|ERP|SEL&amp;do=create|createmtt|check|checkmtt|cancel|cancelmtt|export|mst|wait|trid
+''' EINV/VNPT.aspx?variant=ES|TNNQ|ERP|SEL&amp;do=create|createstatic|createmtt|check|checkmtt|cancel|cancelstatic|cancelmtt|export|mst|wait|trid
 ''' &amp;B=&lt;batch&gt;[&amp;trtab=&amp;sql=&lt;MD.rptSQL code&gt;&amp;wshift=&amp;note=&amp;mst=&amp;tt=] (signed in): the VNPT e-invoices of a
 ''' transaction batch, for the signed-in user's POS and company. The data query is taken from
 ''' MD.rptSQL (default EINV_VNPT) with [=DBYEAR], [=BATCH] and [=POS] filled in, as the callers do.
@@ -22,7 +22,7 @@ Public Class VNPTPage
         Dim batch As String = CStr(CLng(Val(Field("B")))), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
         Dim sql As String = BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(IIf(Field("sql") = "", "EINV_VNPT", Field("sql"))))
         sql = Replace(Replace(Replace(Replace(sql, "[=DBYEAR]", Session("DBYEAR") & ""), "[=BATCH]", batch), "[=B]", batch), "[=POS]", pos)
-        Dim trID As Long = 0, invKey As String = "", result As String
+        Dim trID As Long = 0, invKey As String = "", result As String, slog As String = ""
         Select Case Field("variant") & ":" & Field("do")
             Case "ES:create" : result = New EInvoiceService(u, pos, company, wshift, conn, log).CreateInvoice("", batch, sql, trtab, log)
             Case "ES:createmtt" : result = New EInvoiceService(u, pos, company, wshift, conn, log).CreateInvoiceMTT(batch, sql, trtab, log)
@@ -31,6 +31,11 @@ Public Class VNPTPage
             Case "ES:cancel" : result = New EInvoiceService(u, pos, company, wshift, conn, log).cancelEinv(batch, trtab, Field("note"), log)
             Case "ES:cancelmtt" : result = New EInvoiceService(u, pos, company, wshift, conn, log).cancelEinvMTT(batch, trtab, log)
             Case "ES:export" : result = New EInvoiceService(u, pos, company, wshift, conn, log).exportEinvMTT(batch, trtab, log)
+            Case "ES:createstatic" : result = EInvoiceService.createInvVNPT(sql, Field("tt"), trtab, batch, u, pos, company, wshift, conn, slog)
+            Case "TNNQ:createstatic" : result = EInvoiceServiceTNNQ.createInvVNPT(sql, Field("tt"), trtab, batch, u, pos, company, wshift, conn, slog)
+            Case "ERP:createstatic" : result = EInvoiceServiceForERP.createInvVNPT(sql, Field("tt"), trtab, batch, u, pos, company, wshift, conn, slog)
+            Case "ERP:cancelstatic" : result = EInvoiceServiceForERP.cancelInvVNPT(Field("note"), trtab, batch, u, pos, company, wshift, conn, slog)
+            Case "SEL:createstatic" : result = EInvoiceServiceForSELRITRO.createInvVNPT(sql, Field("tt"), trtab, batch, u, pos, company, wshift, conn, slog)
             Case "ES:mst" : result = EInvoiceService.getMST(Field("mst"), trtab, conn)
             Case "TNNQ:create" : result = New EInvoiceServiceTNNQ(u, pos, company, wshift, conn, log).CreateInvoice("", batch, sql, trtab, log)
             Case "TNNQ:createmtt" : result = New EInvoiceServiceTNNQ(u, pos, company, wshift, conn, log).CreateInvoiceMTT(batch, sql, trtab, log)
@@ -51,9 +56,9 @@ Public Class VNPTPage
             Case "SEL:cancel" : result = New EInvoiceServiceForSELRITRO(u, pos, company, wshift, conn, log).cancelEinv(batch, trtab, Field("note"), log)
             Case "SEL:mst" : result = EInvoiceServiceForSELRITRO.getMST(Field("mst"), trtab, conn)
             Case Else
-                Fail(400, "variant=ES|TNNQ|ERP|SEL&do=create|createmtt|check|checkmtt|cancel|cancelmtt|export|mst|wait|trid")
+                Fail(400, "variant=ES|TNNQ|ERP|SEL&do=create|createstatic|createmtt|check|checkmtt|cancel|cancelstatic|cancelmtt|export|mst|wait|trid")
                 Return
         End Select
-        Response.Write(result & IIf(Field("log") = "1", vbLf & log.ToString(), ""))
+        Response.Write(result & IIf(Field("log") = "1", vbLf & log.ToString() & slog, ""))
     End Sub
 End Class
