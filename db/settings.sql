@@ -17,3 +17,25 @@ INSERT INTO md.rptsql (c, n, grp, stmt) VALUES ('EINV_VNPT', 'VNPT invoice of a 
   TR.Amt As THHOA, TR.DispAmt-TR.Amt As TVAT, TR.DispAmt As TTIEN, 0 As rowType, NULL As extRow, NULL As HideCC, '''' As KhoNhap, '''' As KhoXuat, '''' As SoPhuongTien
   From T[=DBYEAR] TR Inner Join MD.P P On TR.WaterID=P.I Left Join MD.Customer C0 On TR.SrcID=C0.I Left Join EINVSeri S1 On S1.POS=TR.DstID
   Where TR.B=[=BATCH] And TR.ET=3 And Left(TR.WaterClass,3)=''333'' Order By TR.I');
+-- The Viettel e-invoice service (017): its addresses (MD.sysparams paramClass 79, [=SIGN] is the
+-- seller's tax code) point at the stand-in stubs/einvoice-viettel on 127.0.0.1:9085, and it is
+-- the service the ServiceEINV invoices go to.
+INSERT INTO md.sysparams (c, sysvalue, paramclass) VALUES
+  ('viettel_v2_getToken', 'http://127.0.0.1:9085/auth/token', '79'),
+  ('viettel_create', 'http://127.0.0.1:9085/InvoiceWS/createInvoice/[=SIGN]/create', '79'),
+  ('viettel_createBatch', 'http://127.0.0.1:9085/InvoiceWS/createBatchInvoice/[=SIGN]/create', '79'),
+  ('viettel_cancel', 'http://127.0.0.1:9085/InvoiceWS/cancel', '79'),
+  ('viettel_searchInvoiceByTransactionUuid', 'http://127.0.0.1:9085/InvoiceWS/search', '79'),
+  ('viettel_representationFile', 'http://127.0.0.1:9085/InvoiceUtilsWS/representationFile', '79'),
+  ('viettel_createExchangeInvoiceFile', 'http://127.0.0.1:9085/InvoiceUtilsWS/createExchangeInvoiceFile', '79'),
+  ('viettel_getListInvoiceDataControl', 'http://127.0.0.1:9085/InvoiceUtilsWS/getListInvoiceDataControl', '79');
+INSERT INTO einvinfo VALUES ('einv_service', 'VIETTEL');
+-- The invoice data of a batch as ServiceEINV reads it (MD.rptSQL group EINV, N names the
+-- transaction types): its sale lines with the buyer and amounts.
+INSERT INTO md.rptsql (c, n, grp, stmt) VALUES ('EINV_VIETTEL', '411,412,413', 'EINV',
+ 'Select TR.B, TR.I As InvID, TR.I As RefKey, P.C As PCode, P.N As PName, ''L'' As PUnit, TR.i1 As PPrice, TR.i6 As PQty, TR.i3*100 As VatPerc,
+  TR.DispAmt-TR.Amt As PVat, TR.Amt As PAmount, TR.DispAmt As PTotal, TR.D As DocDate, ''TM/CK'' As PAYMETHOD, Coalesce(TR.i16, '''') As Buyer,
+  Coalesce(TR.i13, C0.N, '''') As CusName, Coalesce(TR.i14, '''') As CusTaxCode, Coalesce(TR.i15, '''') As CusAddr, '''' As CusPhone, Coalesce(TR.i17, '''') As CusEmail,
+  TR.N As SOHD, TR.D As NGAYHD
+  From [=TRTAB] TR Inner Join MD.P P On TR.WaterID=P.I Left Join MD.Customer C0 On TR.SrcID=C0.I
+  Where TR.B=[=BATCH] And TR.ET=3 Order By TR.I');

@@ -542,7 +542,7 @@ namespace SInvoice
                     curInvoiceInfo.summarizeInfo.totalTaxAmount = Math.Round(taxAmount, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountWithTax = Math.Round(total_amount_refund, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(total_amount_refund, 0);
-                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
+                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
 
                     List<TaxBreakdowns> taxBreakdown = new List<TaxBreakdowns>();
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
@@ -890,7 +890,7 @@ namespace SInvoice
                     curInvoiceInfo.summarizeInfo.totalTaxAmount = Math.Round(taxAmount, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountWithTax = Math.Round(total_amount_refund, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(total_amount_refund, 0);
-                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
+                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
 
                     List<TaxBreakdowns> taxBreakdown = new List<TaxBreakdowns>();
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
@@ -1208,7 +1208,7 @@ namespace SInvoice
                     curInvoiceInfo.summarizeInfo.totalTaxAmount = Math.Round(taxAmount, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountWithTax = Math.Round(total_amount_refund, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(total_amount_refund, 0);
-                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
+                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
 
                     List<TaxBreakdowns> taxBreakdown = new List<TaxBreakdowns>();
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
@@ -2115,7 +2115,7 @@ namespace SInvoice
                     curInvoiceInfo.summarizeInfo.totalTaxAmount = Math.Round(taxAmount, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountWithTax = Math.Round(total_amount_refund, 0);
                     curInvoiceInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(total_amount_refund, 0);
-                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
+                    curInvoiceInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(curInvoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
 
                     List<TaxBreakdowns> taxBreakdown = new List<TaxBreakdowns>();
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();

@@ -6,18 +6,13 @@ using System.Text;
 using System.Data.SqlClient;
 using Newtonsoft.Json;
 using BosBase;
-using SInvoice.Common;
 using ADODB;
-using BosB.Entity;
-using BosB.Object;
-using dbsys;
-using AyaNova.Util;
 using SInvoice.Model;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Runtime.InteropServices;
+using SInvoice.Utilities;
 using BRITENIX.Tools.VNPT;
-using static SInvoice.Utilities;
 
 namespace SInvoice
 {
@@ -542,15 +537,5 @@ namespace SInvoice
             }
         }
 
-        /// <summary>
-        /// Used wherever a value is concatenated into SQL as a number. Anything that does not parse
-        /// as a long, including null, empty or decimal text, becomes the literal NULL, which
-        /// matches nothing in an equality test.
-        /// </summary>
-        private static string SqlNumber(string value)
-        {
-            long number;
-            return long.TryParse(value, out number) ? value : "NULL";
-        }
     }
 }

@@ -4,7 +4,6 @@ using System.Text;
 using System.Globalization;
 using Newtonsoft.Json;
 using ADODB;
-using dbsys;
 using SInvoice.Utilities;
 using Microsoft.VisualBasic;
 using System.Net.Security;
@@ -159,8 +158,8 @@ namespace SInvoice
 
                     invoice.summarizeInfo.totalAmountAfterDiscount = Math.Round(SumAmountWithoutTax2, 0);
                     if (invoice.summarizeInfo.totalAmountWithTax > 0)
-                        invoice.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(invoice.summarizeInfo.totalAmountWithTax.ToString());
-                    else invoice.summarizeInfo.totalAmountWithTaxInWords = "Âm " + NumberUtil.numberToWord((invoice.summarizeInfo.totalAmountWithTax * -1).ToString());
+                        invoice.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(invoice.summarizeInfo.totalAmountWithTax.ToString());
+                    else invoice.summarizeInfo.totalAmountWithTaxInWords = "Âm " + WebUtils.numberToWord((invoice.summarizeInfo.totalAmountWithTax * -1).ToString());
 
                     List<Model.TaxBreakdowns> ListTaxBreak = new List<TaxBreakdowns>();
                     Model.TaxBreakdowns taxBreakDown = new TaxBreakdowns();
@@ -368,7 +367,7 @@ namespace SInvoice
                     rInvPushResult = JsonConvert.DeserializeObject<Response>(res);
                     res = "";
 
-                    resultMsg = inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + " " + CheckError(rInvPushResult, ref ercode);
+                    resultMsg = inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + " " + CheckError(rInvPushResult, out ercode);
 
                     System.Console.WriteLine("resultEX " + resultMsg);
                     string VATinvoiceDate = invoice.generalInvoiceInfo.invoiceIssuedDate;
@@ -407,7 +406,7 @@ namespace SInvoice
                         }
                         invstatus = 0;
                         sqlUpdateTrtab = "Update " + TrTab + " Set U4 = " + invstatus.ToString() + ", i2 =" + SqlNumber(Note) + ", i5 =" + VATIssueDate.ToString() + ", i11 ='" + SqlText(invoiceSeries) + "', i12 ='" + SqlText(invNumber) + "', U5 ='" + SqlText(reservationCode) + "' Where I = " + SqlNumber(inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid);
-                        returnMsg = returnMsg + reservationCode + "||" + invNumber + "||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, ref ercode) + "||" + reservationCode;
+                        returnMsg = returnMsg + reservationCode + "||" + invNumber + "||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, out ercode) + "||" + reservationCode;
                         rInvPushResult.errorCode = "OK";
                     }
                     else
@@ -418,14 +417,14 @@ namespace SInvoice
                             rInvPushResult.result = new Result();
 
                             sqlUpdateTrtab = "Update " + TrTab + " Set U4 = " + ercode.ToString() + ", i11 = '" + SqlText(invoiceSeries) + "', U5 = null Where I = " + SqlNumber(inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid);
-                            returnMsg = returnMsg + "||||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, ref ercode) + "||";
+                            returnMsg = returnMsg + "||||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, out ercode) + "||";
                         }
                         else
                         {
                             invstatus = 3;
                             rInvPushResult.result = new Result();
                             sqlUpdateTrtab = "Update " + TrTab + " Set U4 =" + invstatus.ToString() + ", i11 = '" + SqlText(invoiceSeries) + "', U5 = null Where I = " + SqlNumber(inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid);
-                            returnMsg = returnMsg + "||||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, ref ercode) + "||";
+                            returnMsg = returnMsg + "||||||" + checkSignValue + "||" + ercode.ToString() + "||" + CheckError(rInvPushResult, out ercode) + "||";
                         }
                     }
                     long h = 0;

@@ -12,7 +12,6 @@ namespace SInvoice
     using System.Web;
 
     using ADODB;
-    using BOSB;
     using BOSL;
     using System.Linq;
     using System.IO.Compression;
@@ -30,15 +29,6 @@ namespace SInvoice
             return value == null ? "" : value.Replace("'", "''");
         }
 
-        /// <summary>
-        /// Reparses the value as an invariant-culture decimal so that only a plain number reaches
-        /// the SQL text, for example " 1e3 " becomes "1000". Anything non-numeric throws
-        /// FormatException, and a null value throws before parsing.
-        /// </summary>
-        private static string SqlNumber(string value)
-        {
-            return decimal.Parse(value.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture);
-        }
 
         /// <summary>
         /// Reads invoice rows with sqlCommand, groups them by RefKey into invoices and publishes
@@ -244,9 +234,9 @@ namespace SInvoice
                             // prefixes "Âm" and spells out the absolute value, for example -50000
                             // is spelled as 50000 with the prefix.
                             if (invoice.summarizeInfo.totalAmountWithTax > decimal.Zero)
-                                invoice.summarizeInfo.totalAmountWithTaxInWords = Utilities.NumberUtil.numberToWord(invoice.summarizeInfo.totalAmountWithTax.ToString());
+                                invoice.summarizeInfo.totalAmountWithTaxInWords = Utilities.WebUtils.numberToWord(invoice.summarizeInfo.totalAmountWithTax.ToString());
                             else
-                                invoice.summarizeInfo.totalAmountWithTaxInWords = "Âm " + Utilities.NumberUtil.numberToWord((invoice.summarizeInfo.totalAmountWithTax * decimal.MinusOne).ToString());
+                                invoice.summarizeInfo.totalAmountWithTaxInWords = "Âm " + Utilities.WebUtils.numberToWord((invoice.summarizeInfo.totalAmountWithTax * decimal.MinusOne).ToString());
 
 
                             List<TaxBreakdowns> taxbreakdowns = new List<TaxBreakdowns>();
@@ -613,7 +603,7 @@ namespace SInvoice
                             result = "";
                             // CheckError sets resultCode from the response. The branch below
                             // relies on that value being 4 or 5.
-                            resultEX = invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + " " + CheckError(res, ref resultCode);
+                            resultEX = invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + " " + CheckError(res, out resultCode);
                             System.Console.WriteLine("resultEX " + resultEX);
 
 
@@ -671,7 +661,7 @@ namespace SInvoice
                                 // The reservation code appears both first and last in the returned
                                 // string. CheckError runs again here, after resultCode was already
                                 // set on line 491.
-                                result = result + secretCode + "||" + invNumber + "||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, ref resultCode) + "||" + secretCode;
+                                result = result + secretCode + "||" + invNumber + "||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, out resultCode) + "||" + secretCode;
                                 // errorCode is set to "OK" only after the success string has been
                                 // built. Reading it afterwards therefore shows success instead of
                                 // an empty code.
@@ -690,14 +680,14 @@ namespace SInvoice
                                     res.result = new Model.Result();
                                     sql = "Update " + TrTab + " Set U4 = " + resultCode.ToString() + ", i11 = '" + EscapeSqlLiteral(invoiceSeri1) + "', U5 = null Where I = " + invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + "";
 
-                                    result = result + "||||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, ref resultCode) + "||";
+                                    result = result + "||||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, out resultCode) + "||";
                                 }
                                 else
                                 {
                                     errorEINV = 3;
                                     res.result = new Model.Result();
                                     sql = "Update " + TrTab + " Set U4 =" + errorEINV.ToString() + ", i11 = '" + EscapeSqlLiteral(invoiceSeri1) + "', U5 = null Where I = " + invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + "";
-                                    result = result + "||||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, ref resultCode) + "||";
+                                    result = result + "||||||" + saleLog + "||" + resultCode.ToString() + "||" + CheckError(res, out resultCode) + "||";
                                 }
 
 

@@ -5,8 +5,6 @@ using BOSL;
 using ADODB;
 
 using System.Web;
-using BOSB.Core;
-using BOSB;
 using SInvoice.Model;
 using System.Text.RegularExpressions;
 using System.Net.Http;
@@ -14,7 +12,6 @@ using System.Net.Http.Headers;
 using System.Linq.Expressions;
 using Microsoft.VisualBasic;
 
-using dbsys;
 
 using BRITENIX.Tools.VNPT;
 

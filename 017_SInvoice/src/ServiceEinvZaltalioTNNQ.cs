@@ -969,7 +969,7 @@ namespace SInvoice
                     invInfo.summarizeInfo.totalTaxAmount = Math.Round(totalTaxAmount, 0);
                     invInfo.summarizeInfo.totalAmountWithTax = Math.Round(totalAmountWithTax, 0);
                     invInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(totalAmountWithoutTax, 0);
-                    invInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(invInfo.summarizeInfo.totalAmountWithTax.ToString());
+                    invInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(invInfo.summarizeInfo.totalAmountWithTax.ToString());
                     List<Model.TaxBreakdowns> lstTaxBreakdowns = new List<Model.TaxBreakdowns>();
                     Model.TaxBreakdowns taxBreakdowns = new Model.TaxBreakdowns();
                     taxBreakdowns.taxPercentage = VatPerc;
@@ -1623,8 +1623,8 @@ namespace SInvoice
                         invoiceInfo.summarizeInfo.totalTaxAmount = Math.Round(totalTaxAmount, 0);
                         invoiceInfo.summarizeInfo.totalAmountWithTax = Math.Round(totalAmountWithTax, 0);
                         invoiceInfo.summarizeInfo.totalAmountAfterDiscount = Math.Round(totalAmountWithoutTax, 0); ;
-                        if (invoiceInfo.summarizeInfo.totalAmountWithTax > 0) invoiceInfo.summarizeInfo.totalAmountWithTaxInWords = NumberUtil.numberToWord(invoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
-                        else invoiceInfo.summarizeInfo.totalAmountWithTaxInWords = "Âm " + NumberUtil.numberToWord((invoiceInfo.summarizeInfo.totalAmountWithTax * -1).ToString());
+                        if (invoiceInfo.summarizeInfo.totalAmountWithTax > 0) invoiceInfo.summarizeInfo.totalAmountWithTaxInWords = WebUtils.numberToWord(invoiceInfo.summarizeInfo.totalAmountWithTax.ToString());
+                        else invoiceInfo.summarizeInfo.totalAmountWithTaxInWords = "Âm " + WebUtils.numberToWord((invoiceInfo.summarizeInfo.totalAmountWithTax * -1).ToString());
                         List<Model.TaxBreakdowns> lstTaxBreakdowns = new List<Model.TaxBreakdowns>();
                         Model.TaxBreakdowns taxBreakdowns = new Model.TaxBreakdowns();
                         taxBreakdowns.taxPercentage = VatPerc;

@@ -23,6 +23,8 @@ namespace SInvoice.Model
         public string error { get; set; }
 
         public string fileToBytes { get; set; }
+
+        public Result result { get; set; }
     }
 
     public class ResponseMTT
@@ -130,7 +132,7 @@ namespace SInvoice.Model
     }
 
 
-    public class result
+    public class Result
     {
         /// <summary>
         /// One search hit. Only status and issueDate are read: status is compared with the
@@ -153,16 +155,6 @@ namespace SInvoice.Model
         public string issueDate { get; set; }
     }
 
-    public class ResponseSearchbytransactionUid
-    {
-        public string errorCode { get; set; }
-        public string description { get; set; }
-        /// <summary>
-        /// The property type is the class named result above. A missing or empty list leaves the
-        /// invoice treated as not deleted.
-        /// </summary>
-        public List<result> result { get; set; }
-    }
     #region Mo Ta Hoadon  webservice 
 
     public class invoiceData
@@ -288,7 +280,7 @@ namespace SInvoice.Model
         public string invoiceNo { get; set; }
     }
 
-    public class InvoiceInfo
+    public class LstInvoiceBO
     {
         /// <summary>
         /// These three are public fields, not properties. Newtonsoft reads and writes public fields
@@ -389,6 +381,11 @@ namespace SInvoice.Model
 
         public string buyerIdNo { get; set; }
 
+        public string buyerTaxCode { get; set; }
+        public int buyerNotGetInvoice { get; set; }
+        public string buyerBankName { get; set; }
+        public string buyerBankAccount { get; set; }
+
     }
     public class taxRate
     {
@@ -405,41 +402,9 @@ namespace SInvoice.Model
 
     #endregion
 
-    /// <summary>
-    /// One row of the local invoice query. Each property is filled from a column read in
-    /// GetZaltalioDataUseID: ID, B, searchID, POSN, SeriNo, InvNo, G_S and PR.
-    /// </summary>
-    public class DataDSInfo
-    {
-        public string id { get; set; }
-        public string batch { get; set; }
-        public string searchID { get; set; }
-        public string posn { get; set; }
-        public string seriNo { get; set; }
-        public string InvNo { get; set; }
-        /// <summary>
-        /// A database null becomes 0 in GetZaltalioDataUseID.
-        /// </summary>
-        public long g_S { get; set; }
-        public string print { get; set; }
-        /// <summary>
-        /// GetZaltalioDataUseID does not fill this.
-        /// </summary>
-        public string QRCODE { get; set; }
-    }
     public class DataModel
     {
         public List<DataDSInfo> data { get; set; }
     }
 
-    public class ResponseGetListData
-    {
-        public string errorCode { get; set; }
-        /// <summary>
-        /// The list endpoint may answer with either list. GetListInvoiceDataControlUseID copies
-        /// invoices into lstInvoiceBO when lstInvoiceBO is empty.
-        /// </summary>
-        public List<InvoiceInfo> lstInvoiceBO { get; set; }
-        public List<InvoiceInfo> invoices { get; set; }
-    }
 }
