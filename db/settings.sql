@@ -39,3 +39,7 @@ INSERT INTO md.rptsql (c, n, grp, stmt) VALUES ('EINV_VIETTEL', '411,412,413', '
   TR.N As SOHD, TR.D As NGAYHD
   From [=TRTAB] TR Inner Join MD.P P On TR.WaterID=P.I Left Join MD.Customer C0 On TR.SrcID=C0.I
   Where TR.B=[=BATCH] And TR.ET=3 Order By TR.I');
+-- The POS's invoiced batches as the reconciliation reads them (local rows, sql=EINV_LOCAL).
+INSERT INTO md.rptsql (c, n, grp, stmt) VALUES ('EINV_LOCAL', 'Invoiced batches of a POS', 'EINVLOCAL',
+ 'Select TR.I As ID, TR.B, TR.I As searchID, P.C As POSN, TR.i11 As SeriNo, TR.i12 As InvNo, Cast(TR.DispAmt As bigint) As G_S, '''' As PR
+  From [=TRTAB] TR Inner Join POS P On TR.DstID=P.I Where TR.ET=3 And TR.DstID=[=POS] And TR.i12 Is Not Null Order By TR.B');

@@ -28,9 +28,9 @@ namespace SInvoice
 
             try
             {
-                // A failure stored earlier in exception2 is thrown here, so it goes through the
-                // same error path: mark the source record, write EINVLog, return ERR.
-                if (exception2 != null) { throw exception2; }
+                // A configuration failure stored earlier in exception is thrown here, so it goes
+                // through the same error path: mark the source record, write EINVLog, return ERR.
+                if (!string.IsNullOrEmpty(exception)) { throw new Exception(exception); }
                 // The batch must be numeric. A non-numeric batch throws here and ends up in the
                 // error path with code 29.
                 string batchId = long.Parse(batch).ToString();
@@ -197,7 +197,7 @@ namespace SInvoice
                     // Only records whose WaterClass starts with 333 and whose U4 is in the listed
                     // states are looked up. The join keeps the latest history version of the
                     // batch.
-                    string sqlComand = @"Select I As InvID, D As InvDate, i11 As InvSeri, U4,i12 As InvNumber,D As IssueDate from T_ TR
+                    string sqlComand = @"Select I As InvID, D As InvDate, i11 As InvSeri, U4,i12 As InvNumber,D As IssueDate from T_HIST TR
                                                 Inner Join (select B, max(sysV)sysv from T_Hist where B = " + long.Parse(item) + @" GROUP BY B)dub1 On dub1.SysV = TR.SysV
                                                 Where Left(WaterClass,3)='333' And Coalesce(U4,-1) in (-2,-3,0,3,4,5) And TR.B =" + long.Parse(item);
                     RS.Open(sqlComand, Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified, -1);
@@ -226,7 +226,7 @@ namespace SInvoice
                         string parameters = "supplierTaxCode=" + HttpUtility.UrlEncode(taxCode)
                                         + "&transactionUuid=" + HttpUtility.UrlEncode(uuid);
 
-                        string result1 = CreateRequest.webRequest(searchInvoiceByTransactionUuid, parameters, site, "POST", contentType, timeOut, ref sysMyTin, serviceVersion);
+                        string result1 = CreateRequest.webRequest(searchInvoiceByTransactionUuid, parameters, token, "POST", contentType, timeOut, ref sysMyTin, serviceVersion);
                         ResponseSearchbytransactionUid responseRPdemo = new ResponseSearchbytransactionUid();
                         try
                         {

@@ -2004,9 +2004,9 @@ namespace SInvoice
             string ret = "";
             try
             {
-                if (exception2 != null)
+                if (!string.IsNullOrEmpty(exception))
                 {
-                    throw exception2;
+                    throw new System.Exception(exception);
                 }
                 string strSql = "";
                 try
@@ -2117,9 +2117,9 @@ namespace SInvoice
             string ret = "";
             try
             {
-                if (exception2 != null)
+                if (!string.IsNullOrEmpty(exception))
                 {
-                    throw exception2;
+                    throw new System.Exception(exception);
                 }
                 string strSql = "";
                 try
@@ -2337,7 +2337,7 @@ namespace SInvoice
                         if (status1 == "OKH")
                         {
                             result1 = ret2[1];
-                            airesult = ret2[1];
+                            airesult = ret2[3];
                             statuseinv = ret2[2];
                             mTT = ret2[4];
                             errorcodeeinv = ret2[5];
@@ -2913,7 +2913,7 @@ namespace SInvoice
                 string pHttpResult = CreateRequest.webRequest(this.endPointRepresentationFile, pJsonParams, head, "POST", contentType, this.timeOut, ref messageErr, this.serviceVersion);
                 sb.Append("httpResult: " + pHttpResult + "\n");
                 SInvoice.Model.Response res = Newtonsoft.Json.JsonConvert.DeserializeObject<SInvoice.Model.Response>(pHttpResult);
-                if ((res.errorCode != null && res.errorCode != "200") || string.IsNullOrEmpty(res.errorCode))
+                if (string.IsNullOrEmpty(res.errorCode) || res.errorCode == "200")
                 {
                     ret = "00||" + res.fileToBytes;
                 }

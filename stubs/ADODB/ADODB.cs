@@ -2,7 +2,7 @@
 // Only the types and members the parts call. It runs the code's SQL Server statements on
 // PostgreSQL through Npgsql; stubs/sqlserver/compat.sql supplies the T-SQL functions and
 // operators, and SqlDialect rewrites the few forms PostgreSQL cannot take (TOP n, SET NOCOUNT
-// ON, Rownum<n).
+// ON, Rownum<n, the untyped NULL columns of a UNION).
 using System;
 using System.Collections.Generic;
 using System.Reflection;
@@ -248,6 +248,8 @@ namespace ADODB
     {
         static readonly Regex NoCount = new Regex(@"\bSET\s+NOCOUNT\s+(ON|OFF)\s*;?", RegexOptions.IgnoreCase);
         static readonly Regex Top = new Regex(@"\bSELECT(\s+DISTINCT)?\s+TOP\s*\(?\s*(\d+)\s*\)?(?=\s)", RegexOptions.IgnoreCase);
+        static readonly Regex Union = new Regex(@"\bUNION\b", RegexOptions.IgnoreCase);
+        static readonly Regex IntAlias = new Regex(@"[\s,(]\d+\s+as\s+(\w+)\b", RegexOptions.IgnoreCase);
         static readonly Regex Rownum = new Regex(@"\s+(WHERE|AND)\s+ROWNUM\s*<\s*(\d+)(\s+AND\b)?", RegexOptions.IgnoreCase);
 
         public static string Rewrite(string sql, Parameters parameters)
@@ -270,6 +272,12 @@ namespace ADODB
                 int end = ScopeEnd(sql, m.Index);
                 sql = sql.Substring(0, end).TrimEnd() + " LIMIT " + limit + sql.Substring(end);
             }
+            // SQL Server types a NULL column of a UNION from its other branches; PostgreSQL takes
+            // NULLs met first as text. A column that is NULL in some branches and a whole number
+            // in another is typed int.
+            if (Union.IsMatch(sql))
+                foreach (Match m in IntAlias.Matches(sql))
+                    sql = Regex.Replace(sql, @"\bNULL(\s+as\s+" + m.Groups[1].Value + @"\b)", "CAST(NULL AS int)$1", RegexOptions.IgnoreCase);
             if (parameters != null && parameters.Count > 0) sql = Placeholders(sql);
             return sql;
         }

@@ -12,7 +12,8 @@
 //   getListInvoiceDataControl (JSON supplierTaxCode, fromDate, toDate as dd/MM/yyyy or yyyyMMdd...)
 //     -> {"errorCode":null,"lstInvoiceBO":[...]}.
 // Other calls need "Authorization: Basic base64(user:password)" or "Cookie: access_token=<token>".
-// The seller's registration: GET /admin?do=account&user=&pass=, /admin?do=range&template=&series=&size=,
+// The seller's registration: GET /admin?do=account&user=&pass=, /admin?do=range&template=&series=&size=
+// (the numbers a range has used stay when its size changes),
 // /admin?do=reset forgets everything, /admin?do=state lists the kept invoices (JSON).
 // Usage: EinvoiceViettel.exe <port>; 127.0.0.1 only.
 using System;
@@ -72,7 +73,7 @@ static class EinvoiceViettel
         {
             case "reset": invoices.Clear(); ranges.Clear(); accounts.Clear(); tokens.Clear(); break;
             case "account": accounts[q["user"]] = q["pass"]; break;
-            case "range": ranges[q["template"] + ";" + q["series"]] = new[] { 0, int.Parse(q["size"]) }; break;
+            case "range": ranges[q["template"] + ";" + q["series"]] = new[] { ranges.TryGetValue(q["template"] + ";" + q["series"], out int[] r) ? r[0] : 0, int.Parse(q["size"]) }; break;
             case "state": return JsonConvert.SerializeObject(invoices.Values.Select(i => new { i.Uuid, i.Template, i.Series, i.Number, i.Reservation, i.Status }));
         }
         return "OK";
@@ -126,7 +127,7 @@ static class EinvoiceViettel
             case "representationFile":
                 {
                     var q = JObject.Parse(body);
-                    Inv inv = invoices.Values.FirstOrDefault(i => i.Series + i.Number == (string)q["invoiceNo"] || i.Uuid == (string)q["transactionUuid"]);
+                    Inv inv = invoices.Values.FirstOrDefault(i => i.Series + i.Number == (string)q["invoiceNo"] && i.TaxCode == (string)q["supplierTaxCode"]);
                     if (inv == null) return Error("INVOICE_NOT_FOUND", "Invoice not found: " + q["invoiceNo"]);
                     return JsonConvert.SerializeObject(new { errorCode = (string)null, description = (string)null, fileName = inv.Series + inv.Number + ".pdf", fileToBytes = Convert.ToBase64String(Pdf(inv)) });
                 }

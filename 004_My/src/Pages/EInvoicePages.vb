@@ -64,12 +64,13 @@ Public Class VNPTPage
 End Class
 
 ''' <summary>
-''' EINV/Viettel.aspx?service=EINV|NXH|TNNQ&amp;do=create|cancel|pdf|list|local|sale|status|token (signed in): the
-''' Viettel e-invoices of the signed-in user's POS and company. create: B, tt (transaction type),
-''' trtab, template and seri (EINV); cancel: B (a list "b1,b2"), note; pdf: inv, template, B;
-''' list: from, to; local: sql (an MD.rptSQL code) with from, to; status: B; token: user, pass;
-''' sale: tt, trtab, wshift, items (JSON list of PrZaltalio), mst, cust, address, seller, email,
-''' httt, custcode, d (packed sale date).
+''' EINV/Viettel.aspx?service=EINV|NXH|TNNQ&amp;do=... (signed in): the Viettel e-invoices of the signed-in
+''' user's POS and company (017 SInvoice), each operation as its callers call it:
+''' create (B, tt; EINV also template, seri), createsql|createid|createidlog (sql: an MD.rptSQL code,
+''' B, tt, template, seri), cancel|cancellog|cancelid (B: a list "b1,b2", note), pdf|pdflog (inv,
+''' template, B), list|listid|listlog (from, to), local|localid (sql, from, to), sale (tt, wshift,
+''' items: JSON list of PrZaltalio, mst, cust, address, seller, email, httt, custcode, d: packed
+''' sale date), status (B), token (user, pass). trtab defaults to the year's table.
 ''' </summary>
 Public Class ViettelPage
     Inherits SitePage
@@ -85,42 +86,72 @@ Public Class ViettelPage
         Dim conn As ADODB.Connection = NewRS().ActiveConnection
         Dim u As String = Session("U_ID") & "", pos As String = Session("U_POS") & "", company As String = Session("U_Company") & ""
         Dim batch As String = Field("B"), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
-        Dim result As String
-        Select Case Field("service") & ":" & Field("do")
-            Case "EINV:create" : result = New SInvoice.ServiceEINV(u, pos, company, conn).CreateInvoice(Field("tt"), batch, trtab, Field("template"), Field("seri"))
-            Case "EINV:cancel" : result = New SInvoice.ServiceEINV(u, pos, company, conn).CancelInvoice(batch, Field("note"))
-            Case "EINV:pdf" : result = New SInvoice.ServiceEINV(u, pos, company, conn).RepresentationFile(Field("inv"), Field("template"), batch)
-            Case "EINV:list" : result = New SInvoice.ServiceEINV(u, pos, company, conn).GetListInvoiceDataControlLog(Field("from"), Field("to"))
-            Case "EINV:local" : result = Newtonsoft.Json.JsonConvert.SerializeObject(New SInvoice.ServiceEINV(u, pos, company, conn).GetZaltalioData(LocalSQL(), Field("from"), Field("to")))
-            Case "NXH:create" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).CreateInvoice(Field("tt"), batch, trtab, log)
-            Case "NXH:cancel" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).CancelInvoiceLogUseID(batch, Field("note"), log)
-            Case "NXH:pdf" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).RepresentationFileLog(Field("inv"), Field("template"), batch, log)
-            Case "NXH:list" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).GetListInvoiceDataControlLog(Field("from"), Field("to"))
-            Case "NXH:local" : result = Newtonsoft.Json.JsonConvert.SerializeObject(New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).GetZaltalioDataUseID(LocalSQL(), Field("from"), Field("to")))
-            Case "NXH:status" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).GetlInvoiceTransactionUuID(batch, log)
-            Case "NXH:token" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).Gen_access_token(Field("user"), Field("pass"), log)
-            Case "NXH:sale" : result = New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift).createTT_Einv(Field("tt"), trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("email"), Field("httt"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), Field("tt"))
-            Case "TNNQ:create" : result = New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).CreateInvoiceTNNQ(Field("tt"), batch, trtab, log)
-            Case "TNNQ:cancel" : result = New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).CancelInvoiceLogUseID(batch, Field("note"), log)
-            Case "TNNQ:pdf" : result = New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).RepresentationFileLog(Field("inv"), Field("template"), batch, log)
-            Case "TNNQ:list" : result = New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).GetListInvoiceDataControlLog(Field("from"), Field("to"))
-            Case "TNNQ:local" : result = Newtonsoft.Json.JsonConvert.SerializeObject(New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).GetZaltalioDataUseID(LocalSQL(), Field("from"), Field("to")))
-            Case "TNNQ:sale" : result = New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift).createTT_EinvTNNQ(Field("tt"), trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("seller"), Field("email"), Field("httt"), Field("custcode"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), Field("tt"))
-            Case Else
-                Fail(400, "service=EINV|NXH|TNNQ&do=create|cancel|pdf|list|local|sale|status|token")
-                Return
+        Dim tt As String = Field("tt"), tmpl As String = Field("template"), seri As String = Field("seri"), inv As String = Field("inv"), note As String = Field("note"), dFrom As String = Field("from"), dTo As String = Field("to")
+        Dim sql As String = Replace(Replace(Replace(Replace(Replace(BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(Field("sql"))),
+            "[=DBYEAR]", Session("DBYEAR") & ""), "[=TRTAB]", trtab), "[=BATCH]", batch), "[=B]", batch), "[=POS]", pos)
+        Dim result As Object
+        Select Case Field("service")
+            Case "EINV"
+                Dim svc As New SInvoice.ServiceEINV(u, pos, company, conn)
+                Select Case Field("do")
+                    Case "create" : result = svc.CreateInvoice(tt, batch, trtab, tmpl, seri)
+                    Case "createsql" : result = svc.CreateInvoiceSQL(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "createid" : result = svc.CreateInvoiceSQLUseID(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "cancel" : result = svc.CancelInvoice(batch, note)
+                    Case "cancellog" : result = svc.CancelInvoiceLog(batch, note, log)
+                    Case "cancelid" : result = svc.CancelInvoiceLogUseID(batch, note, log)
+                    Case "pdf" : result = svc.RepresentationFile(inv, tmpl, batch)
+                    Case "pdflog" : result = svc.RepresentationFileLog(inv, tmpl, batch, log)
+                    Case "list" : result = svc.GetListInvoiceDataControl(dFrom, dTo)
+                    Case "listid" : result = svc.GetListInvoiceDataControlUseID(dFrom, dTo)
+                    Case "listlog" : result = svc.GetListInvoiceDataControlLog(dFrom, dTo)
+                    Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
+                    Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
+                End Select
+            Case "NXH"
+                Dim svc As New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift)
+                Select Case Field("do")
+                    Case "create" : result = svc.CreateInvoice(tt, batch, trtab, log)
+                    Case "createid" : result = svc.CreateInvoiceSQLUseID(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "createidlog" : result = svc.CreateInvoiceSQLUseIDLog(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "cancel" : result = svc.CancelInvoiceLogUseID(batch, note, log)
+                    Case "pdf" : result = svc.RepresentationFileLog(inv, tmpl, batch, log)
+                    Case "list" : result = svc.GetListInvoiceDataControl(dFrom, dTo)
+                    Case "listid" : result = svc.GetListInvoiceDataControlUseID(dFrom, dTo)
+                    Case "listlog" : result = svc.GetListInvoiceDataControlLog(dFrom, dTo)
+                    Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
+                    Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
+                    Case "status" : result = svc.GetlInvoiceTransactionUuID(batch, log)
+                    Case "token" : result = svc.Gen_access_token(Field("user"), Field("pass"), log)
+                    Case "sale" : result = svc.createTT_Einv(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("email"), Field("httt"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
+                End Select
+            Case "TNNQ"
+                Dim svc As New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift)
+                Select Case Field("do")
+                    Case "create" : result = svc.CreateInvoiceTNNQ(tt, batch, trtab, log)
+                    Case "createid" : result = svc.CreateInvoiceSQLUseID(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "createidlog" : result = svc.CreateInvoiceSQLUseIDLog(sql, tt, batch, trtab, tmpl, seri, log)
+                    Case "cancel" : result = svc.CancelInvoiceLogUseID(batch, note, log)
+                    Case "pdf" : result = svc.RepresentationFileLog(inv, tmpl, batch, log)
+                    Case "list" : result = svc.GetListInvoiceDataControl(dFrom, dTo)
+                    Case "listid" : result = svc.GetListInvoiceDataControlUseID(dFrom, dTo)
+                    Case "listlog" : result = svc.GetListInvoiceDataControlLog(dFrom, dTo)
+                    Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
+                    Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
+                    Case "sale" : result = svc.createTT_EinvTNNQ(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("seller"), Field("email"), Field("httt"), Field("custcode"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
+                End Select
         End Select
-        If Field("do") = "pdf" AndAlso result.StartsWith("00||") Then
+        If result Is Nothing Then
+            Fail(400, "service=EINV|NXH|TNNQ&do=create|createsql|createid|createidlog|cancel|cancellog|cancelid|pdf|pdflog|list|listid|listlog|local|localid|sale|status|token")
+            Return
+        End If
+        If TypeOf result Is String AndAlso Field("do").StartsWith("pdf") AndAlso result.StartsWith("00||") Then
             Response.ContentType = "application/pdf"
             Response.BinaryWrite(Convert.FromBase64String(result.Substring(4)))
             Return
         End If
-        Response.Write(result & IIf(Field("log") = "1", vbLf & log.ToString(), ""))
+        Response.Write(IIf(TypeOf result Is String, result, Newtonsoft.Json.JsonConvert.SerializeObject(result)) & IIf(Field("log") = "1", vbLf & log.ToString(), ""))
     End Sub
-
-    Private Function LocalSQL() As String
-        Return BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(Field("sql")))
-    End Function
 
     Private Function Items() As List(Of SInvoice.Model.PrZaltalio)
         Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of SInvoice.Model.PrZaltalio))(IIf(Field("items") = "", "[]", Field("items")))

@@ -8,8 +8,8 @@ namespace EGASAPI
 {
     /// <summary>
     /// The program's sale transfer ("TT"): stores a sale of the point of sale as one transaction
-    /// batch of the given table, an ET=3 invoice header (Fin=1) and one ET=1 line per product, in
-    /// the columns the e-invoice queries read. Answers "OKC|batch|header id|document number", or
+    /// batch of the given table, an ET=3 invoice header (Fin=1, WaterClass 333) and one ET=1 line
+    /// per product, in the columns the e-invoice queries read. Answers "OKC|batch|header id|document number", or
     /// "ERR|message" when the sale is not stored.
     /// </summary>
     public class EGASTT
@@ -45,13 +45,13 @@ namespace EGASAPI
             long batch = Convert.ToInt64(Value("Select Coalesce(Max(B),0)+1 From " + trTab));
             docNo = "TT" + batch;
             object tt = Value("Select I From BOS.TT Where C=?", trType);
-            const string cols = "B, N, TT, T, ET, E, Fin, Dir, D, WShift, DstID, SrcID, WaterClass, ";
-            Run("Insert Into " + trTab + " (" + cols + "Amt, Dispamt, i4, i13, i14, i15, i16, i17, i18) Values (?,?,?,?,3,0,1,?,?,?,?,?,'333',?,?,?,?,?,?,?,?,?)",
+            const string cols = "B, N, TT, T, ET, E, Fin, Dir, D, WShift, DstID, SrcID, ";
+            Run("Insert Into " + trTab + " (" + cols + "WaterClass, Amt, Dispamt, i4, i13, i14, i15, i16, i17, i18) Values (?,?,?,?,3,0,1,?,?,?,?,?,'333',?,?,?,?,?,?,?,?,?)",
                 batch, docNo, tt, trType, dir, tranDate, Num(wShiftID), Num(posID), custId, Sum(lines, false), Sum(lines, true),
                 Num(httt), cust, mst, address, seller, email, customerCode);
             headerId = Convert.ToInt64(Value("Select I From " + trTab + " Where ET=3 And B=?", batch));
             foreach (PrZaltalio p in lines)
-                Run("Insert Into " + trTab + " (" + cols + "WaterID, Amt, Dispamt, i1, i3, i4, i6, i11) Values (?,?,?,?,1,0,1,?,?,?,?,?,'333',?,?,?,?,?,?,?,?)",
+                Run("Insert Into " + trTab + " (" + cols + "WaterID, Amt, Dispamt, i1, i3, i4, i6, i11) Values (?,?,?,?,1,0,1,?,?,?,?,?,?,?,?,?,?,?,?,?)",
                     batch, docNo, tt, trType, dir, tranDate, Num(wShiftID), Num(posID), custId, Num(p.productId), p.tienHang, p.dispamt,
                     p.donGia, p.perVAT / 100, p.thueBVMT, p.soluong, p.LogID);
             return batch;
