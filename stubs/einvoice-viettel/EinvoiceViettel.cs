@@ -79,7 +79,8 @@ static class EinvoiceViettel
         return "OK";
     }
 
-    static string Error(string code, string description) => JsonConvert.SerializeObject(new { errorCode = code, description, result = (object)null });
+    // The V2 callers read code, data and error; the V1 callers errorCode and description.
+    static string Error(string code, string description) => JsonConvert.SerializeObject(new { errorCode = code, description, code = code == "UnAuthorize" ? "401" : "400", data = description, result = (object)null });
 
     static string Token(JObject login, ref int status)
     {
