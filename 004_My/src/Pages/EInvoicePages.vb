@@ -108,10 +108,12 @@ Public Class ViettelPage
                     Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
                     Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
                 End Select
-            Case "NXH"
-                Dim svc As New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift)
+            Case "NXH", "TNNQ"
+                ' The two classes share the names of their common operations (called late-bound).
+                Dim nxh As Boolean = Field("service") = "NXH"
+                Dim svc As Object = If(nxh, CObj(New SInvoice.ServiceEinvZaltalioNXH(u, pos, company, conn, wshift)), New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift))
                 Select Case Field("do")
-                    Case "create" : result = svc.CreateInvoice(tt, batch, trtab, log)
+                    Case "create" : result = If(nxh, svc.CreateInvoice(tt, batch, trtab, log), svc.CreateInvoiceTNNQ(tt, batch, trtab, log))
                     Case "createid" : result = svc.CreateInvoiceSQLUseID(sql, tt, batch, trtab, tmpl, seri, log)
                     Case "createidlog" : result = svc.CreateInvoiceSQLUseIDLog(sql, tt, batch, trtab, tmpl, seri, log)
                     Case "cancel" : result = svc.CancelInvoiceLogUseID(batch, note, log)
@@ -121,24 +123,14 @@ Public Class ViettelPage
                     Case "listlog" : result = svc.GetListInvoiceDataControlLog(dFrom, dTo)
                     Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
                     Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
-                    Case "status" : result = svc.GetlInvoiceTransactionUuID(batch, log)
-                    Case "token" : result = svc.Gen_access_token(Field("user"), Field("pass"), log)
-                    Case "sale" : result = svc.createTT_Einv(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("email"), Field("httt"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
-                End Select
-            Case "TNNQ"
-                Dim svc As New SInvoice.ServiceEinvZaltalioTNNQ(u, pos, company, conn, wshift)
-                Select Case Field("do")
-                    Case "create" : result = svc.CreateInvoiceTNNQ(tt, batch, trtab, log)
-                    Case "createid" : result = svc.CreateInvoiceSQLUseID(sql, tt, batch, trtab, tmpl, seri, log)
-                    Case "createidlog" : result = svc.CreateInvoiceSQLUseIDLog(sql, tt, batch, trtab, tmpl, seri, log)
-                    Case "cancel" : result = svc.CancelInvoiceLogUseID(batch, note, log)
-                    Case "pdf" : result = svc.RepresentationFileLog(inv, tmpl, batch, log)
-                    Case "list" : result = svc.GetListInvoiceDataControl(dFrom, dTo)
-                    Case "listid" : result = svc.GetListInvoiceDataControlUseID(dFrom, dTo)
-                    Case "listlog" : result = svc.GetListInvoiceDataControlLog(dFrom, dTo)
-                    Case "local" : result = svc.GetZaltalioData(sql, dFrom, dTo)
-                    Case "localid" : result = svc.GetZaltalioDataUseID(sql, dFrom, dTo)
-                    Case "sale" : result = svc.createTT_EinvTNNQ(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("seller"), Field("email"), Field("httt"), Field("custcode"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
+                    Case "status" : If nxh Then result = svc.GetlInvoiceTransactionUuID(batch, log)
+                    Case "token" : If nxh Then result = svc.Gen_access_token(Field("user"), Field("pass"), log)
+                    Case "sale"
+                        If nxh Then
+                            result = svc.createTT_Einv(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("email"), Field("httt"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
+                        Else
+                            result = svc.createTT_EinvTNNQ(tt, trtab, Items(), "", Field("mst"), Field("cust"), Field("address"), Field("seller"), Field("email"), Field("httt"), Field("custcode"), pos, wshift, conn, log, 0, CLng(Val(Field("d"))), tt)
+                        End If
                 End Select
         End Select
         If result Is Nothing Then
