@@ -12,16 +12,12 @@ Public Class VNPTPage
     Protected Overrides Sub Run()
         If Not SignedIn() Then Return
         Response.ContentType = "text/plain; charset=utf-8"
-        Dim trtab As String = IIf(Field("trtab") = "", "T" & Session("DBYEAR"), Field("trtab"))
-        If Not Regex.IsMatch(trtab, "^[\w\.]+$") Then
-            Fail(400, "trtab names a table")
-            Return
-        End If
+        Dim trtab As String = RequestTrTab()
+        If trtab = "" Then Return
         Dim conn As ADODB.Connection = NewRS().ActiveConnection
         Dim u As String = Session("U_ID") & "", pos As String = Session("U_POS") & "", company As String = Session("U_Company") & ""
         Dim batch As String = CStr(CLng(Val(Field("B")))), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
-        Dim sql As String = BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(IIf(Field("sql") = "", "EINV_VNPT", Field("sql"))))
-        sql = Replace(Replace(Replace(Replace(sql, "[=DBYEAR]", Session("DBYEAR") & ""), "[=BATCH]", batch), "[=B]", batch), "[=POS]", pos)
+        Dim sql As String = RptSQL(IIf(Field("sql") = "", "EINV_VNPT", Field("sql")), trtab, batch)
         Dim trID As Long = 0, invKey As String = "", result As String, slog As String = ""
         Select Case Field("variant") & ":" & Field("do")
             Case "ES:create" : result = New EInvoiceService(u, pos, company, wshift, conn, log).CreateInvoice("", batch, sql, trtab, log)
@@ -78,17 +74,13 @@ Public Class ViettelPage
     Protected Overrides Sub Run()
         If Not SignedIn() Then Return
         Response.ContentType = "text/plain; charset=utf-8"
-        Dim trtab As String = IIf(Field("trtab") = "", "T" & Session("DBYEAR"), Field("trtab"))
-        If Not Regex.IsMatch(trtab, "^[\w\.]+$") Then
-            Fail(400, "trtab names a table")
-            Return
-        End If
+        Dim trtab As String = RequestTrTab()
+        If trtab = "" Then Return
         Dim conn As ADODB.Connection = NewRS().ActiveConnection
         Dim u As String = Session("U_ID") & "", pos As String = Session("U_POS") & "", company As String = Session("U_Company") & ""
         Dim batch As String = Field("B"), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
         Dim tt As String = Field("tt"), tmpl As String = Field("template"), seri As String = Field("seri"), inv As String = Field("inv"), note As String = Field("note"), dFrom As String = Field("from"), dTo As String = Field("to")
-        Dim sql As String = Replace(Replace(Replace(Replace(Replace(BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(Field("sql"))),
-            "[=DBYEAR]", Session("DBYEAR") & ""), "[=TRTAB]", trtab), "[=BATCH]", batch), "[=B]", batch), "[=POS]", pos)
+        Dim sql As String = RptSQL(Field("sql"), trtab, batch)
         Dim result As Object
         Select Case Field("service")
             Case "EINV"

@@ -10,11 +10,8 @@ Public Class SaveTRPage
     Protected Overrides Sub Run()
         If Not SignedIn() Then Return
         Response.ContentType = "text/plain; charset=utf-8"
-        Dim trtab As String = IIf(Field("trtab") = "", "T" & Session("DBYEAR"), Field("trtab"))
-        If Not Regex.IsMatch(trtab, "^[\w\.]+$") Then
-            Fail(400, "trtab names a table")
-            Return
-        End If
+        Dim trtab As String = RequestTrTab()
+        If trtab = "" Then Return
         Dim rs As ADODB.Recordset = NewRS()
         Dim batch As Long = CLng(Val(Field("B"))), followup As String = "", creditarea As String = Field("creditarea")
         Dim trdate As Long = BOSL.localsetting.DateTimeParse(Field("trdate")), editDate As Long = 0

@@ -51,6 +51,20 @@ Public MustInherit Class SitePage
         Return False
     End Function
 
+    ''' <summary>The request's transaction table (trtab, the year's T&lt;DBYEAR&gt; when absent), or "" with a 400 answer when it names no table.</summary>
+    Protected Function RequestTrTab() As String
+        Dim t As String = IIf(Field("trtab") = "", "T" & Session("DBYEAR"), Field("trtab"))
+        If Regex.IsMatch(t, "^[\w\.]+$") Then Return t
+        Fail(400, "trtab names a table")
+        Return ""
+    End Function
+
+    ''' <summary>The statement of MD.rptSQL row C=code with the callers' placeholders ([=DBYEAR], [=TRTAB], [=BATCH], [=B], [=POS]) filled.</summary>
+    Protected Function RptSQL(ByVal code As String, ByVal trtab As String, ByVal batch As String) As String
+        Dim sql As String = BOSG.mdef.GetSQLVal(NewRS(), "Select Stmt From MD.rptSQL Where C=" & BOSL.databasesys.SQLCharConvert(code))
+        Return Replace(Replace(Replace(Replace(Replace(sql, "[=DBYEAR]", Session("DBYEAR") & ""), "[=TRTAB]", trtab), "[=BATCH]", batch), "[=B]", batch), "[=POS]", Session("U_POS") & "")
+    End Function
+
     Protected Sub Fail(ByVal status As Integer, ByVal message As String)
         Response.StatusCode = status
         Response.Write("<html><body><p>" & HttpUtility.HtmlEncode(message) & "</p></body></html>")

@@ -57,7 +57,7 @@ namespace EGASAPI
             return batch;
         }
 
-        private static object Num(string s) => long.TryParse(s, out long n) ? (object)n : DBNull.Value;
+        protected static object Num(string s) => long.TryParse(s, out long n) ? (object)n : DBNull.Value;
 
         private static decimal Sum(List<PrZaltalio> lines, bool withTax)
         {
@@ -98,7 +98,7 @@ namespace EGASAPI
             try
             {
                 long batch = Save(trType, dir, trTab, listPrZaltalio, mst, cust, address, seller, email, httt, customerCode, custId, out long headerId, out string docNo);
-                return "OKC|" + batch + "|" + SInvoice.ServiceEinvZaltalioTNNQ.DateTimeStr(tranDate) + "|" + Value("Select C From WShift Where I=?", long.TryParse(wShiftID, out long w) ? w : 0);
+                return "OKC|" + batch + "|" + SInvoice.ServiceEinvZaltalioTNNQ.DateTimeStr(tranDate) + "|" + Value("Select C From WShift Where I=?", Num(wShiftID));
             }
             catch (Exception ex)
             {
