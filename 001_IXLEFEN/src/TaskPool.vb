@@ -120,7 +120,7 @@ Public Class TaskPool
         End If
 
         If frmitem("userid") <> "" Then
-            wherestr = wherestr & " And (" & SQLInStr("Issue.U_Login", frmitem("userid")) & " Or Issue.U_Login=(Select C From MD.Users Where " & SQLInStr("N", frmitem("userid")) & "))"
+            wherestr = wherestr & " And (" & SQLInStr("Issue.U_Login", frmitem("userid")) & " Or Issue.U_Login In (Select C From MD.Users Where " & SQLInStr("N", frmitem("userid")) & "))"
         End If
         If frmitem("userpos") <> "" Then
             wherestr = wherestr & "And Issue.U_Login In (Select Users.C From MD.Users Where POS=" & sqlNum(frmitem("userpos")) & ")"

@@ -27,12 +27,18 @@ Public Module BUtils
     ''' </summary>
     Public Function AyDeCompress(ByRef s As String) As String
         If s = "" Then Return ""
+        Dim b As Byte()
         Try
-            Using z As New GZipStream(New MemoryStream(Convert.FromBase64String(s)), CompressionMode.Decompress), r As New StreamReader(z, Encoding.UTF8)
-                Return r.ReadToEnd()
-            End Using
+            b = Convert.FromBase64String(s)
         Catch ex As FormatException
             Return s
+        End Try
+        ' Plain text that happens to read as Base64: no GZip header.
+        If b.Length < 2 OrElse b(0) <> &H1F OrElse b(1) <> &H8B Then Return s
+        Try
+            Using z As New GZipStream(New MemoryStream(b), CompressionMode.Decompress), r As New StreamReader(z, Encoding.UTF8)
+                Return r.ReadToEnd()
+            End Using
         Catch ex As InvalidDataException
             Return s
         End Try

@@ -251,10 +251,15 @@ namespace ADODB
         static readonly Regex Union = new Regex(@"\bUNION\b", RegexOptions.IgnoreCase);
         static readonly Regex IntAlias = new Regex(@"[\s,(]\d+\s+as\s+(\w+)\b", RegexOptions.IgnoreCase);
         static readonly Regex Rownum = new Regex(@"\s+(WHERE|AND)\s+ROWNUM\s*<\s*(\d+)(\s+AND\b)?", RegexOptions.IgnoreCase);
+        static readonly Regex NumberWord = new Regex(@"(?<![\w.@$])(\d+(\.\d+)?)(?=[A-Za-z_])(?![eE][-+]?\d)");
 
         public static string Rewrite(string sql, Parameters parameters)
         {
             sql = NoCount.Replace(sql, "");
+            // SQL Server reads a number run into a word ("POS=1And") as two tokens; PostgreSQL refuses it.
+            string[] parts = sql.Split('\'');
+            for (int i = 0; i < parts.Length; i += 2) parts[i] = NumberWord.Replace(parts[i], "$1 ");
+            sql = string.Join("'", parts);
             for (Match m = Top.Match(sql); m.Success; m = Top.Match(sql))
             {
                 sql = sql.Substring(0, m.Index) + "SELECT" + m.Groups[1].Value + sql.Substring(m.Index + m.Length);

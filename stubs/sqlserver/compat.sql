@@ -20,3 +20,6 @@ CREATE VIEW dual AS SELECT 'X'::varchar(1) AS dummy;
 -- T-SQL compares a text column with a number by converting (C=101, paramClass=79).
 CREATE FUNCTION tsql_text_eq_num(text, numeric) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = $2::text';
 CREATE OPERATOR = (LEFTARG = text, RIGHTARG = numeric, FUNCTION = tsql_text_eq_num);
+-- and a number with a text (I.Category=N'2') by converting the text to the number.
+CREATE FUNCTION tsql_num_eq_text(numeric, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = $2::numeric';
+CREATE OPERATOR = (LEFTARG = numeric, RIGHTARG = text, FUNCTION = tsql_num_eq_text);

@@ -41,6 +41,10 @@ Public Class DbtabsTests
         Dim more As String = " Where X=1"
         BuildFKExpr("T.", more, "5", 7)
         Assert.Equal(" Where X=1 And T.POS=N'5'", more)
+        WebContext.NewContext("FKCol0=Category")
+        more = ""
+        BuildFKExpr("T.", more, "2", 0)
+        Db.Connect().Execute("Select I From Issue T" & more)
     End Sub
 
     <Fact>

@@ -18,7 +18,8 @@ Insert Into Issue (c, d, n, category, vuviec, slevel, priority, u_login, u_recv,
  ('IS-005', 1830762000, 'Unsorted note', NULL, NULL, 1, 1, 'an', NULL, NULL, NULL, NULL, NULL, 5);
 Insert Into IssueLogs (fk, logtype, logdate, logtext, logstatus, sysu, frompool, sysd, i) Values
  (1, 'NEW', 1830416400, 'Reported by the shift', 1, 101, 1, 1830416400, 11),
- (1, 'RECV', 1830506400, 'Taken', 1, 102, NULL, 1830506400, 12);
+ (1, 'RECV', 1830506400, 'Taken', 1, 102, NULL, 1830506400, 12),
+ (2, 'NEW', 1830506400, 'Frozen at noon', 1, 102, 1, 1830506400, 13);
 Insert Into Attachment (filename, title, fileextention, subfolder, i) Values ('photo.jpg', 'Photo of pump 3', 'image/jpeg', '2026', 21);
 Insert Into PR2ATT Values (1, 21, 'Issue');
 Insert Into CAL (fk, caldate, date2, caltext, userid, calstatus, i) Values

@@ -21,6 +21,12 @@ Public Class HelpDeskTests
         html = Grid("pool=HD1&category=1")
         Assert.Contains("IS-001", html)
         Assert.DoesNotContain("IS-002", html)
+        html = Grid("pool=HD1&category=1&userpos=5")
+        Assert.Contains("IS-004", html)
+        Assert.DoesNotContain("IS-002", html)
+        html = Grid("pool=HD1&userid=n")
+        Assert.Contains("IS-001", html)
+        Assert.Contains("IS-002", html)
         html = Grid("pool=HD1&searchstr=LEAKS")
         Assert.Contains("IS-001", html)
         Assert.DoesNotContain("IS-004", html)
@@ -91,6 +97,7 @@ Public Class HelpDeskTests
         Dim token As String = Regex.Match(html, "viewhistdetails\('([^']+)'").Groups(1).Value
         Assert.Equal("11;1;HD1", Common.aytosdecode(token, "key"))
         Assert.DoesNotContain("viewhistdetails", New IssueHistoryView(Db.NewRS(), "1", "HD1", "", "101", "key").render(True))
+        Assert.Contains("Frozen at noon", New IssueHistoryView(Db.NewRS(), "2", "HD1", "", "101", "key").render(False))
         Assert.Equal("<p>No history.", New IssueHistoryView(Db.NewRS(), "3", "HD1", "", "101", "key").render(False))
     End Sub
 End Class
