@@ -405,7 +405,7 @@ Public Class RPT2
                 i2 = InStr(i1 + 8, outPrn, sy_inlineJSEnd, CompareMethod.Text)
                 VAR = Mid(outPrn, i1, i2 - i1 + Len(sy_inlineJSEnd))
                 outPrn = Replace(outPrn, VAR, "")
-                If Not isExcel Then outJSHTML.Append(Mid(VAR, Len(sy_inlineJSStart) + 1, Len(VAR) - Len(sy_inlineJSStart) - Len(sy_inlineJSEnd) - 1))
+                If Not isExcel Then outJSHTML.Append(Mid(VAR, Len(sy_inlineJSStart) + 1, Len(VAR) - Len(sy_inlineJSStart) - Len(sy_inlineJSEnd)))
                 i1 = InStr(i1, outPrn, sy_inlineJSStart, CompareMethod.Text)
             End While
             outJSHTML.Append("</script>") 'build necessary js functions for each page
@@ -469,6 +469,7 @@ Public Class RPT2
     End Function
 
     Public Sub readFormats(ByRef srow As String, ByRef ColCalcF() As String, ByRef ColCalcF1() As String, ByRef ColCalcF2() As String, ByRef DataF() As String, ByRef DataF1() As String, ByRef DataF2() As String, ByRef SumReqSyntax() As String, ByRef SumReq() As Integer, ByRef sumLevel As Integer, ByRef sumColSpan As Integer, ByRef finalNotGo As Boolean, ByRef IgnoredColNo As Integer)
+        finalNotGo = False : IgnoredColNo = 0
         DataF = Split(ExtractToken(srow, "F"), "^")
         DataF1 = Split(ExtractToken(srow, "F1"), "^")
         DataF2 = Split(ExtractToken(srow, "F2"), "^")

@@ -57,22 +57,26 @@ Public Class Evaluator
         Return Compare()
     End Function
 
+    ' Comparisons are one level, taken left to right (5 > 3 = True).
     Private Function Compare() As Object
         Dim v As Object = Concat()
-        For Each op As String In New String() {"<>", "<=", ">=", "=", "<", ">"}
-            If Take(op) Then
-                Dim r As Object = Concat()
-                Select Case op
-                    Case "<>" : Return Operators.CompareObjectNotEqual(v, r, False)
-                    Case "<=" : Return Operators.CompareObjectLessEqual(v, r, False)
-                    Case ">=" : Return Operators.CompareObjectGreaterEqual(v, r, False)
-                    Case "=" : Return Operators.CompareObjectEqual(v, r, False)
-                    Case "<" : Return Operators.CompareObjectLess(v, r, False)
-                    Case Else : Return Operators.CompareObjectGreater(v, r, False)
-                End Select
+        Do
+            If Take("<>") Then
+                v = Operators.CompareObjectNotEqual(v, Concat(), False)
+            ElseIf Take("<=") Then
+                v = Operators.CompareObjectLessEqual(v, Concat(), False)
+            ElseIf Take(">=") Then
+                v = Operators.CompareObjectGreaterEqual(v, Concat(), False)
+            ElseIf Take("=") Then
+                v = Operators.CompareObjectEqual(v, Concat(), False)
+            ElseIf Take("<") Then
+                v = Operators.CompareObjectLess(v, Concat(), False)
+            ElseIf Take(">") Then
+                v = Operators.CompareObjectGreater(v, Concat(), False)
+            Else
+                Return v
             End If
-        Next
-        Return v
+        Loop
     End Function
 
     Private Function Concat() As Object
@@ -84,16 +88,33 @@ Public Class Evaluator
     End Function
 
     Private Function Sum() As Object
-        Dim v As Object = Product()
+        Dim v As Object = ModExpr()
         Do
             If Take("+") Then
-                v = Operators.AddObject(v, Product())
+                v = Operators.AddObject(v, ModExpr())
             ElseIf Take("-") Then
-                v = Operators.SubtractObject(v, Product())
+                v = Operators.SubtractObject(v, ModExpr())
             Else
                 Return v
             End If
         Loop
+    End Function
+
+    ' VB's levels: ^, then negation, then * /, then \, then Mod.
+    Private Function ModExpr() As Object
+        Dim v As Object = IntDivide()
+        While Take("Mod")
+            v = Operators.ModObject(v, IntDivide())
+        End While
+        Return v
+    End Function
+
+    Private Function IntDivide() As Object
+        Dim v As Object = Product()
+        While Take("\")
+            v = Operators.IntDivideObject(v, Product())
+        End While
+        Return v
     End Function
 
     Private Function Product() As Object
@@ -103,10 +124,6 @@ Public Class Evaluator
                 v = Operators.MultiplyObject(v, Unary())
             ElseIf Take("/") Then
                 v = Operators.DivideObject(v, Unary())
-            ElseIf Take("\") Then
-                v = Operators.IntDivideObject(v, Unary())
-            ElseIf Take("Mod") Then
-                v = Operators.ModObject(v, Unary())
             Else
                 Return v
             End If
@@ -116,8 +133,20 @@ Public Class Evaluator
     Private Function Unary() As Object
         If Take("-") Then Return Operators.NegateObject(Unary())
         If Take("+") Then Return Unary()
+        Return Power()
+    End Function
+
+    ' ^ left to right (2^3^2 = 64); its right side may carry a sign (2^-1).
+    Private Function Power() As Object
         Dim v As Object = Primary()
-        If Take("^") Then Return Operators.ExponentObject(v, Unary())
+        While Take("^")
+            If Take("-") Then
+                v = Operators.ExponentObject(v, Operators.NegateObject(Primary()))
+            Else
+                Take("+")
+                v = Operators.ExponentObject(v, Primary())
+            End If
+        End While
         Return v
     End Function
 

@@ -7,6 +7,8 @@ Public Class ReportTests
         Reports.Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
         Reports.Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
         Reports.Store("NOFILE", "")
+        Dim section As String = "<table>[T][SQL]Select N, T, Amt From T2011 Where B=1 And N<>'[=CODE]'[/SQL][F]C^-^N[/F][F1]0^0^0[/F1][F2]1^1^1[/F2][SUMCOLSPAN]2[/SUMCOLSPAN]{0}[/T]</table>"
+        Reports.Store("SECT3", "[FORM][%].[]CODE[][]10[]20[]50[/][/FORM]<!--JS-->function f(){return 1;}<!--/JS-->" & String.Format(section, "[FINALSUM]FALSE[/FINALSUM]") & String.Format(section, "") & String.Format(section, ""))
     End Sub
 
     <Fact>
@@ -38,14 +40,21 @@ Public Class ReportTests
         Assert.Contains("PLEASE SELECT PARAMETERS", s)
         Assert.Contains("value=""" & Today.AddDays(-60).ToString("dd/MM/yyyy") & """", s)
         Assert.DoesNotContain("[SQL]", s)
-        Assert.Contains("Chưa nhập", Reports.Html("ID=SALES&formison=1&FROMDATE=x&TODATE=1/1/2027&MINAMT=0") & lanFetchOf("RPT_INPUT_MANDANTORY"))
-        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_DATE_FORMAT") & ":", Reports.Html("ID=SALES&formison=1&FROMDATE=31/2/2026&TODATE=1/1/2027&MINAMT=0"))
+        s = Reports.Html("ID=SALES&formison=1&FROMDATE=31/2/2026&TODATE=1/1/2027&MINAMT=0")
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_DATE_FORMAT") & ":", s)
+        Assert.DoesNotContain("[SQL]", s)
+        Assert.DoesNotContain("PIVOTCOLS", s)
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_MANDANTORY") & ":  <font color='blue'>CODE</font>!", Reports.Html("ID=SECT3&formison=1&CODE="))
         Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html(Run & "&MINAMT=abc"))
     End Sub
 
-    Private Shared Function lanFetchOf(ByVal key As String) As String
-        Return BOSL.localsetting.lanFetch(key)
-    End Function
+    <Fact>
+    Public Sub EachSectionReadsItsOwnFormatsAndTheScriptBlockIsWhole()
+        Dim s As String = Reports.Html("ID=SECT3&formison=1&CODE=x")
+        Assert.Equal(2, Regex.Matches(s, "<tr class='trtotal'><td ><td colspan=1>").Count)
+        Assert.True(s.IndexOf("trtotal") > s.IndexOf("</table><table>"))
+        Assert.Contains("<script language='javascript'>function f(){return 1;}</script>", s)
+    End Sub
 
     <Fact>
     Public Sub ReportAsSpreadsheet()

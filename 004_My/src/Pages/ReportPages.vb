@@ -26,7 +26,7 @@ Public Class ReportPage
         If err = "" Then rpt.mainSection(debugSQL, excMsg, warning, body)
         rpt.Destroyi()
         If excMsg = "#):*" Then excMsg = "<p>The report's statement was refused."
-        Dim html As String = rpt.outPrn & body.ToString() & IIf(excMsg = "", rpt.SectionPrn, "") & err & excMsg & warning & debugSQL
+        Dim html As String = rpt.outPrn & body.ToString() & IIf(excMsg = "" AndAlso err = "", rpt.SectionPrn, "") & err & excMsg & warning & debugSQL
         If rpt.isExcel Then
             Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
             Response.AddHeader("Content-Disposition", "attachment; filename=" & rpt.rptid & ".xlsx")
