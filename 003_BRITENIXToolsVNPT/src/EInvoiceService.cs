@@ -1036,7 +1036,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + "***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
+                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " Order By I", Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                 string funcResult = "";
                 string serial = "";
                 string invNum = "";
@@ -1275,7 +1275,7 @@ namespace BRITENIX.Tools.VNPT
             long invDate = 0;
             try
             {
-                string qry = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS;
+                string qry = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS + " Order By I";
                 RS.Open(qry, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                 if (!RS.EOF)
                 {
@@ -1304,7 +1304,7 @@ namespace BRITENIX.Tools.VNPT
             string note = "";
             try
             {
-                string sql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS;
+                string sql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS + " Order By I";
                 RS.Open(sql, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                 if (!RS.EOF)
                 {
@@ -2039,7 +2039,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + "***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
+                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " Order By I", Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                 string funcResult = "";
                 string serial = "";
                 string invNum = "";
@@ -2277,7 +2277,7 @@ namespace BRITENIX.Tools.VNPT
             string key = "getInvViewFkey";
             try
             {
-                RS.Open("Select I, D From " + TrTab + " Where  (Fin=1 Or (Fin=0 And E=211)) And ET=3 And B=" + batch, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
+                RS.Open("Select I, D From " + TrTab + " Where  (Fin=1 Or (Fin=0 And E=211)) And ET=3 And B=" + batch + " Order By I", Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                 if (!RS.EOF)
                 {
                     long trID = RS.Fields["I"].Value is DBNull ? 0 : Int64.Parse(RS.Fields["I"].Value.ToString());

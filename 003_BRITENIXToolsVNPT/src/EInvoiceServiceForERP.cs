@@ -475,9 +475,6 @@ namespace BRITENIX.Tools.VNPT
                                     double thue   = 0;
                                     double tt     = 0;
                                     double sttT   = 0;
-                                    double _TVAT  = RS.Fields["TVAT"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["TVAT"].Value.ToString());
-                                    thue     = RS.Fields["TTIEN"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["TTIEN"].Value.ToString());
-                                    sttT = _TVAT;
                                     //Lay mat hang
                                     while (!RS.EOF && batch==RS.Fields["B"].Value.ToString())
                                     {
@@ -491,6 +488,8 @@ namespace BRITENIX.Tools.VNPT
                                         Product p      = new Product(pCode, pName, pUnit, pQty,pPrice, pTotalP.ToString(), rowType, "","","");
                                         lsPro.Add(p);
                                         tt += pTotalP;                                        
+                                        sttT += RS.Fields["TVAT"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["TVAT"].Value.ToString());
+                                        thue += RS.Fields["TTIEN"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["TTIEN"].Value.ToString());
                                         RS.MoveNext();
                                     }
                                     _X29  = tt.ToString().Replace(",",".");
@@ -897,7 +896,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") +"***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                String sqlCommand1 = "Select I, D, i11, U4 from " + trTab + " Where " + (post?"Coalesce(U4,-1)=-100":"Coalesce(U4,-1)>=0")+" And ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch;
+                String sqlCommand1 = "Select I, D, i11, U4 from " + trTab + " Where " + (post?"Coalesce(U4,-1)=-100":"Coalesce(U4,-1)>=0")+" And ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch + " Order By I";
                 RS.Open(sqlCommand1, Conn);
                 Int64 trI = 0;
                 if(!RS.EOF)
@@ -1179,7 +1178,7 @@ namespace BRITENIX.Tools.VNPT
             Int64 invDate = 0;
             try
             {
-                string sqlCommand = "Select I INVKEY, D INVDATE From " + TrTab + " Where ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch + " And Dst=" + POS;
+                string sqlCommand = "Select I INVKEY, D INVDATE From " + TrTab + " Where ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch + " And Dst=" + POS + " Order By I";
                 RS.Open(sqlCommand, Conn);
                 if (!RS.EOF)
                 {
@@ -1214,7 +1213,7 @@ namespace BRITENIX.Tools.VNPT
             string einvPattern = getEinvPattern(TrTab, batch, RS);
             try
             {
-                string sqlCommand2 = "Select I, N, D INVDATE From " + TrTab + " Where ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch + " And Dst=" + POS;
+                string sqlCommand2 = "Select I, N, D INVDATE From " + TrTab + " Where ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1')) And B=" + batch + " And Dst=" + POS + " Order By I";
                 RS.Open(sqlCommand2, Conn);
                 if (!RS.EOF)
                 {
@@ -1322,7 +1321,7 @@ namespace BRITENIX.Tools.VNPT
             string returnMsg = "";
             try
             {
-                RS.Open("Select I From " + TrTab + " Where ET=3 And B=" + batch + " And Dst=" + POS, conn);
+                RS.Open("Select I From " + TrTab + " Where ET=3 And B=" + batch + " And Dst=" + POS + " Order By I", conn);
                 if (!RS.EOF)
                 {
                     returnMsg = RS.Fields["I"].Value.ToString();

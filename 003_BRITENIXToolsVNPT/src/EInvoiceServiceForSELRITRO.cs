@@ -817,7 +817,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(System.DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + "***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And i14 Is Not Null And B=" + batch
+                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And i14 Is Not Null And B=" + batch + " Order By I"
                                         , Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified, -1);
 
                 Int64 trIDtmp = 0;
@@ -1101,7 +1101,7 @@ namespace BRITENIX.Tools.VNPT
             Int64 einvDt = 0;
             try
             {
-                string sql = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And i14 is not null And B=" + batch + " And Dst=" + POS;
+                string sql = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And i14 is not null And B=" + batch + " And Dst=" + POS + " Order By I";
                 RS.Open(sql, Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified, -1);
                 if (!RS.EOF)
                 {
@@ -1134,7 +1134,7 @@ namespace BRITENIX.Tools.VNPT
             string sql = "", key= "";
             try
             {
-                string selSql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And i14 is not null And B=" + batch + " And Dst=" + POS;
+                string selSql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And i14 is not null And B=" + batch + " And Dst=" + POS + " Order By I";
                 RS.Open(selSql, Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified, -1);
                 if (!RS.EOF)
                 {

@@ -944,7 +944,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z") + " >> " + "***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And B=" + batch);
+                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And B=" + batch + " Order By I");
                 long I = 0;
                 if (!RS.EOF)
                 {
@@ -1207,7 +1207,7 @@ namespace BRITENIX.Tools.VNPT
             long invDate = 0;
             try
             {
-                string selectSql = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS;
+                string selectSql = "Select I INVKEY, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS + " Order By I";
                 RS.Open(selectSql);
                 if (!RS.EOF)
                 {
@@ -1234,7 +1234,7 @@ namespace BRITENIX.Tools.VNPT
             string invNo = "";
             try
             {
-                string selectSql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS;
+                string selectSql = "Select I, N, D INVDATE From " + TrTab + " Where ET=3 And Left(WaterClass,3)='333' And B=" + batch + " And DstID=" + POS + " Order By I";
                 RS.Open(selectSql);
                 if (!RS.EOF)
                 {
@@ -1951,7 +1951,7 @@ namespace BRITENIX.Tools.VNPT
             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z") + " >> " + "***----------Kiểm tra HDDT có tồn tại không----------***\r\n");
             try
             {
-                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And B=" + batch);
+                RS.Open("Select I, D, i11, U4 from " + trTab + " Where ET=3 And Left(WaterClass,3)='333' And Coalesce(U4,-1)>=0 And B=" + batch + " Order By I");
                 long I = 0;
                 if (!RS.EOF)
                 {
@@ -2233,7 +2233,7 @@ namespace BRITENIX.Tools.VNPT
             string returnFunc = "getInvViewFkey";
             try
             {
-                RS.Open("Select I, D From " + TrTab + " Where  (Fin=1 Or (Fin=0 And E=211)) And ET=3 And B=" + batch);
+                RS.Open("Select I, D From " + TrTab + " Where  (Fin=1 Or (Fin=0 And E=211)) And ET=3 And B=" + batch + " Order By I");
                 if (!RS.EOF)
                 {
                     long I = RS.Fields["I"].Value is DBNull ? 0 : long.Parse(RS.Fields["I"].Value.ToString());

@@ -8,7 +8,8 @@
 //     serial with no range, ERR:21 a range used up.
 //   listInvByCusFkey: the invoice of <key> as an (entity-encoded) <Data><Item> list, empty when
 //     there is none; cancelInv, cancelInvNoPay: "OK:<yyyyMMdd>", ERR:2 for an unknown or cancelled
-//     key; getInvViewFkey: the invoice as an HTML page.
+//     key; getInvViewFkey: the invoice as an HTML page. Data it cannot read: ERR:3 in the
+//     function's own result.
 // Ranges and logins are the seller's registration: GET /admin?do=range&pattern=&serial=&size=
 // and /admin?do=account&acct=&acpass=&user=&pass= (/admin?do=reset forgets everything). Usage: EinvoiceVnpt.exe <port>; 127.0.0.1 only.
 using System;
@@ -67,24 +68,28 @@ static class EinvoiceVnpt
         Func<string, string> p = n => (string)call.Elements().FirstOrDefault(e => e.Name.LocalName == n) ?? "";
         bool account = accounts.Contains(p("Account") + "\n" + p("ACpass"));
         bool user = users.Contains(p("username") + "\n" + p("password")) || users.Contains(p("userName") + "\n" + p("userPass"));
-        switch (func)
+        try
         {
-            case "ImportAndPublishInv":
-            case "ImportAndPublishInvMTT":
-                return Envelope(func, !account || !user ? "ERR:1" : Publish(p("xmlInvData"), p("pattern"), p("serial")));
-            case "listInvByCusFkey":
-                return Envelope(func, !user ? "ERR:1" : List(p("key")));
-            case "cancelInv":
-            case "cancelInvNoPay":
-                Inv inv;
-                if (!account || !user) return Envelope(func, "ERR:1");
-                if (!invoices.TryGetValue(p("fkey"), out inv) || inv.Status != 1) return Envelope(func, "ERR:2");
-                inv.Status = 5; inv.CancelDate = Today;
-                return Envelope(func, "OK:" + inv.CancelDate);
-            case "getInvViewFkey":
-                if (!user) return Envelope(func, "ERR:1");
-                return Envelope(func, invoices.TryGetValue(p("fkey"), out inv) ? View(inv) : "ERR:6");
+            switch (func)
+            {
+                case "ImportAndPublishInv":
+                case "ImportAndPublishInvMTT":
+                    return Envelope(func, !account || !user ? "ERR:1" : Publish(p("xmlInvData"), p("pattern"), p("serial")));
+                case "listInvByCusFkey":
+                    return Envelope(func, !user ? "ERR:1" : List(p("key")));
+                case "cancelInv":
+                case "cancelInvNoPay":
+                    Inv inv;
+                    if (!account || !user) return Envelope(func, "ERR:1");
+                    if (!invoices.TryGetValue(p("fkey"), out inv) || inv.Status != 1) return Envelope(func, "ERR:2");
+                    inv.Status = 5; inv.CancelDate = Today;
+                    return Envelope(func, "OK:" + inv.CancelDate);
+                case "getInvViewFkey":
+                    if (!user) return Envelope(func, "ERR:1");
+                    return Envelope(func, invoices.TryGetValue(p("fkey"), out inv) ? View(inv) : "ERR:6");
+            }
         }
+        catch (Exception ex) { return Envelope(func, "ERR:3 " + ex.Message); }
         return Envelope(func, "ERR:3 unknown function");
     }
 

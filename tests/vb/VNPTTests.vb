@@ -21,7 +21,7 @@ Public Class VNPTTests
                 "Insert Into EINVSeri (c, n, pos, einvtype) Values ('AA/24E', '1/001', 5, 'VNPT'), ('AA/24E', '1/001', 6, 'VNPT')",
                 "Insert Into WShift (c, ca, wdate, pos, i) Values ('CA1', 'A', 1830758400, 5, 2), ('CA2', 'A', 1830758400, 6, 3)",
                 "Insert Into T2011 (b, n, t, et, fin, d, wshift, dstid, srcid, waterid, waterclass, dir, amt, dispamt, i1, i3, i6, i13, i14, i15, i17, i) " &
-                "Select b, 'HD' || b, '411', 3, 1, 1830762000, 2, 5, 1, 1, '333001', -1, 100000, 110000, 20000, 0.1, 5, 'Company A', '0101999', '5 Road', 'a@x.vn', b * 10 + 1 From generate_series(100, 112) b")
+                "Select b, 'HD' || b, '411', 3, 1, 1830762000, 2, 5, 1, 1, '333001', -1, 100000 * l, 110000 * l, 20000, 0.1, 5 * l, 'Company A', '0101999', '5 Road', 'a@x.vn', b * 10 + l From generate_series(100, 112) b, generate_series(1, 3) l")
     End Sub
 
     Private Shared Function Page(ByVal query As String, Optional ByVal pos As String = "5") As String
@@ -32,7 +32,7 @@ Public Class VNPTTests
     End Function
 
     Private Shared Function Row(ByVal batch As Integer) As String
-        Return BOSG.mdef.GetSQLVal(Db.NewRS(), "Select U4 || '|' || Coalesce(i11, '') || '|' || Coalesce(i12, '') || '|' || (i6 > 1000000) From T2011 Where B=" & batch)
+        Return BOSG.mdef.GetSQLVal(Db.NewRS(), "Select U4 || '|' || Coalesce(i11, '') || '|' || Coalesce(i12, '') || '|' || (i6 > 1000000) From T2011 Where I=" & batch * 10 + 1)
     End Function
 
     <Fact>
@@ -42,6 +42,15 @@ Public Class VNPTTests
             Dim created As String = Page("variant=" & v & "&do=create&B=" & b & "&wshift=2")
             If v = "ERP" Then Assert.StartsWith("<td><font color='green'><b>Success</b></font></td><td>1/001</td><td>AA/24E</td>", created) Else Assert.StartsWith("OKH|1/001|AA/24E|", created)
             Assert.Matches("^0\|AA/24E\|0*\d+\|false$", Row(b))
+            ' The invoice of the three lines, kept under the batch's first line.
+            Dim view As String = WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=ES&do=export&B=" & b)))
+            Assert.Contains("<Total>600000</Total>", view)
+            Assert.Contains("<VATAmount>60000</VATAmount>", view)
+            Assert.Contains("<Amount>660000</Amount>", view)
+            If v = "ES" OrElse v = "TNNQ" Then
+                Assert.StartsWith("CHECKOK|", Page("variant=" & v & "&do=create&B=" & b & "&wshift=2"))
+                Assert.StartsWith("0|AA/24E|", Row(b))
+            End If
             Assert.Matches("^1\|AA/24E\|\d+\|\d+\|\|Hóa đơn đang hiện hành", Page("variant=" & v & "&do=check&B=" & b))
             Assert.Contains("Hủy hóa đơn điện tử thành công.", Page("variant=" & v & "&do=cancel&B=" & b & "&note=wrong"))
             Assert.StartsWith("5|AA/24E|", Page("variant=" & v & "&do=check&B=" & b))
