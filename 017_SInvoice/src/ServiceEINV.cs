@@ -548,7 +548,7 @@ namespace SInvoice
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
 
                     curTaxBreakdown.taxPercentage = VatPerc;
-                    curTaxBreakdown.taxableAmount = taxAmount;
+                    curTaxBreakdown.taxableAmount = sum_refund;
                     curTaxBreakdown.taxAmount = taxAmount;
 
                     taxBreakdown.Add(curTaxBreakdown);
@@ -896,7 +896,7 @@ namespace SInvoice
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
 
                     curTaxBreakdown.taxPercentage = VatPerc;
-                    curTaxBreakdown.taxableAmount = taxAmount;
+                    curTaxBreakdown.taxableAmount = sum_refund;
                     curTaxBreakdown.taxAmount = taxAmount;
 
                     taxBreakdown.Add(curTaxBreakdown);
@@ -1214,7 +1214,7 @@ namespace SInvoice
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
 
                     curTaxBreakdown.taxPercentage = VatPerc;
-                    curTaxBreakdown.taxableAmount = taxAmount;
+                    curTaxBreakdown.taxableAmount = sum_refund;
                     curTaxBreakdown.taxAmount = taxAmount;
 
                     taxBreakdown.Add(curTaxBreakdown);
@@ -2121,7 +2121,7 @@ namespace SInvoice
                     TaxBreakdowns curTaxBreakdown = new TaxBreakdowns();
 
                     curTaxBreakdown.taxPercentage = VatPerc;
-                    curTaxBreakdown.taxableAmount = taxAmount;
+                    curTaxBreakdown.taxableAmount = sum_refund;
                     curTaxBreakdown.taxAmount = taxAmount;
 
                     taxBreakdown.Add(curTaxBreakdown);

@@ -462,7 +462,7 @@ namespace SInvoice
                         {
 
                             templateCode = batchArrInv[1];
-                            _InvoiceNo = batchArrInv[1];
+                            _InvoiceNo = batchArrInv[3];
                             _invoiceSerialNo = batchArrInv[2];
                             err1 = batchArrInv[4];
                             err2 = batchArrInv[5];

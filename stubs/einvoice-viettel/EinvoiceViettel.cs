@@ -169,12 +169,14 @@ static class EinvoiceViettel
         return DateTime.ParseExact((s ?? "").Trim(), forms, CultureInfo.InvariantCulture, DateTimeStyles.None).Date;
     }
 
-    // A one-page PDF listing the invoice: number, buyer, lines and total (ASCII text; other characters become '?').
+    // A one-page PDF listing the invoice: number, buyer, lines, tax breakdown and total (ASCII text; other characters become '?').
     static byte[] Pdf(Inv inv)
     {
         var lines = new List<string> { "INVOICE " + inv.Template + " " + inv.Series + inv.Number + "  " + inv.Issued.ToString("dd/MM/yyyy"), "Status: " + inv.Status, "Buyer: " + inv.Data.SelectToken("buyerInfo.buyerName") };
         foreach (var item in (JArray)inv.Data["itemInfo"] ?? new JArray())
             lines.Add(item["itemName"] + "  " + item["quantity"] + " x " + item["unitPrice"] + " = " + item["itemTotalAmountWithTax"]);
+        foreach (var tax in (JArray)inv.Data["taxBreakdowns"] ?? new JArray())
+            lines.Add("VAT " + tax["taxPercentage"] + "%: taxable " + tax["taxableAmount"] + ", tax " + tax["taxAmount"]);
         lines.Add("Total: " + inv.Data.SelectToken("summarizeInfo.totalAmountWithTax"));
         var text = new StringBuilder("BT /F1 11 Tf 50 800 Td 14 TL\n");
         foreach (string l in lines)

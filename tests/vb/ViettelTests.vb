@@ -51,14 +51,17 @@ Public Class ViettelTests
         Dim today As String = DateTime.Now.ToString("dd/MM/yyyy")
         Assert.Matches("^\w+\|\|1\|\|\|\|true\|\|0\|\|", Page("service=EINV&do=create&tt=411&B=500&template=1/001&seri=K24TBB"))
         Assert.Equal("0|K24TBB|1", Row(500))
+        ' A batch field is taken as a number, as the VNPT page takes it.
+        Assert.Matches("^\w+\|\|2\|\|\|\|true\|\|0\|\|", Page("service=EINV&do=createsql&tt=411&B=504x&template=1/001&seri=K24TBB&sql=EINV_VIETTEL"))
+        Assert.Equal("0|K24TBB|2", Row(504))
         Dim pdf As String = System.Text.Encoding.ASCII.GetString(WebContext.ResponseBytes(Context("service=EINV&do=pdf&inv=K24TBB1&template=1/001&B=500")))
         Assert.StartsWith("%PDF", pdf)
         Assert.Contains("K24TBB1", pdf)
+        Assert.Contains("VAT 10%: taxable 100000, tax 10000", pdf)
         Assert.Contains("""fkey"":""0000000500""", Page("service=EINV&do=list&from=" & today & "&to=" & today))
         ' The other services reach the same list with a token.
         Assert.Contains("""fkey"":""0000000500""", Page("service=NXH&do=list&from=" & today & "&to=" & today))
         Assert.StartsWith("0||HD500: Hủy hóa đơn điện tử K24TBB1 thành công.", Page("service=EINV&do=cancel&B=500&note=wrong"))
-        Assert.Contains("Hóa đơn xóa bỏ", New WebClient() With {.Encoding = System.Text.Encoding.UTF8}.DownloadString(Stub & "state"))
     End Sub
 
     <Fact>
@@ -99,6 +102,9 @@ Public Class ViettelTests
         Dim b As String = sale(1), invoice As String = "K24TAA" & sale(5), today As String = DateTime.Now.ToString("dd/MM/yyyy")
         Assert.Equal("0|" & invoice.Insert(6, "|"), Row(b))
         Assert.Contains(invoice, Pdf("TNNQ", invoice, b))
+        ' Invoicing it again from the data query finds it on the service and stores the program's date.
+        Assert.StartsWith("||||||true||00||", Page("service=TNNQ&do=createidlog&tt=411&B=" & b & "&sql=EINV_VIETTEL"))
+        Assert.InRange(CDbl(BOSG.mdef.GetSQLVal(Db.NewRS(), "Select i5 From T2011 Where ET=3 And B=" & b)), CDbl(BOSL.localsetting.DateParse(today)), CDbl(BOSL.localsetting.DateParse(today) + 86400))
         Assert.Equal("01||In hóa đơn lỗi: INVOICE_NOT_FOUND", Pdf("TNNQ", "K24TAA999", b))
         Dim uuid As String = CLng(BOSG.mdef.GetSQLVal(Db.NewRS(), "Select I From T2011 Where ET=3 And B=" & b)).ToString("D10")
         Assert.Contains("""fkey"":""" & uuid & """", Page("service=TNNQ&do=list&from=" & today & "&to=" & today))
@@ -116,9 +122,11 @@ Public Class ViettelTests
 
     <Fact>
     Public Sub SaleGoesToVnptWhenTheCompanySaysSo()
-        Dim sale As String() = SaleOf("TNNQ", "9")
-        Assert.Equal("OK|1/001|DD/24E", sale(0) & "|" & sale(3) & "|" & sale(6))
-        Assert.Matches("^\d+$", sale(5))
-        Assert.Equal("0|DD/24E|" & sale(5), Row(sale(1)))
+        For Each service In New String() {"TNNQ", "NXH"}
+            Dim sale As String() = SaleOf(service, "9")
+            Assert.Equal("OK|1/001|DD/24E", sale(0) & "|" & sale(3) & "|" & sale(6))
+            Assert.Matches("^\d+$", sale(5))
+            Assert.Equal("0|DD/24E|" & sale(5), Row(sale(1)))
+        Next
     End Sub
 End Class

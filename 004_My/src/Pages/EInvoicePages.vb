@@ -78,7 +78,8 @@ Public Class ViettelPage
         If trtab = "" Then Return
         Dim conn As ADODB.Connection = NewRS().ActiveConnection
         Dim u As String = Session("U_ID") & "", pos As String = Session("U_POS") & "", company As String = Session("U_Company") & ""
-        Dim batch As String = Field("B"), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
+        ' A batch number, or a list of them, as the VNPT page takes it.
+        Dim batch As String = Join(Array.ConvertAll(Split(Field("B"), ","), Function(b) CStr(CLng(Val(b)))), ","), wshift As String = Field("wshift"), log As New System.Text.StringBuilder()
         Dim tt As String = Field("tt"), tmpl As String = Field("template"), seri As String = Field("seri"), inv As String = Field("inv"), note As String = Field("note"), dFrom As String = Field("from"), dTo As String = Field("to")
         Dim sql As String = RptSQL(Field("sql"), trtab, batch)
         Dim result As Object
