@@ -12,8 +12,8 @@ Public Class TREditVal
     End Function
     Public Sub New(ByRef RS1 As ADODB.Recordset)
         Dim i As Integer
-        ' Holds at most 101 column names, so a query with more fields fails in the loop below.
-        ReDim editDataCols(100)
+        ' One slot for each column of the query.
+        ReDim editDataCols(RS1.Fields.Count - 1)
         For i = 0 To RS1.Fields.Count - 1
             editDataCols(i) = LCase(RS1.Fields(i).Name)
         Next i

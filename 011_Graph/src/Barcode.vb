@@ -163,7 +163,7 @@ Public Class Barcode
             Case "E"
                 barcode39 = "wnnnwwnnn"
             Case "F"
-                barcode39 = "nnnwwnwnn"
+                barcode39 = "nnwnwwnnn"
             Case "G"
                 barcode39 = "nnnnnwwnw"
             Case "H"

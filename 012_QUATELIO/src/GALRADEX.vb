@@ -16,7 +16,7 @@ Public Module GALRADEX
     Public Function ConvertYM(ByRef Y As Integer, ByRef M As Integer) As String
         ' Example: Y=1977, M=2 gives 35942400 + 5529600 = 41472000; SQLYear then yields 1977 and
         ' SQLMonth 2.
-        Return 35942400 * (Y - 1976) + 2764800 * M
+        Return 35942400L * (Y - 1976) + 2764800L * M
     End Function
 
     Public Function SQLMonthOnly(ByRef D As String) As String

@@ -603,7 +603,7 @@ Public Module WebTool
             smstrim = smstrim.Replace("[{", "^")
             Dim mypart As String() = Split(smstrim, "^")
             ' There is one slot for each piece after the first two.
-            Dim myret(mypart.Length - 3) As String
+            Dim myret(Math.Max(mypart.Length - 3, -1)) As String
             For i As Integer = 2 To mypart.Length - 1
                 ' "}]}" closes the last record. It is turned into "^" so the record can be cut
                 ' there.

@@ -72,6 +72,7 @@ Public Class EditorTests
         Assert.Equal(CStr(BOSL.localsetting.DateParse("1/12/2026") - 86400), BOSG.mdef.GetSQLVal(Db.NewRS(), "Select " & QUATELIO.GALRADEX.SQLMonthOnly("WDate") & " From WShift Where I=4"))
         Assert.Equal("1", BOSG.mdef.GetSQLVal(Db.NewRS(), "Select Count(*) From WShift Where WDate>=" & QUATELIO.GALRADEX.SQLConvertYM("2026", "12") & " + 5*86400"))
         Assert.Equal("41472000", QUATELIO.GALRADEX.ConvertYM(1977, 2))
+        Assert.Equal("2159308800", QUATELIO.GALRADEX.ConvertYM(2036, 1))
         WebContext.NewContext("from=5/12/2026 14:30")
         Assert.Equal(1830781800L - 1800, QUATELIO.GALRADEX.SQLDateTimeParse("[^from]", 1800))
     End Sub

@@ -35,6 +35,7 @@ Public Class GraphTests
         ' *, A, B, * each followed by the narrow gap; the last gap runs into the white margin.
         Assert.Equal("nwnnwnwnn" & "n" & "wnnnnwnnw" & "n" & "nnwnnwnnw" & "n" & "nwnnwnwnn", Elements(img, 10))
         Assert.False(IsDark(img.GetPixel(9, 10)))
+        Assert.Equal("nwnnwnwnn" & "n" & "nnwnwwnnn" & "n" & "nwnnwnwnn", Elements(AsPng(New Graph.Barcode("F", 50, 70, 300).createBarcode()), 10))
         Dim caption As Boolean = False
         For y As Integer = 50 To 69
             For x As Integer = 10 To 60

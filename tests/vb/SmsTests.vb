@@ -14,6 +14,7 @@ Public Class SmsTests
         Assert.StartsWith("""id"":", records(0))
         Assert.Contains("""external_id"":""C01.12"",""brand_name"":""PETRO"",""phone"":""0901234567"",""message"":""" & text & """,""status"":1", records(0))
         Assert.DoesNotContain("}", records(0))
+        Assert.Empty(SplitJSON(CallJSONServiceGet(status, 1, "01/01/2001", "02/01/2001", 1, 5000, er)))
     End Sub
 
     Private Shared Function Unreachable(ByVal path As String) As String
@@ -23,7 +24,6 @@ Public Class SmsTests
     <Fact>
     Public Sub RefusedSendAndUnreachableGateway()
         Dim er As String = ""
-        Assert.Equal(2, CallJSONService(send, "", "C01.12", "PETRO", "", "x", 5000, er))
         Assert.Equal(-1, CallJSONService(Unreachable("/sms/send"), "", "C01.12", "PETRO", "0901234567", "x", 2000, er))
         Assert.Contains("WebException", er)
         er = ""

@@ -87,5 +87,6 @@ Public Class TRXTests
         Assert.Equal("", lines.getEditData("XX", "Q", 1))
         Assert.Equal("1", lines.getEditData("", "Q", 0))
         Assert.Equal("1.Error: Price not found.", lines.getEditData("DO", "Price", 1))
+        Assert.Equal("1.Error:  not found.", lines.getEditData("DO", "", 1))
     End Sub
 End Class

@@ -52,7 +52,7 @@ Public Class WebUtilsPage
             Case "smsstatus"
                 Dim er As String = "", host As String = BosBase.BUtils.Settings("SMSStatusHost")
                 Dim found As String = CallJSONServiceGet(host, CInt(Val(IIf(Field("status") = "", "-1", Field("status")))), Field("from"), Field("to"), CInt(Val(IIf(Field("limit") = "", "100", Field("limit")))), 10000, er)
-                Response.Write(IIf(found = "-1", "-1" & vbLf & er, Join(If(SplitJSON(found), New String() {}), vbLf)))
+                Response.Write(If(found = "-1", "-1" & vbLf & er, Join(If(SplitJSON(found), New String() {}), vbLf)))
             Case Else : Fail(400, "do=encode|decode|number|errmsg|words|token|datetime|datespirit|timespirit|vnptdate|smssend|smsstatus")
         End Select
     End Sub
