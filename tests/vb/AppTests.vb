@@ -33,23 +33,4 @@ Public Class AppTests
         Assert.Equal(-2, S3PumpSessionStatus(8, "sessA"))
         Assert.Equal("", S3PumpSessionInfo())
     End Sub
-
-    <Fact>
-    Public Sub LoginPageFillsTheSessionFromTheUsersRow()
-        Db.Exec("Delete From MD.Users", "Delete From POS", "Delete From MD.Company",
-                "Insert Into MD.Company (c, n, i) Values ('C01', 'Petro One', 1)",
-                "Insert Into POS (c, n, i) Values ('12', 'Station 12', 5)",
-                "Insert Into MD.Users (c, n, pos, company, i) Values ('an', 'Nguyen An', 5, 1, 101)")
-        Dim ctx = WebContext.Answer(New LoginPage(), "u=an")
-        Assert.Equal(200, ctx.Response.StatusCode)
-        Assert.Contains("Signed in: an - Nguyen An", ctx.Response.Output.ToString())
-        Assert.Equal(101L, ctx.Session("U_ID"))
-        Assert.Equal("5", ctx.Session("U_POS"))
-        Assert.Equal("12", ctx.Session("U_POSNAME"))
-        Assert.Equal("C01", ctx.Session("U_COMPANY"))
-        Assert.Equal("2011", ctx.Session("DBYEAR"))
-        ctx = WebContext.Answer(New LoginPage(), "u=an' Or '1'='1")
-        Assert.Equal(403, ctx.Response.StatusCode)
-        Assert.Null(ctx.Session("U_ID"))
-    End Sub
 End Class

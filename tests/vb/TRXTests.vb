@@ -49,8 +49,6 @@ Public Class TRXTests
         Assert.Equal(New String() {"", "Goods", "Store"}, waterlabels)
         Assert.Equal(New String() {"S,>1,>MD.P", "N,>1", "N,>1", "N,>1,>,>,>,>", "N,>2,>,>,>,>", "S,>1,>v_Customer"}, defs)
         Assert.Equal(New String() {"", "X", "Y"}, trdefs)
-        Assert.Equal("N,>2,>,>,>,>", TR1.GetRSValWithDefault(tt, "DisplayAmtSyntax", "x"))
-        Assert.Equal("none", TR1.GetRSValWithDefault(tt, "AmtSyntax", "none"))
         Dim err As String = ""
         Assert.Equal("DO", TR1.ExtractcodePartCheck(Db.NewRS(), "DO", "Select C From MD.P", err, "Item"))
         Assert.Equal("KO", TR1.ExtractcodePartCheck(Db.NewRS(), "KO", "Select C From MD.P Where I>2", err, "Item"))

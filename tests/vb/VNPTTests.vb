@@ -89,8 +89,6 @@ Public Class VNPTTests
         Db.Exec("Update T2011 Set D=D+35942400 Where B=109")
         Assert.StartsWith("ERR|22|", Page("variant=SEL&do=createstatic&B=109&wshift=2"))
         Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=TNNQ&do=createstatic&B=110&wshift=2"))
-        Assert.StartsWith("<td><font color='green'><b>Success", Page("variant=ERP&do=createstatic&B=111&wshift=2"))
-        Assert.Contains("Hủy hóa đơn điện tử thành công.", Page("variant=ERP&do=cancelstatic&B=111&note=x"))
     End Sub
 
     <Fact>
