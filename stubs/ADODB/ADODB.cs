@@ -6,7 +6,6 @@
 using System;
 using System.Collections.Generic;
 using System.Reflection;
-using System.Text;
 using System.Text.RegularExpressions;
 using Npgsql;
 
@@ -257,9 +256,7 @@ namespace ADODB
         {
             sql = NoCount.Replace(sql, "");
             // SQL Server reads a number run into a word ("POS=1And") as two tokens; PostgreSQL refuses it.
-            string[] parts = sql.Split('\'');
-            for (int i = 0; i < parts.Length; i += 2) parts[i] = NumberWord.Replace(parts[i], "$1 ");
-            sql = string.Join("'", parts);
+            sql = OutsideQuotes(sql, part => NumberWord.Replace(part, "$1 "));
             for (Match m = Top.Match(sql); m.Success; m = Top.Match(sql))
             {
                 sql = sql.Substring(0, m.Index) + "SELECT" + m.Groups[1].Value + sql.Substring(m.Index + m.Length);
@@ -305,15 +302,16 @@ namespace ADODB
         // ADO's positional '?' to @p1, @p2 ... outside string literals.
         static string Placeholders(string sql)
         {
-            var sb = new StringBuilder();
             int n = 0;
-            bool quoted = false;
-            foreach (char c in sql)
-            {
-                if (c == '\'') quoted = !quoted;
-                if (c == '?' && !quoted) sb.Append("@p").Append(++n); else sb.Append(c);
-            }
-            return sb.ToString();
+            return OutsideQuotes(sql, part => Regex.Replace(part, @"\?", m => "@p" + ++n));
+        }
+
+        // The text with f applied to each part that stands outside '...' literals.
+        static string OutsideQuotes(string sql, Func<string, string> f)
+        {
+            string[] parts = sql.Split('\'');
+            for (int i = 0; i < parts.Length; i += 2) parts[i] = f(parts[i]);
+            return string.Join("'", parts);
         }
     }
 }
