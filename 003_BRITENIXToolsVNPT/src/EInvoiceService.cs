@@ -163,7 +163,7 @@ namespace BRITENIX.Tools.VNPT
 
                     string sqlCom = "Select C,sysvalue From MD.sysparams where paramClass=79 and C='einv_nd123_list_Company'";
                     RS.Open(sqlCom, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
-                    if (!RS.EOF && RS.Fields["sysvalue"].Value.ToString().Contains(COMPANY))
+                    if (!RS.EOF && Array.IndexOf(RS.Fields["sysvalue"].Value.ToString().Split(new[] { ',', ';', ' ', '|' }, StringSplitOptions.RemoveEmptyEntries), COMPANY.Trim()) >= 0)
                     {
                         isDecreeNo123 = true;
                     }
@@ -370,6 +370,7 @@ namespace BRITENIX.Tools.VNPT
                         case 7:
                         case 10:
                             string errMsg = errArr[5];
+                            res = "ERR|" + errCode.ToString() + "|" + errMsg + "|" + invKey + "|0|0";
                             break;
                     }
                 }
