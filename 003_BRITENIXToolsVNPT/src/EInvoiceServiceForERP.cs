@@ -648,6 +648,7 @@ namespace BRITENIX.Tools.VNPT
                             String[] resArray3 = resArray1[1].Split('_');
                             String t = resArray3.Length>2 ? resArray3[2] : "";
                             Int64 invDate = 0;
+                            bool invDateParsed = false;
                             if(t == ""){
                                 Int64 _i = 0;
                                 String invKeyOut = "";
@@ -658,9 +659,10 @@ namespace BRITENIX.Tools.VNPT
                                 int.TryParse(tcInvArr[0], out _stt_1);
                                 if(_stt_1==1){
                                     t = tcInvArr[3];
+                                    invDateParsed = Int64.TryParse(t, out invDate);
                                 }
                             }
-                            if(t!=""){
+                            if(t!="" && !invDateParsed){
                                 String _t = WebUtils.VNPTDate2AyDate(ref t);
                                 invDate = BOSL.localsetting.DateParse(ref _t);
                             }
@@ -724,7 +726,7 @@ namespace BRITENIX.Tools.VNPT
                                 bool seriRead = true;
                                 try
                                 {
-                                    String SQL = "Select * From EINVSign Where Coalesce(T,0)=1 And C='" + einvSeri + "'";
+                                    String SQL = "Select * From EINVSign Where Coalesce(T,0)=1 And C='" + (einvSeri ?? "").Replace("'", "''") + "'";
                                     RS.Open(SQL, Conn);
                                     newSeri = !RS.EOF ? RS.Fields["VAR2"].Value is System.DBNull ? "" : RS.Fields["VAR2"].Value.ToString() : "";
                                     sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + (newSeri == "" ? "Không có dải seri dự phòng\r\n" : "Lấy dải seri dự phòng thành công\r\n"));
@@ -744,7 +746,7 @@ namespace BRITENIX.Tools.VNPT
                                 {
                                     if(newSeri != "")
                                     {
-                                        string sqlCommand2x = "Update EINVSeri Set C='" + newSeri + "' Where C='" + einvSeri + "' And N='" + einvPattern + "' And POS=" + POS;
+                                        string sqlCommand2x = "Update EINVSeri Set C='" + newSeri.Replace("'", "''") + "' Where C='" + (einvSeri ?? "").Replace("'", "''") + "' And N='" + (einvPattern ?? "").Replace("'", "''") + "' And POS=" + POS;
                                         Boolean RSpend   = true;     
                                         String ERRDESC = "";
                                         String DBNET   = "";
@@ -769,7 +771,7 @@ namespace BRITENIX.Tools.VNPT
                                     }
                                 }
                             }
-                            sqlCommand2 = "Update " + TrTab + " Set U4=" + token + ",i11='EINVERROR',i12='" + _err + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
+                            sqlCommand2 = "Update " + TrTab + " Set U4=" + token + ",i11='EINVERROR',i12='" + (_err ?? "").Replace("'", "''") + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
 
                         }
                     }
