@@ -29,8 +29,8 @@ namespace SInvoice
             Console.WriteLine(lstData.Count);
             RS.Open(szsql);
             // An exception partway through (for example a G_S value that long.Parse rejects) is
-            // only written to the console, so the caller gets back the rows read before the
-            // failure, with no sign that the list is short.
+            // written to the console and then rethrown, so the caller never gets back the rows
+            // read before the failure as if they were the whole list.
             try
             {
                 while (!RS.EOF)
@@ -50,6 +50,7 @@ namespace SInvoice
             catch (Exception ex)
             {
                 Console.WriteLine(ex);
+                throw;
             }
             finally
             {
