@@ -200,6 +200,7 @@ namespace SInvoice
                     }
 
                     vitae.Add(data1);
+                    List<Model.Metadata> metadataV2 = new List<Metadata>(listMetadataAddon);
                     if (isGetNumberPlate || isGetNumberPlateMisa)
                     {
                         // số xe của customer
@@ -220,7 +221,7 @@ namespace SInvoice
                             }
                             if (serviceVersion == VIETTEL_SERVICE_VERSION.V2)
                             {
-                                listMetadataAddon.Add(lcsPlt);
+                                metadataV2.Add(lcsPlt);
                             }
                         }
                         catch (Exception w)
@@ -236,7 +237,7 @@ namespace SInvoice
                     }
                     if (serviceVersion == VIETTEL_SERVICE_VERSION.V2)
                     {
-                        invoice.metadata = listMetadataAddon;
+                        invoice.metadata = metadataV2;
                     }
                     RS.MoveNext();
 
