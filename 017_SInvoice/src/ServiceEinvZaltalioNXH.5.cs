@@ -80,6 +80,7 @@ namespace SInvoice
                         Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " resToken: \r\n " + resToken);
 
 
+                        if (RS2.State != 0) RS2.Close();
                         throw new Exception("[endPointToken] Kiểm tra lại tài khoản đăng nhập NCC hóa đơn: " + resToken + " || " + ex7.Message);
 
                     }
@@ -109,6 +110,7 @@ namespace SInvoice
                         catch (Exception)
                         {
                             if (RS2.State != 0) RS2.Close();
+                            throw;
                         }
                     }
                     else// nếu có thì update.
