@@ -71,6 +71,7 @@ namespace SInvoice
                 this.RS.Open(sqlCommand, Type.Missing, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified);
 
                 string invID = "0";
+                string firstRefKey = "";
                 decimal TaxRate;
                 if (!RS.EOF)
                 {
@@ -80,6 +81,7 @@ namespace SInvoice
                         // Rows must arrive ordered by RefKey. A new invoice starts only when the
                         // RefKey of the next row differs from this one.
                         string currentRefKey = ((RS.Fields["RefKey"].Value is DBNull) ? "0" : RS.Fields["RefKey"].Value.ToString());
+                        firstRefKey = (RS.Fields["RefKey"].Value is DBNull) ? "" : RS.Fields["RefKey"].Value.ToString();
                         decimal sumOfTotalLineAmountWithoutTax = 0;
                         decimal totalAmountWithoutTax = 0;
                         decimal totalTaxAmount = 0;
@@ -208,6 +210,7 @@ namespace SInvoice
                             if (string.IsNullOrEmpty(invoice.buyerInfo.buyerAddressLine))
                                 invoice.buyerInfo.buyerNotGetInvoice = 1;
 
+                            paymentMethodName = new PaymentMethodName();
                             paymentMethodName.paymentMethodName = (RS.Fields["PAYMETHOD"].Value is DBNull) ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
                             List<PaymentMethodName> payments = new List<PaymentMethodName>();
                             payments.Add(paymentMethodName);
@@ -251,6 +254,7 @@ namespace SInvoice
                             invoice.taxBreakdowns = taxbreakdowns;
 
                             List<Metadata> metadata = new List<Metadata>();
+                            List<Metadata> metadataV2 = new List<Metadata>(listMetadataAddon);
                             Metadata contractNo = new Metadata();
                             // 963 and 964 are the custom field ids the service expects for
                             // contract number and contract date.
@@ -306,15 +310,15 @@ namespace SInvoice
                                     numberPlate.stringValue = (RS.Fields["numberPlate"].Value is DBNull) ? "" : RS.Fields["numberPlate"].Value.ToString();
 
                                     // V1 keeps the plate in the per-invoice metadata list. V2 adds
-                                    // it to the listMetadataAddon field, which is then used as the
-                                    // whole metadata list on the next lines.
+                                    // it to a per-row copy of the listMetadataAddon field, which is
+                                    // then used as the whole metadata list on the next lines.
                                     if (serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                                     {
                                         metadata.Add(numberPlate);
                                     }
                                     if (serviceVersion == VIETTEL_SERVICE_VERSION.V2)
                                     {
-                                        listMetadataAddon.Add(numberPlate);
+                                        metadataV2.Add(numberPlate);
                                     }
                                 }
                                 catch (Exception ex)
@@ -332,7 +336,7 @@ namespace SInvoice
                             {
                                 // In V2 only the listMetadataAddon entries are sent. The contract
                                 // number and contract date built above go out only in V1.
-                                invoice.metadata = listMetadataAddon;
+                                invoice.metadata = metadataV2;
                             }
                             Log.Append(System.DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Set dữ liệu hóa đơn thành công \r\n ");
 
@@ -515,9 +519,9 @@ namespace SInvoice
                             {
                                 resultEX = "false";
                                 resultCode = 11;
-                                string invoiceSeri = invoice.generalInvoiceInfo.invoiceSeries;
-                                string template = invoice.generalInvoiceInfo.templateCode;
-                                string transactionUuid = invoice.generalInvoiceInfo.transactionUuid;
+                                string invoiceSeri = invoices.commonInvoiceInputs[0].generalInvoiceInfo.invoiceSeries;
+                                string template = invoices.commonInvoiceInputs[0].generalInvoiceInfo.templateCode;
+                                string transactionUuid = invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid;
                                 errorEINV = 3;
                                 System.Console.WriteLine("transactionUuid " + transactionUuid);
 
@@ -559,9 +563,9 @@ namespace SInvoice
                             {
                                 resultEX = "false";
                                 resultCode = 11;
-                                string invoiceSeri = invoice.generalInvoiceInfo.invoiceSeries;
-                                string template = invoice.generalInvoiceInfo.templateCode;
-                                string transactionUuid = invoice.generalInvoiceInfo.transactionUuid;
+                                string invoiceSeri = invoices.commonInvoiceInputs[0].generalInvoiceInfo.invoiceSeries;
+                                string template = invoices.commonInvoiceInputs[0].generalInvoiceInfo.templateCode;
+                                string transactionUuid = invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid;
                                 errorEINV = 3;
                                 System.Console.WriteLine("transactionUuid " + transactionUuid);
 
@@ -609,12 +613,12 @@ namespace SInvoice
 
 
 
-                            string invoiceIssuedDate = invoice.generalInvoiceInfo.invoiceIssuedDate;
-                            string invoiceNote = invoice.generalInvoiceInfo.invoiceNote;
-                            string template1 = invoice.generalInvoiceInfo.templateCode;
+                            string invoiceIssuedDate = invoices.commonInvoiceInputs[0].generalInvoiceInfo.invoiceIssuedDate;
+                            string invoiceNote = invoices.commonInvoiceInputs[0].generalInvoiceInfo.invoiceNote;
+                            string template1 = invoices.commonInvoiceInputs[0].generalInvoiceInfo.templateCode;
                             // The configured series is trimmed so that its length can be used to
                             // split the returned invoice number.
-                            string invoiceSeri1 = invoice.generalInvoiceInfo.invoiceSeries.Trim();
+                            string invoiceSeri1 = invoices.commonInvoiceInputs[0].generalInvoiceInfo.invoiceSeries.Trim();
                             string Now = BOSL.localsetting.AyDateTime();
                             // DateNow is the local timestamp as a number, stored in i5 when the
                             // invoice is issued successfully.
@@ -637,7 +641,7 @@ namespace SInvoice
                                 Log.AppendLine("invoiceSeries " + invoice.generalInvoiceInfo.invoiceSeries);
 
                                 string secretCode = res.result.reservationCode; int I5 = 0;
-                                switch (paymentMethodName.paymentMethodName)
+                                switch (invoices.commonInvoiceInputs[0].payments[0].paymentMethodName)
                                 {
                                     case "TM": I5 = 1; break;
                                     case "CK": I5 = 2; break;
@@ -731,9 +735,10 @@ namespace SInvoice
                     {
                         // Any failure while the request is built or sent marks the first invoice
                         // as an error (U4 = 3) and returns code 88 in both result fields.
-                        sql = "Update " + TrTab + " Set U4 = 3, i11 = '" + EscapeSqlLiteral(Seri) + "' Where I = " + invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + "";
+                        sql = "Update " + TrTab + " Set U4 = 3, i11 = '" + EscapeSqlLiteral(Seri) + "' Where I = " + GenerateUUID(firstRefKey) + "";
                         try
                         {
+                            if (RS.State != 0) RS.Close();
                             bool blnEventLog = true; string strEventMsg = ""; string strModule = ""; string pstrUpdFields = "U"; long rows = 0;
                             BOSL.databasesys.SQLExec(ref RS, ref sql, ref blnEventLog, ref strEventMsg, ref strModule, ref TrTab, ref rows, ref pstrUpdFields);
                         }
