@@ -303,6 +303,8 @@ namespace SInvoice
                 {
                     isInvoiceTransactionUuID = 999;
                     sysMgs = "Hủy hóa đơn điện tử lỗi: " + ex.Message + ex.StackTrace;
+                    if (RS.State != (int)ObjectStateEnum.adStateClosed)
+                        RS.Close();
                 }
                 // Each record has the form status|message|series|number|template|reservationCode.
                 result = result + isInvoiceTransactionUuID.ToString() + "|" + sysMgs + "|"
