@@ -470,6 +470,7 @@ namespace SInvoice
             catch (Exception e2)
             {
                 Console.WriteLine(e2);
+                if (RS.State != (int)ADODB.ObjectStateEnum.adStateClosed) RS.Close();
             }
 
             return data;
