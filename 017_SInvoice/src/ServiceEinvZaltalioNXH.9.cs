@@ -33,7 +33,7 @@ namespace SInvoice {
         public static string TotalMilliseconds(object longDate) {
             // The parse pattern must match the text that DateTimeStr builds, including its "/"
             // separators and fixed ":00" seconds.
-            return ((long)DateTime.ParseExact(DateTimeStr(longDate), "yyyy/MM/dd HH:mm:ss", CultureInfo.CurrentCulture).Subtract(new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds - 25200000L).ToString();
+            return ((long)DateTime.ParseExact(DateTimeStr(longDate), "yyyy/MM/dd HH:mm:ss", CultureInfo.InvariantCulture).Subtract(new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds - 25200000L).ToString();
         }
 
         /// <summary>
