@@ -40,7 +40,7 @@ namespace SInvoice.Utilities
             while (inp > 0)
             {
                 int key = Convert.ToInt32(inp % d);
-                inp = Convert.ToInt64((double)inp / d);
+                inp = inp / d;
                 // Appending puts the low-order digit first: 35 gives "C" (35 % 33 = 2) and then
                 // "B", so the result is "CB".
                 encode += alphabetArray[key];
@@ -94,8 +94,13 @@ namespace SInvoice.Utilities
             catch (WebException ex)
             {
                 // An HTTP error body comes back as if it were a success, with "OK:" in refMsg, so
-                // callers must read the body to tell them apart. If ex.Response is null this block
-                // throws, and the exception leaves the method; the catch below never sees it.
+                // callers must read the body to tell them apart. If ex.Response is null both get
+                // "ERR:" plus the message.
+                if (ex.Response == null)
+                {
+                    refMsg = "ERR:" + ex.Message;
+                    return "ERR:" + ex.Message;
+                }
                 try
                 {
                     using (WebResponse response = ex.Response)
@@ -182,6 +187,11 @@ namespace SInvoice.Utilities
                 if (serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                     throw ex;
 
+                if (ex.Response == null)
+                {
+                    refMsg = "ERR:" + ex.Message;
+                    return "ERR:" + ex.Message;
+                }
                 try
                 {
                     using (WebResponse response = ex.Response)
