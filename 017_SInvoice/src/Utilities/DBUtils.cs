@@ -24,7 +24,7 @@ namespace SInvoice.Utilities
         public static void OpenDB(ref Connection conn)
         {
             conn = new ADODB.ConnectionClass();
-            Console.WriteLine(connectionString);
+            Console.WriteLine("Opening database connection");
             conn.Open(connectionString, "", "", (int)ADODB.ConnectOptionEnum.adConnectUnspecified);
         }
         /// <summary>
