@@ -541,9 +541,9 @@ namespace SInvoice.Utilities
                 tmp = Operators.SubtractObject(tmp, checked(h * 3600));
                 int n = Conversions.ToInteger(Conversion.Int(Operators.DivideObject(tmp, 60)));
                 int YY = checked(y + 1976);
-                // Month and hour are padded to two digits but day is not, and seconds are always
-                // written as 00 with a fixed +07:00 offset.
-                return "" + Conversions.ToString(YY) + "-" + (m < 10 ? "0" + Conversions.ToString(m) : Conversions.ToString(m)) + "-" + Conversions.ToString(d) + "T" + (h < 10 ? "0" + Conversions.ToString(h) : Conversions.ToString(h)) + ":" + Strings.Right("0" + Conversions.ToString(n), 2) + ":00+07:00";
+                // Month, day and hour are padded to two digits, and seconds are always written
+                // as 00 with a fixed +07:00 offset.
+                return "" + Conversions.ToString(YY) + "-" + (m < 10 ? "0" + Conversions.ToString(m) : Conversions.ToString(m)) + "-" + (d < 10 ? "0" + Conversions.ToString(d) : Conversions.ToString(d)) + "T" + (h < 10 ? "0" + Conversions.ToString(h) : Conversions.ToString(h)) + ":" + Strings.Right("0" + Conversions.ToString(n), 2) + ":00+07:00";
             }
         }
 
