@@ -62,7 +62,7 @@ namespace SQLResult
                 if (!RS1.EOF)
                 {
                     retres = Conversions.ToLong(RS1.Fields[0].Value);
-                    if (exists == false) { getSQLResults.Add(mycacheKey, retres); }
+                    if (exists == false) { lock (getSQLResults.SyncRoot) { getSQLResults[mycacheKey] = retres; } }
                 }
                 else
                 {
