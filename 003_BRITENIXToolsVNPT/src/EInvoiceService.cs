@@ -1427,6 +1427,7 @@ namespace BRITENIX.Tools.VNPT
                         case 7:
                         case 10:
                             string errMsg = errArr[5];
+                            res = "ERR|" + errCode.ToString() + "|" + errMsg + "|" + invKey + "|0|0";
                             break;
                     }
                 }

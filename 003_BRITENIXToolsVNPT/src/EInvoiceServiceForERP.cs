@@ -778,7 +778,7 @@ namespace BRITENIX.Tools.VNPT
                     else
                     {
                         sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") +"Không có dữ liệu truy vấn trả về\r\n");
-                        sqlCommand2 = "Update " + TrTab + " Set U4=3, i11=N'EINVERROR',i12=N'" + _err + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
+                        sqlCommand2 = "Update " + TrTab + " Set U4=3, i11=N'EINVERROR',i12=N'" + _err.Replace("'", "''") + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
                         _error = "Không nhận được phản hồi từ E-Invoice server.";
                         errorCode = 38;
                     }
@@ -860,7 +860,7 @@ namespace BRITENIX.Tools.VNPT
                     String DBNET   = "";
                     String OPT     = "U";
                     Int64  CK      = long.Parse(batch);
-                    sqlCommand2 = "Update " + TrTab + " Set U4=3, i11='EINVERROR',i12='" + _err + "', i17 =N'" + getEinvPattern(TrTab, batch, RS) + "', i19=N'" + getInvKey(TrTab, batch, RS) + "' WHERE B=" + batch + " And ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1'))";
+                    sqlCommand2 = "Update " + TrTab + " Set U4=3, i11='EINVERROR',i12='" + _err.Replace("'", "''") + "', i17 =N'" + getEinvPattern(TrTab, batch, RS) + "', i19=N'" + getInvKey(TrTab, batch, RS) + "' WHERE B=" + batch + " And ((ET=3 And Left(WaterClass,3)='333') Or (ET=9 And Fin=0 And T='T1'))";
                     BRITENIX.Utilities.VNPT.WebUtils.SQLExec(ref RS, ref sqlCommand2, ref RSpend, ref ERRDESC, ref DBNET, ref TrTab, ref CK, ref OPT);
                     sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") +"Update vào chứng từ gốc thành công\r\n");
                 }catch(Exception e3)

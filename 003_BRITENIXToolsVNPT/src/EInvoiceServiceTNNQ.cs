@@ -151,7 +151,7 @@ namespace BRITENIX.Tools.VNPT
                     //Lấy các giá trị config từ EINV
                     sql = "Select C,sysvalue From MD.sysparams where paramClass=79 and C='einv_nd123_list_Company'";
                     RS.Open(sql);
-                    if (!RS.EOF && RS.Fields["sysvalue"].Value.ToString().Contains(COMPANY))
+                    if (!RS.EOF && Array.IndexOf(RS.Fields["sysvalue"].Value.ToString().Split(new[] { ',', ';', ' ', '|' }, StringSplitOptions.RemoveEmptyEntries), COMPANY.Trim()) >= 0)
                     {
                         isDecreeNo123 = true;
                     }
@@ -351,9 +351,10 @@ namespace BRITENIX.Tools.VNPT
                     case 4:
                     case 6:
                     case 7:
-                    case 10: //Mấy lỗi còn lại không xử lý
+                    case 10:
                         {
                             msg = rsltCheckSplit[5];
+                            rslt = "ERR|" + errCodeCheck.ToString() + "|" + msg + "|" + invKey + "|0|0";
                             break;
                         }
                 }
@@ -1360,9 +1361,10 @@ namespace BRITENIX.Tools.VNPT
                     case 4:
                     case 6:
                     case 7:
-                    case 10: //Mấy lỗi còn lại không xử lý
+                    case 10:
                         {
                             msg = rsltCheckSplit[5];
+                            rslt = "ERR|" + errCodeCheck.ToString() + "|" + msg + "|" + invKey + "|0|0";
                             break;
                         }
                 }
