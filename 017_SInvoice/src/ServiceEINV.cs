@@ -238,6 +238,8 @@ namespace SInvoice
             }
             catch (Exception e){
                 Console.WriteLine(e);
+                if (RS.State != 0) RS.Close();
+                throw;
             }
             return res;
         }
@@ -526,6 +528,7 @@ namespace SInvoice
                         return "||||||" + httpCode + "||" + ercode.ToString() + "||" + datastr;
                     }
 
+                    paymentMethod = new PaymentMethodName();
                     paymentMethod.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
 
                    
@@ -624,6 +627,7 @@ namespace SInvoice
                 Console.WriteLine(JsonConvert.SerializeObject(jsonInput, Formatting.Indented));
                 if (jsonInput.commonInvoiceInputs.Count > 0)
                 {
+                    curInvoiceInfo = jsonInput.commonInvoiceInputs[0];
                     
                     string auth = CreateRequest.Base64Encode(user + ":" + password);
                     string contentType = "application/json";
@@ -689,7 +693,7 @@ namespace SInvoice
                         Console.WriteLine("invoiceSeries " + curInvoiceInfo.generalInvoiceInfo.invoiceSeries);
                         string reservationCode = EinvResult.result.reservationCode;
                         int paymethod = 0;
-                        switch (paymentMethod.paymentMethodName)
+                        switch (curInvoiceInfo.payments[0].paymentMethodName)
                         {
                             case "TM":
                                 paymethod = 1;
@@ -875,6 +879,7 @@ namespace SInvoice
                         return "||||||" + httpCode + "||" + ercode.ToString() + "||" + datastr;
                     }
                    
+                    paymentMethod = new PaymentMethodName();
                     paymentMethod.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
 
 
@@ -972,6 +977,7 @@ namespace SInvoice
                 Console.WriteLine(JsonConvert.SerializeObject(jsonInput, Formatting.Indented));
                 if (jsonInput.commonInvoiceInputs.Count > 0)
                 {
+                    curInvoiceInfo = jsonInput.commonInvoiceInputs[0];
 
                     string auth = CreateRequest.Base64Encode(user + ":" + password);
                     string contentType = "application/json";
@@ -1037,7 +1043,7 @@ namespace SInvoice
                         Console.WriteLine("invoiceSeries " + curInvoiceInfo.generalInvoiceInfo.invoiceSeries);
                         string reservationCode = EinvResult.result.reservationCode;
                         int paymethod = 0;
-                        switch (paymentMethod.paymentMethodName)
+                        switch (curInvoiceInfo.payments[0].paymentMethodName)
                         {
                             case "TM":
                                 paymethod = 1;
@@ -1192,6 +1198,7 @@ namespace SInvoice
                     curInvoiceInfo.buyerInfo.buyerEmail = RS.Fields["CusEmail"].Value is DBNull ? "" : RS.Fields["CusEmail"].Value.ToString();
 
 
+                    paymentMethod = new PaymentMethodName();
                     paymentMethod.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
 
 
@@ -1290,6 +1297,7 @@ namespace SInvoice
                 Log.Append("ahihihi");
                 if (jsonInput.commonInvoiceInputs.Count > 0)
                 {
+                    curInvoiceInfo = jsonInput.commonInvoiceInputs[0];
 
                     string auth = CreateRequest.Base64Encode(user + ":" + password);
                     string contentType = "application/json";
@@ -1355,7 +1363,7 @@ namespace SInvoice
                         Console.WriteLine("invoiceSeries " + curInvoiceInfo.generalInvoiceInfo.invoiceSeries);
                         string reservationCode = EinvResult.result.reservationCode;
                         int paymethod = 0;
-                        switch (paymentMethod.paymentMethodName)
+                        switch (curInvoiceInfo.payments[0].paymentMethodName)
                         {
                             case "TM":
                                 paymethod = 1;
@@ -1944,7 +1952,7 @@ namespace SInvoice
             int x_phut = Conversions.ToInteger(Conversion.Int(Operators.DivideObject(tmp, 60)));
             int nam = checked(x_nam + 1976);
             return Conversions.ToString(nam) + "-" + ((x_thang < 10) ? ("0"+Conversions.ToString(x_thang)) : (Conversions.ToString(x_thang))) +
-           "-" +  Conversions.ToString(x_ngay) + "T" + ((x_gio < 10) ? ("0" + Conversions.ToString(x_gio)) : (Conversions.ToString(x_gio))) + ":" + Strings.Right("0" + Conversions.ToString(x_phut), 2) + ":" + "00" +"+07:00";
+           "-" + ((x_ngay < 10) ? ("0" + Conversions.ToString(x_ngay)) : (Conversions.ToString(x_ngay))) + "T" + ((x_gio < 10) ? ("0" + Conversions.ToString(x_gio)) : (Conversions.ToString(x_gio))) + ":" + Strings.Right("0" + Conversions.ToString(x_phut), 2) + ":" + "00" +"+07:00";
             
          
         }
@@ -2099,6 +2107,7 @@ namespace SInvoice
                     curInvoiceInfo.buyerInfo.buyerEmail = RS.Fields["CusEmail"].Value is DBNull ? "" : RS.Fields["CusEmail"].Value.ToString();
 
 
+                    paymentMethod = new PaymentMethodName();
                     paymentMethod.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
 
 
@@ -2198,6 +2207,7 @@ namespace SInvoice
 
                 if (jsonInput.commonInvoiceInputs.Count > 0)
                 {
+                    curInvoiceInfo = jsonInput.commonInvoiceInputs[0];
 
                     string auth = CreateRequest.Base64Encode(user + ":" + password);
                     string contentType = "application/json";
@@ -2262,7 +2272,7 @@ namespace SInvoice
                         Console.WriteLine("invoiceSeries " + curInvoiceInfo.generalInvoiceInfo.invoiceSeries);
                         string reservationCode = EinvResult.result.reservationCode;
                         int paymethod = 0;
-                        switch (paymentMethod.paymentMethodName)
+                        switch (curInvoiceInfo.payments[0].paymentMethodName)
                         {
                             case "TM":
                                 paymethod = 1;
@@ -2587,6 +2597,8 @@ namespace SInvoice
             catch (Exception e)
             {
                 Console.WriteLine(e);
+                if (RS.State != 0) RS.Close();
+                throw;
             }
             return res;
         }

@@ -145,6 +145,7 @@ namespace SInvoice
                     if (string.IsNullOrEmpty(invoice.buyerInfo.buyerAddressLine)) invoice.buyerInfo.buyerNotGetInvoice = 1;
 
 
+                    paymentMethodName = new PaymentMethodName();
                     paymentMethodName.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
                     List<PaymentMethodName> Listpayment = new List<PaymentMethodName>();
                     Listpayment.Add(paymentMethodName);
@@ -323,9 +324,9 @@ namespace SInvoice
                     {
                         returnMsg = "false";
                         ercode = 11;
-                        string seriInv = invoice.generalInvoiceInfo.invoiceSeries;
-                        string template1 = invoice.generalInvoiceInfo.templateCode;
-                        string idChungTu = invoice.generalInvoiceInfo.transactionUuid;
+                        string seriInv = inv.commonInvoiceInputs[0].generalInvoiceInfo.invoiceSeries;
+                        string template1 = inv.commonInvoiceInputs[0].generalInvoiceInfo.templateCode;
+                        string idChungTu = inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid;
                         invstatus = 3;
                         System.Console.WriteLine("transactionUuid " + idChungTu);
                         sqlUpdateTrtab = "Update " + TrTab + " Set U4 =" + invstatus.ToString() + ", i11 = '" + SqlText(seriInv) + "',U5 = null Where I = " + SqlNumber(idChungTu);
@@ -371,10 +372,10 @@ namespace SInvoice
                     resultMsg = inv.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + " " + CheckError(rInvPushResult, out ercode);
 
                     System.Console.WriteLine("resultEX " + resultMsg);
-                    string VATinvoiceDate = invoice.generalInvoiceInfo.invoiceIssuedDate;
-                    string Note = invoice.generalInvoiceInfo.invoiceNote;
-                    string templateCode = invoice.generalInvoiceInfo.templateCode;
-                    string invoiceSeries = invoice.generalInvoiceInfo.invoiceSeries.Trim();
+                    string VATinvoiceDate = inv.commonInvoiceInputs[0].generalInvoiceInfo.invoiceIssuedDate;
+                    string Note = inv.commonInvoiceInputs[0].generalInvoiceInfo.invoiceNote;
+                    string templateCode = inv.commonInvoiceInputs[0].generalInvoiceInfo.templateCode;
+                    string invoiceSeries = inv.commonInvoiceInputs[0].generalInvoiceInfo.invoiceSeries.Trim();
                     string InvDate = localsetting.AyDateTime();
                     long VATIssueDate = localsetting.DateTimeParse(ref InvDate);
                     string invNumber = "";
@@ -390,7 +391,7 @@ namespace SInvoice
 
                         string reservationCode = rInvPushResult.result.reservationCode;
                         int paymentType = 0;
-                        switch (paymentMethodName.paymentMethodName)
+                        switch (inv.commonInvoiceInputs[0].payments[0].paymentMethodName)
                         {
                             case "TM":
                                 paymentType = 1; break;

@@ -455,7 +455,7 @@ namespace SInvoice
                                     // When the token cannot be fetched, the document is marked U4
                                     // = 3 and the series is cleared. The publish call below still
                                     // runs, with an empty auth value.
-                                    sql = "Update " + TrTab + " Set U4 =3, i11 = '',U5 = null Where I = " + invoice.generalInvoiceInfo.transactionUuid + "";
+                                    sql = "Update " + TrTab + " Set U4 =3, i11 = '',U5 = null Where I = " + invoices.commonInvoiceInputs[0].generalInvoiceInfo.transactionUuid + "";
                                     long rowAffectedToken = 0;
                                     if (sql != "")
                                     {

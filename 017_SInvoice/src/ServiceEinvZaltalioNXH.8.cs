@@ -457,8 +457,8 @@ namespace SInvoice
                     item.posn = RS.Fields["POSN"].Value is DBNull ? "" : RS.Fields["POSN"].Value.ToString();
                     item.seriNo = RS.Fields["SeriNo"].Value is DBNull ? "" : RS.Fields["SeriNo"].Value.ToString();
                     item.InvNo = RS.Fields["InvNo"].Value is DBNull ? "" : RS.Fields["InvNo"].Value.ToString();
-                    // G_S must be integer text. Anything else throws, and the catch returns the
-                    // rows read before it.
+                    // G_S must be integer text. Anything else throws, and the catch closes RS
+                    // and passes the error on.
                     item.g_S = RS.Fields["G_S"].Value is DBNull ? 0 : Int64.Parse(RS.Fields["G_S"].Value.ToString());
                     item.print = RS.Fields["PR"].Value is DBNull ? "" : RS.Fields["PR"].Value.ToString();
                     data.Add(item);
@@ -471,6 +471,7 @@ namespace SInvoice
             {
                 Console.WriteLine(e2);
                 if (RS.State != (int)ADODB.ObjectStateEnum.adStateClosed) RS.Close();
+                throw;
             }
 
             return data;

@@ -692,6 +692,7 @@ namespace SInvoice
             catch (System.Exception e)
             {
                 System.Console.WriteLine(e);
+                throw;
             }
             finally { if (RS.State != 0) RS.Close(); }
 
@@ -959,6 +960,7 @@ namespace SInvoice
                     invInfo.buyerInfo.buyerEmail = RS.Fields["CusEmail"].Value is DBNull ? "" : RS.Fields["CusEmail"].Value.ToString();
                     if (string.IsNullOrEmpty(invInfo.buyerInfo.buyerAddressLine)) invInfo.buyerInfo.buyerNotGetInvoice = 1;
 
+                    payment = new Model.PaymentMethodName();
                     payment.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
                     List<Model.PaymentMethodName> lstPayment = new List<Model.PaymentMethodName>();
                     lstPayment.Add(payment);
@@ -1042,6 +1044,7 @@ namespace SInvoice
                 //Gửi request hóa đơn
                 if (minvoice.commonInvoiceInputs.Count > 0)
                 {
+                    invInfo = minvoice.commonInvoiceInputs[0];
                     string head = "";
                     if (this.serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                     {
@@ -1172,7 +1175,7 @@ namespace SInvoice
                         Log.AppendLine("invoiceSeries " + invInfo.generalInvoiceInfo.invoiceSeries);
                         string reservationCode = res1.result.reservationCode;
                         int mTt = 0;
-                        switch (payment.paymentMethodName)
+                        switch (invInfo.payments[0].paymentMethodName)
                         {
                             case "TM":
                                 mTt = 1;
@@ -1614,6 +1617,7 @@ namespace SInvoice
                         catch (Exception ex)
                         {
                         }
+                        payment = new Model.PaymentMethodName();
                         payment.paymentMethodName = RS.Fields["PAYMETHOD"].Value is DBNull ? "" : RS.Fields["PAYMETHOD"].Value.ToString();
                         List<Model.PaymentMethodName> lstPayment = new List<Model.PaymentMethodName>();
                         lstPayment.Add(payment);
@@ -1738,6 +1742,7 @@ namespace SInvoice
 
                     if (minvoice.commonInvoiceInputs.Count > 0)
                     {
+                        invoiceInfo = minvoice.commonInvoiceInputs[0];
                         string head = "";
                         if (this.serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                         {
@@ -1887,7 +1892,7 @@ namespace SInvoice
                             Log.AppendLine("invoiceSeries " + invoiceInfo.generalInvoiceInfo.invoiceSeries);
                             string reservationCode = res1.result.reservationCode;
                             int mTt = 0;
-                            switch (payment.paymentMethodName)
+                            switch (invoiceInfo.payments[0].paymentMethodName)
                             {
                                 case "TM":
                                     mTt = 1;
@@ -2849,6 +2854,8 @@ namespace SInvoice
             catch (System.Exception e)
             {
                 System.Console.WriteLine(e);
+                if (RS.State != 0) RS.Close();
+                throw;
             }
             return listInvoiceInfo;
         }
@@ -3125,13 +3132,13 @@ namespace SInvoice
             tmp = Operators.SubtractObject(tmp, checked(_h * 3600));
             int _m = Conversions.ToInteger(Conversion.Int(Operators.DivideObject(tmp, 60)));
             _Y = checked(_Y + 1976);
-            return Conversions.ToString(_Y) + "-" + ((_M < 10) ? ("0" + Conversions.ToString(_M)) : Conversions.ToString(_M)) + "-" + Conversions.ToString(_D) + "T" + ((_h < 10) ? ("0" + Conversions.ToString(_h)) : Conversions.ToString(_h)) + ":" + Strings.Right("0" + Conversions.ToString(_m), 2) + ":00+07:00";
+            return Conversions.ToString(_Y) + "-" + ((_M < 10) ? ("0" + Conversions.ToString(_M)) : Conversions.ToString(_M)) + "-" + ((_D < 10) ? ("0" + Conversions.ToString(_D)) : Conversions.ToString(_D)) + "T" + ((_h < 10) ? ("0" + Conversions.ToString(_h)) : Conversions.ToString(_h)) + ":" + Strings.Right("0" + Conversions.ToString(_m), 2) + ":00+07:00";
 
         }
 
         public static string TotalMilliseconds(object longDate)
         {
-            string rs = (((long)DateTime.ParseExact(DateTimeStr(longDate), "yyyy/MM/dd HH:mm:ss", CultureInfo.CurrentCulture).Subtract(new System.DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds - 25200000) + "");
+            string rs = (((long)DateTime.ParseExact(DateTimeStr(longDate), "yyyy/MM/dd HH:mm:ss", CultureInfo.InvariantCulture).Subtract(new System.DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds - 25200000) + "");
             return rs;
         }
 
