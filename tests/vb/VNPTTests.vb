@@ -74,6 +74,15 @@ Public Class VNPTTests
     End Sub
 
     <Fact>
+    Public Sub DecreeFormIsForTheListedCompaniesOnly()
+        ' Company 101 is not company 1011 of the list: its lines keep the classic totals without tax.
+        Db.Exec("Insert Into MD.sysparams (c, sysvalue, paramclass) Values ('einv_nd123_list_Company', '1011,205', '79')")
+        Assert.StartsWith("OKH|", Page("variant=ES&do=create&B=112&wshift=2"))
+        Db.Exec("Delete From MD.sysparams Where C='einv_nd123_list_Company'")
+        Assert.Contains("<Total>100000</Total>", WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=ES&do=export&B=112"))))
+    End Sub
+
+    <Fact>
     Public Sub UsedUpRangeMovesToTheBackupSerial()
         Db.Exec("Update EINVSeri Set C='BB/24E' Where POS=5")
         Assert.StartsWith("OKH|1/001|BB/24E|", Page("variant=ES&do=create&B=105&wshift=2"))
@@ -97,6 +106,13 @@ Public Class VNPTTests
         Assert.StartsWith("4|", Page("variant=ES&do=check&B=107", "6"))
         Assert.StartsWith("ERRH|1|", Page("variant=SEL&do=create&B=107&wshift=3", "6"))
         Assert.Equal("3|EINVERROR|HD107|false", Row(107))
+        ' The services that check first answer the check's error instead of an empty text.
+        Assert.StartsWith("ERR|4|", Page("variant=ES&do=create&B=107&wshift=3", "6"))
+        Assert.StartsWith("ERR|4|", Page("variant=TNNQ&do=create&B=107&wshift=3", "6"))
+        ' A refused invoice's description with an apostrophe is written back with its error.
+        Db.Exec("Update T2011 Set DstID=6, WShift=3, N='Bill''s 111' Where B=111")
+        Page("variant=ERP&do=create&B=111&wshift=3", "6")
+        Assert.StartsWith("3|EINVERROR|Bill's 111|", Row(111))
         Assert.Equal("Company A|5 Road|a@x.vn", Page("variant=ES&do=mst&mst=0101999"))
         Assert.Equal("", Page("variant=SEL&do=mst&mst=none"))
     End Sub
