@@ -36,7 +36,7 @@ INSERT INTO md.rptsql (c, n, grp, stmt) VALUES ('EINV_VIETTEL', '411,412,413', '
  'Select TR.B, TR.I As InvID, TR.I As RefKey, P.C As PCode, P.N As PName, ''L'' As PUnit, TR.i1 As PPrice, TR.i6 As PQty, TR.i3*100 As VatPerc,
   TR.DispAmt-TR.Amt As PVat, TR.Amt As PAmount, TR.DispAmt As PTotal, TR.D As DocDate, ''TM/CK'' As PAYMETHOD, Coalesce(TR.i16, '''') As Buyer,
   Coalesce(TR.i13, C0.N, '''') As CusName, Coalesce(TR.i14, '''') As CusTaxCode, Coalesce(TR.i15, '''') As CusAddr, '''' As CusPhone, Coalesce(TR.i17, '''') As CusEmail,
-  TR.N As SOHD, TR.D As NGAYHD
+  TR.N As SOHD, TR.D As NGAYHD, TR.B As DocNo, TR.Dir As PDir, '''' As cusBankName, '''' As cusBankNo
   From [=TRTAB] TR Inner Join MD.P P On TR.WaterID=P.I Left Join MD.Customer C0 On TR.SrcID=C0.I
   Where TR.B=[=BATCH] And TR.ET=3 Order By TR.I');
 -- The POS's invoiced batches as the reconciliation reads them (local rows, sql=EINV_LOCAL).

@@ -54,6 +54,9 @@ Public Class ViettelTests
         ' A batch field is taken as a number, as the VNPT page takes it.
         Assert.Matches("^\w+\|\|2\|\|\|\|true\|\|0\|\|", Page("service=EINV&do=createsql&tt=411&B=504x&template=1/001&seri=K24TBB&sql=EINV_VIETTEL"))
         Assert.Equal("0|K24TBB|2", Row(504))
+        ' NXH publishes from the same data query when the service does not hold the batch yet.
+        Assert.Matches("^\w+\|\|\d+\|\|\|\|true\|\|", Page("service=NXH&do=createidlog&tt=411&B=505&template=1/001&seri=K24TAA&sql=EINV_VIETTEL"))
+        Assert.Matches("^0\|K24TAA\|\d+$", Row(505))
         Dim pdf As String = System.Text.Encoding.ASCII.GetString(WebContext.ResponseBytes(Context("service=EINV&do=pdf&inv=K24TBB1&template=1/001&B=500")))
         Assert.StartsWith("%PDF", pdf)
         Assert.Contains("K24TBB1", pdf)
