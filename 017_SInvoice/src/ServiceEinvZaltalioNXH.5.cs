@@ -38,17 +38,17 @@ namespace SInvoice
                 Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " sqlCommandT: \r\n " + sqlCommandt);
 
                 RS2.Open(sqlCommandt);
-                string sqlSelectSeri = "0", sInvNumber = "", b, sInvSeri="", sInvNumbe = "", vInvDate="", vIssueDate="",U5=" ";
+                string invLineID = "0", sInvSeries = "", invNumberFull, sDocN="", sInvNumber = "", vInvDate="", vIssueDate="",U5=" ";
                 long L=0;
                 string V="T2011";
                 if (!RS2.EOF)
                 {
 
-                    sInvSeri = RS2.Fields["N"].Value is DBNull ? "" : RS2.Fields["N"].Value.ToString();
-                    sqlSelectSeri = RS2.Fields["InvID"].Value is DBNull ? "0" : RS2.Fields["InvID"].Value.ToString();
-                    sInvNumber = RS2.Fields["InvSeri"].Value is DBNull ? "" : RS2.Fields["InvSeri"].Value.ToString();
-                    sInvNumbe = RS2.Fields["InvNumber"].Value is DBNull ? "" : RS2.Fields["InvNumber"].Value.ToString();
-                    b = sInvNumber + sInvNumbe;
+                    sDocN = RS2.Fields["N"].Value is DBNull ? "" : RS2.Fields["N"].Value.ToString();
+                    invLineID = RS2.Fields["InvID"].Value is DBNull ? "0" : RS2.Fields["InvID"].Value.ToString();
+                    sInvSeries = RS2.Fields["InvSeri"].Value is DBNull ? "" : RS2.Fields["InvSeri"].Value.ToString();
+                    sInvNumber = RS2.Fields["InvNumber"].Value is DBNull ? "" : RS2.Fields["InvNumber"].Value.ToString();
+                    invNumberFull = sInvSeries + sInvNumber;
 
                     string sInvDate = RS2.Fields["InvDate"].Value is DBNull ? "" : RS2.Fields["InvDate"].Value.ToString();
                     vInvDate = (serviceVersion== VIETTEL_SERVICE_VERSION.V2) 
@@ -87,7 +87,7 @@ namespace SInvoice
 
                     #endregion
 
-                    string transactionUuid = GenerateUUID(sqlSelectSeri);
+                    string transactionUuid = GenerateUUID(invLineID);
                     Console.WriteLine(transactionUuid);
                     string jsonParamsearchbytransactionid = "supplierTaxCode=" +
                                 System.Web.HttpUtility.UrlEncode(taxCode) +
@@ -134,12 +134,12 @@ namespace SInvoice
                         if (isCancel)
                         {
                             _ErrorNumber = 0;
-                            es = "||||||true||00||Hoá đơn điện tử " + b + " đã huỷ. ";
+                            es = "||||||true||00||Hoá đơn điện tử " + invNumberFull + " đã huỷ. ";
                             try
                             {
                                 sIssueDate = res1.result[0].issueDate;
                                 long issueAYDate = Utils.ViettelDateToAYDate(long.Parse(sIssueDate.ToString()));
-                                sqlCommandT = "Update T2011 Set U4 = 0, i12 = '" + res1.result[0].invoiceNo.Substring(6).ToString().Replace("'", "''") + "', i11 = '" + res1.result[0].invoiceNo.Substring(0, 6).Replace("'", "''") + "',U5 = '" + (res1.result[0].reservationCode ?? "").Replace("'", "''") + "',i5 = " + issueAYDate.ToString() + " Where I In (" + sqlSelectSeri + ") And ET = 3";
+                                sqlCommandT = "Update T2011 Set U4 = 0, i12 = '" + res1.result[0].invoiceNo.Substring(6).Replace("'", "''") + "', i11 = '" + res1.result[0].invoiceNo.Substring(0, 6).Replace("'", "''") + "',U5 = '" + (res1.result[0].reservationCode ?? "").Replace("'", "''") + "',i5 = " + issueAYDate.ToString() + " Where I In (" + invLineID + ") And ET = 3";
                                 Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Hóa đơn đã tồn tại ở trạng thái hủy \r\n ");
                             }
                             catch { }
@@ -148,7 +148,7 @@ namespace SInvoice
                         {
                             sIssueDate = res1.result[0].issueDate;
                             long issueAYDate = Utils.ViettelDateToAYDate(long.Parse(sIssueDate.ToString()));
-                            sqlCommandT = "Update T2011 Set U4 = 0, i12 = '" + res1.result[0].invoiceNo.Substring(6).ToString().Replace("'", "''") + "', i11 = '" + res1.result[0].invoiceNo.Substring(0, 6).Replace("'", "''") + "',U5 = '" + (res1.result[0].reservationCode ?? "").Replace("'", "''") + "',i5 = " + issueAYDate.ToString() + " Where I In (" + sqlSelectSeri + ") And ET = 3";
+                            sqlCommandT = "Update T2011 Set U4 = 0, i12 = '" + res1.result[0].invoiceNo.Substring(6).Replace("'", "''") + "', i11 = '" + res1.result[0].invoiceNo.Substring(0, 6).Replace("'", "''") + "',U5 = '" + (res1.result[0].reservationCode ?? "").Replace("'", "''") + "',i5 = " + issueAYDate.ToString() + " Where I In (" + invLineID + ") And ET = 3";
                             Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Hóa đơn đã tồn tại ở trạng thái lưu hành \r\n " + sqlCommandT);
                             es = "||||||true||00||Đã cập nhật hóa đơn điện tử ";
                         }
@@ -157,7 +157,7 @@ namespace SInvoice
                             Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Response: \r\n " + res);
                             es = "||||||false||" + res1.errorCode + "||" + res1.description;
 
-                            sqlCommandT = "Update T2011 Set U4 = 3 Where I In (" + sqlSelectSeri + ") And ET = 3";
+                            sqlCommandT = "Update T2011 Set U4 = 3 Where I In (" + invLineID + ") And ET = 3";
 
                         }
                         else if (res1.errorCode == "UnAuthorize")//nếu chưa phát hành và lỗi -> bỏ qua lần này
@@ -165,7 +165,7 @@ namespace SInvoice
                             Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Response: \r\n " + res);
                             es = "||||||false||" + res1.errorCode + "||Kiểm tra lại user pass service";
 
-                            sqlCommandT = "Update T2011 Set U4 = 3 Where I In (" + sqlSelectSeri + ") And ET = 3";
+                            sqlCommandT = "Update T2011 Set U4 = 3 Where I In (" + invLineID + ") And ET = 3";
 
                         }
                         else
@@ -195,7 +195,7 @@ namespace SInvoice
                     }
                     catch (Exception e1)
                     {
-                        string com = "Update " + TrTab + " Set U4 = 3 Where I In (" + sqlSelectSeri + ") And ET = 3 And U4 is null";
+                        string com = "Update " + TrTab + " Set U4 = 3 Where I In (" + invLineID + ") And ET = 3 And U4 is null";
                         bool reT = true;
                         string strErT = "";
                         string getAT = "";

@@ -12,17 +12,17 @@ namespace SInvoice {
         /// </summary>
         public static string DateTimeStrVN(object tmp) {
             if (tmp is System.DBNull) return "";
-            int day = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 35942400L)));
-            tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(day * 35942400L));
+            int yearOffset = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 35942400L)));
+            tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(yearOffset * 35942400L));
             int month = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 2764800)));
             tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(month * 2764800));
-            int date = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 86400)));
-            tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(date * 86400));
+            int day = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 86400)));
+            tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(day * 86400));
             int hour = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 3600)));
             tmp = Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(tmp, checked(hour * 3600));
             int minutes = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Microsoft.VisualBasic.Conversion.Int(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(tmp, 60)));
-            int year = checked(day + 1976);
-            return Microsoft.VisualBasic.CompilerServices.Conversions.ToString(year) + "-" + ((month < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(month) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(month)) + "-" + ((date < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(date) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(date)) + "T" + ((hour < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(hour) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(hour)) + ":" + Microsoft.VisualBasic.Strings.Right("0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(minutes), 2) + ":00+07:00";
+            int year = checked(yearOffset + 1976);
+            return Microsoft.VisualBasic.CompilerServices.Conversions.ToString(year) + "-" + ((month < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(month) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(month)) + "-" + ((day < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(day) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(day)) + "T" + ((hour < 10) ? "0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(hour) : Microsoft.VisualBasic.CompilerServices.Conversions.ToString(hour)) + ":" + Microsoft.VisualBasic.Strings.Right("0" + Microsoft.VisualBasic.CompilerServices.Conversions.ToString(minutes), 2) + ":00+07:00";
         }
 
         /// <summary>
@@ -42,24 +42,24 @@ namespace SInvoice {
         /// </summary>
         public static string DateTimeStr(object longDate) {
             if (longDate == null) return "";
-            long meendate = long.Parse(longDate.ToString());
+            long packed = long.Parse(longDate.ToString());
 
-            int day = (int)(meendate / 35942400L);
-            meendate -= day * 35942400;
+            int year = (int)(packed / 35942400L);
+            packed -= year * 35942400;
 
-            int month = (int)(meendate / 2764800L);
-            meendate -= month * 2764800;
+            int month = (int)(packed / 2764800L);
+            packed -= month * 2764800;
 
-            int date = (int)(meendate / 86400L);
-            meendate -= date * 86400;
+            int day = (int)(packed / 86400L);
+            packed -= day * 86400;
 
-            int hour = (int)(meendate / 3600L);
-            meendate -= hour * 3600;
+            int hour = (int)(packed / 3600L);
+            packed -= hour * 3600;
 
-            int minutes = (int)(meendate / 60L);
+            int minutes = (int)(packed / 60L);
 
-            day += 1976;
-            return day.ToString() + "/" + ((month >= 10) ? month.ToString() : ("0" + month)) + "/" + ((date >= 10) ? date.ToString() : ("0" + date)) + " " + ((hour >= 10) ? hour.ToString() : ("0" + hour)) + ":" + ((minutes >= 10) ? minutes.ToString() : ("0" + minutes)) + ":00";
+            year += 1976;
+            return year.ToString() + "/" + ((month >= 10) ? month.ToString() : ("0" + month)) + "/" + ((day >= 10) ? day.ToString() : ("0" + day)) + " " + ((hour >= 10) ? hour.ToString() : ("0" + hour)) + ":" + ((minutes >= 10) ? minutes.ToString() : ("0" + minutes)) + ":00";
         }
         
         /// <summary>
