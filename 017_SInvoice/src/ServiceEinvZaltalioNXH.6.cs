@@ -97,7 +97,7 @@ namespace SInvoice
                         {
                             // lineNumber is 1-based and starts again at 1 for each RefKey group,
                             // because rowNumber is reset when the group changes.
-                            rowNumber = ++rowNumber;
+                            ++rowNumber;
                             ItemInfo item = new ItemInfo
                             {
                                 lineNumber = rowNumber,

@@ -264,8 +264,7 @@ namespace SInvoice
                         {
 
                             isInvoiceTransactionUuID = 1;
-                            List<Result> invoiceGetRpt = new List<Result>();
-                            invoiceGetRpt = responseRPdemo.result;
+                            List<Result> invoiceGetRpt = responseRPdemo.result;
 
                             String sDate = BOSL.localsetting.AyDate();
                             long ayDatCUR = BOSL.localsetting.DateParse(ref sDate);
@@ -274,7 +273,7 @@ namespace SInvoice
                             // invoiceNo is split as 6 characters of series plus the number. For
                             // example, "K23TAA0000123" gives series "K23TAA" and number "0000123".
                             // A value shorter than 6 characters throws and reports 999.
-                            sysNumner = invoiceGetRpt[0].invoiceNo.Substring(6).ToString();
+                            sysNumner = invoiceGetRpt[0].invoiceNo.Substring(6);
                             sysSeri = invoiceGetRpt[0].invoiceNo.Substring(0, 6);
                             sysReCode = invoiceGetRpt[0].reservationCode;
                             sysTemplateCode = invoiceGetRpt[0].templateCode;

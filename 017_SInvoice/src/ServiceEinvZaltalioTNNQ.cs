@@ -1387,7 +1387,7 @@ namespace SInvoice
                             try
                             {
                                 invEinvUrl = Utils.ViettelDateToAYDate(long.Parse(par.result[0].issueDate)).ToString(CultureInfo.InvariantCulture);
-                                sqlCommandUpdateT = "Update T2011 Set U4 = 0, i12 = '" + SqlText(par.result[0].invoiceNo.Substring(6).ToString()) + "', i11 = '" + SqlText(par.result[0].invoiceNo.Substring(0, 6)) + "',U5 = '" + SqlText(par.result[0].reservationCode) + "',i5 = " + invEinvUrl + " Where I In (" + RefKey1 + ") And ET = 3";
+                                sqlCommandUpdateT = "Update T2011 Set U4 = 0, i12 = '" + SqlText(par.result[0].invoiceNo.Substring(6)) + "', i11 = '" + SqlText(par.result[0].invoiceNo.Substring(0, 6)) + "',U5 = '" + SqlText(par.result[0].reservationCode) + "',i5 = " + invEinvUrl + " Where I In (" + RefKey1 + ") And ET = 3";
                                 
                                 Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Hóa đơn đã tồn tại ở trạng thái hủy \r\n ");
                             }
@@ -1399,7 +1399,7 @@ namespace SInvoice
                         else if (string.IsNullOrEmpty(par.errorCode))
                         {
                             invEinvUrl = Utils.ViettelDateToAYDate(long.Parse(par.result[0].issueDate)).ToString(CultureInfo.InvariantCulture);
-                            sqlCommandUpdateT = "Update T2011 Set U4 = 0, i12 = '" + SqlText(par.result[0].invoiceNo.Substring(6).ToString()) + "', i11 = '" + SqlText(par.result[0].invoiceNo.Substring(0, 6)) + "',U5 = '" + SqlText(par.result[0].reservationCode) + "',i5 = " + invEinvUrl + " Where I In (" + RefKey1 + ") And ET = 3";
+                            sqlCommandUpdateT = "Update T2011 Set U4 = 0, i12 = '" + SqlText(par.result[0].invoiceNo.Substring(6)) + "', i11 = '" + SqlText(par.result[0].invoiceNo.Substring(0, 6)) + "',U5 = '" + SqlText(par.result[0].reservationCode) + "',i5 = " + invEinvUrl + " Where I In (" + RefKey1 + ") And ET = 3";
                             Log.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z >> ") + " Hóa đơn đã tồn tại ở trạng thái lưu hành \r\n " + sqlCommandUpdateT);
                             ret = "||||||true||00||Đã cập nhật hóa đơn điện tử ";
                         }
