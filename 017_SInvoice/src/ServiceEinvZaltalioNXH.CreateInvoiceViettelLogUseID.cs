@@ -169,60 +169,60 @@ namespace SInvoice
                     taxBreakDown.taxAmount = TaxAmount;
                     ListTaxBreak.Add(taxBreakDown);
                     invoice.taxBreakdowns = ListTaxBreak;
-                    List<Model.Metadata> vitae = new List<Metadata>();
-                    Model.Metadata data = new Metadata();
-                    data.invoiceCustomFieldId = 963;
-                    data.keyTag = "contractNo";
-                    data.stringValue = RS.Fields["SOHD"].Value is DBNull ? "" : RS.Fields["SOHD"].Value.ToString();
+                    List<Model.Metadata> metadata = new List<Metadata>();
+                    Model.Metadata contractNo = new Metadata();
+                    contractNo.invoiceCustomFieldId = 963;
+                    contractNo.keyTag = "contractNo";
+                    contractNo.stringValue = RS.Fields["SOHD"].Value is DBNull ? "" : RS.Fields["SOHD"].Value.ToString();
 
-                    data.keyLabel = "Số hợp đồng";
-                    data.valueType = "text";
-                    data.isRequired = false;
-                    data.isSeller = false;
-                    vitae.Add(data);
+                    contractNo.keyLabel = "Số hợp đồng";
+                    contractNo.valueType = "text";
+                    contractNo.isRequired = false;
+                    contractNo.isSeller = false;
+                    metadata.Add(contractNo);
 
-                    Model.Metadata data1 = new Metadata();
-                    data1.invoiceCustomFieldId = 964;
-                    data1.keyTag = "contractDate";
-                    data1.keyLabel = "Ngày hợp đồng";
-                    data1.valueType = "text";
-                    data1.isRequired = false;
-                    data1.isSeller = false;
+                    Model.Metadata contractDate = new Metadata();
+                    contractDate.invoiceCustomFieldId = 964;
+                    contractDate.keyTag = "contractDate";
+                    contractDate.keyLabel = "Ngày hợp đồng";
+                    contractDate.valueType = "text";
+                    contractDate.isRequired = false;
+                    contractDate.isSeller = false;
                     try
                     {
-                        string data_duoc_ra = "0";
+                        string contractDateText = "0";
                         if (RS.Fields["NGAYHD"].Value != DBNull.Value)
-                            data_duoc_ra = RS.Fields["NGAYHD"].Value.ToString().Split('.')[0];
-                        data1.stringValue = DateTime.Parse(DateTimeStrVN(long.Parse(data_duoc_ra))).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture);
+                            contractDateText = RS.Fields["NGAYHD"].Value.ToString().Split('.')[0];
+                        contractDate.stringValue = DateTime.Parse(DateTimeStrVN(long.Parse(contractDateText))).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture);
                     }
                     catch (Exception)
                     {
-                        data1.dateValue = 0;
+                        contractDate.dateValue = 0;
                     }
 
-                    vitae.Add(data1);
+                    metadata.Add(contractDate);
                     List<Model.Metadata> metadataV2 = new List<Metadata>(listMetadataAddon);
                     if (isGetNumberPlate || isGetNumberPlateMisa)
                     {
                         // số xe của customer
                         try
                         {
-                            Model.Metadata lcsPlt = new Metadata();
-                            lcsPlt.keyTag = isGetNumberPlate ? "LicensePlates" : "CustomField2";
-                            lcsPlt.invoiceCustomFieldId = 964;
-                            lcsPlt.stringValue = RS.Fields["numberPlate"].Value is DBNull ? "" : RS.Fields["numberPlate"].Value.ToString();
-                            lcsPlt.keyLabel = "Biển số xe";
-                            lcsPlt.valueType = "text";
-                            lcsPlt.isRequired = false;
-                            lcsPlt.isSeller = false;
+                            Model.Metadata numberPlate = new Metadata();
+                            numberPlate.keyTag = isGetNumberPlate ? "LicensePlates" : "CustomField2";
+                            numberPlate.invoiceCustomFieldId = 964;
+                            numberPlate.stringValue = RS.Fields["numberPlate"].Value is DBNull ? "" : RS.Fields["numberPlate"].Value.ToString();
+                            numberPlate.keyLabel = "Biển số xe";
+                            numberPlate.valueType = "text";
+                            numberPlate.isRequired = false;
+                            numberPlate.isSeller = false;
 
                             if (serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                             {
-                                vitae.Add(lcsPlt);
+                                metadata.Add(numberPlate);
                             }
                             if (serviceVersion == VIETTEL_SERVICE_VERSION.V2)
                             {
-                                metadataV2.Add(lcsPlt);
+                                metadataV2.Add(numberPlate);
                             }
                         }
                         catch (Exception w)
@@ -234,7 +234,7 @@ namespace SInvoice
 
                     if (serviceVersion == VIETTEL_SERVICE_VERSION.V1)
                     {
-                        invoice.metadata = vitae;
+                        invoice.metadata = metadata;
                     }
                     if (serviceVersion == VIETTEL_SERVICE_VERSION.V2)
                     {
