@@ -771,7 +771,7 @@ namespace BRITENIX.Tools.VNPT
                                     }
                                 }
                             }
-                            sqlCommand2 = "Update " + TrTab + " Set U4=" + token + ",i11='EINVERROR',i12='" + (_err ?? "").Replace("'", "''") + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
+                            sqlCommand2 = "Update " + TrTab + " Set U4=" + token + ",i11='EINVERROR',i12='" + _err.Replace("'", "''") + "', i17 =N'" + einvPattern + "', i19=N'" + _invKey + "' Where I In ("+ _key +")";
 
                         }
                     }
