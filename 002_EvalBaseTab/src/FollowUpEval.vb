@@ -34,7 +34,7 @@ Public Class FollowUpEval
             Case "WSHIFTSTAFF"
             Case "S212.S3CARD"
                 If oldEditID <> "" Then
-                    RS.Open(QryCheckRW("Select I From " & dbtab & " Where EXPIRES<=" & SQLgetDate() & " And CARDSTATUS<1 And I=" & oldEditID))
+                    RS.Open(QryCheckRW("Select I From " & dbtab & " Where EXPIRES<=" & SQLgetDate() & " And CARDSTATUS<1 And I='" & Replace(oldEditID, "'", "''") & "'"))
                     If Not RS.EOF Then
                         ErrS = "Thẻ đã hết hạn sử dụng. Không được phép thay đổi thông tin!"
                     End If
@@ -70,7 +70,7 @@ Public Class PostEval
             Case "WSHIFTSTAFF"
             Case "S212.S3CARD"
                 If oldEditID <> "" Then
-                    RS.Open(QryCheckRW("Select I From " & dbtab & " Where EXPIRES<=" & SQLgetDate() & " And CARDSTATUS<1 And I=" & oldEditID))
+                    RS.Open(QryCheckRW("Select I From " & dbtab & " Where EXPIRES<=" & SQLgetDate() & " And CARDSTATUS<1 And I='" & Replace(oldEditID, "'", "''") & "'"))
                     If Not RS.EOF Then
                         s1 = "Thẻ đã hết hạn sử dụng. Không được phép thay đổi thông tin!"
                     End If
