@@ -28,11 +28,13 @@ Public Module CallCenter
 
         ' A new call replaces the previous one for this staff member, read or not, and marks it
         ' unread.
+        SyncLock CallCenterSessions
         If CallCenterSessions.ContainsKey(sNewKey) Then
             CallCenterSessions(sNewKey) = e
         Else
             CallCenterSessions.Add(sNewKey, e)
         End If
+        End SyncLock
     End Sub
 
     Public Sub CallCenterReadCall(ByVal staffID As String, ByRef custTel As String, ByRef callTime As Int64)
@@ -44,6 +46,7 @@ Public Module CallCenter
         custTel = ""
         sNewKey = HashKey(staffID)
 
+        SyncLock CallCenterSessions
         If CallCenterSessions.ContainsKey(sNewKey) Then
             e = CType(CallCenterSessions.Item(sNewKey), CallCenterRec)
             If e.isRead = False Then
@@ -59,19 +62,22 @@ Public Module CallCenter
                 CallCenterSessions(sNewKey) = e
             End If
         End If
+        End SyncLock
     End Sub
 
     Public Function CallCenterSessionInfo() As String
         Dim de As DictionaryEntry, e As CallCenterRec
         Dim sRet As String = ""
 
+        SyncLock CallCenterSessions
         For Each de In CallCenterSessions
             e = CType(de.Value, CallCenterRec)
-            sRet &= "<tr><td>" & e.staffID & _
-                "<td>" & e.custTel & _
+            sRet &= "<tr><td>" & System.Net.WebUtility.HtmlEncode(e.staffID) & _
+                "<td>" & System.Net.WebUtility.HtmlEncode(e.custTel) & _
                 "<td>" & DateTimeStrVN(e.callTime) & _
                 "<td>" & e.isRead
         Next de
+        End SyncLock
 
         Return sRet
     End Function
