@@ -167,7 +167,7 @@ Public Module TR1
                     If j > 0 Then
                         ix = Mid(s, i + 2, j - i - 2)
                         s = Replace(s, "&#" & ix & ";", "\u" & Right("00" & Hex(ix), 4), 1, 1, CompareMethod.Text)
-                        i = InStr(j + 1, s, "&#")
+                        i = InStr(i + 1, s, "&#")
                     Else
                         i = InStr(i + 2, s, "&#")
                     End If

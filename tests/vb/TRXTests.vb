@@ -25,6 +25,7 @@ Public Class TRXTests
                      TR1.BuildActbVar(Db.NewRS(), "f", "MD.P", "", ""))
         Assert.Equal("<script language='javascript'>var fMDP_text = new Array("""", ""DO - Diesel"");</script>", TR1.BuildActbVar(Db.NewRS(), "f", "MD.P", "", "N Like 'Di%'"))
         Assert.Equal("<script language='javascript'>var gx_text = new Array("""", ""2 - Gasoline"");</script>", TR1.BuildActbVar(Db.NewRS(), "g", "x", "Select I, N From MD.P Where I=2", "ignored"))
+        Assert.Equal("<script language='javascript'>var gx_text = new Array("""", ""KO - L\u1EA7\u1ED9"");</script>", TR1.BuildActbVar(Db.NewRS(), "g", "x", "Select 'KO', 'L&#7847;&#7897;'", ""))
         Assert.Equal("<script language='javascript'>var fMDP_text = new Array("""", ""A - x"", ""B - it\'s"");</script>", TR1.BuildActbVarStr("f", "MD.P", "A||B", "x||it's"))
     End Sub
 
