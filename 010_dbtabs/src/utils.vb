@@ -120,7 +120,7 @@ Public Module utils
             For i = 0 To UBound(declaredsearchCols)
                 If Left(declaredsearchCols(i), 1) = "$" Then
                     declaredsearchCols(i) = ParseCharIndex(Right(declaredsearchCols(i), Len(declaredsearchCols(i)) - 1))
-                    qry_tmp = qry_tmp & Replace(declaredsearchCols(i), "[=]", searchlisttmp) & " Or "
+                    qry_tmp = qry_tmp & Replace(declaredsearchCols(i), "[=]", Replace(searchlisttmp, "'", "''")) & " Or "
                 Else
                     qry_tmp = qry_tmp & SQLInStr(curTabAlias & declaredsearchCols(i), searchlisttmp) & " Or "
                 End If

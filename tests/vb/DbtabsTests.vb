@@ -59,6 +59,9 @@ Public Class DbtabsTests
         BuildSearchQry(tail, "C^$CharIndex('[=]', Keywords)>0", "", "Issue", "oil")
         Assert.Equal(" Where (CharIndex(Upper(N'oil'), Upper(Issue.C))>0 Or CharIndex('oil', Keywords)>0)", tail)
         Db.Connect().Execute("Select I From Issue" & tail)
+        tail = ""
+        BuildSearchQry(tail, "$CharIndex('[=]', Keywords)>0", "", "Issue", "Hai's")
+        Db.Connect().Execute("Select I From Issue" & tail)
     End Sub
 
     <Fact>
