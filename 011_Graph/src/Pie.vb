@@ -57,6 +57,7 @@ Public Class Pie
         ' lastPercent holds the start angle in degrees of the next slice.
         Dim lastPercent As Integer = 0
         For i As Integer = 0 To UBound(chart)
+            MyBrush.Dispose()
             MyBrush = New SolidBrush(chartColor(i))
             ' The pie is inset 5 px in the WidthPie by HeightPie area. Sweeps are rounded to whole
             ' degrees, so a value whose sweep is fractional leaves a gap or overlap.
@@ -88,6 +89,12 @@ Public Class Pie
         ' sits just under the pie.
         grap.DrawString(txtPie, MyFont, MyBrushText, 10, HeightPie - 5)
 
+        grap.Dispose()
+        MyBrush.Dispose()
+        MyWhiteBrush.Dispose()
+        MyBrushText.Dispose()
+        MyFont.Dispose()
+        MyPen.Dispose()
         Return objBitmap
     End Function
 End Class
