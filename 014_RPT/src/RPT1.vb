@@ -141,6 +141,7 @@ Public Module RPT1
             Select Case Left(VAR, 1)
                 Case "="
                     VALUE = mEvalVar(RS1, Right(VAR, Len(VAR) - 1), mEval, VARIABLES, ValSums)
+                    If Mid(VAR, 2, 1) = "_" OrElse Mid(VAR, 2, 1) = "^" Then VALUE = Replace(VALUE, "'", "''")
                 Case "@"
                     VALUE = VARIABLES(Right(VAR, Len(VAR) - 1))
                 Case "~"
@@ -175,7 +176,7 @@ Public Module RPT1
                                 End If
                                 If VALUE = 0 Then ErrMsg &= "<br><font color='red'>" & lanFetch("RPT_INPUT_DATETIME_FORMAT") & ": " & VARDesc & "!</font><br>"
 
-                            Case "P" : VALUE = CDbl(VALUE) / 100
+                            Case "P" : If IsNumeric(VALUE) Then VALUE = CDbl(VALUE) / 100 Else ErrMsg &= "<br><font color='red'>" & lanFetch("RPT_INPUT_NUMBER_FORMAT") & ": " & VARDesc & "!</font><br>"
                             Case "N", "I" : VALUE = RemNumSepr(VALUE) : If Not IsNumeric(VALUE) Then ErrMsg &= "<br><font color='red'>" & lanFetch("RPT_INPUT_NUMBER_FORMAT") & ": " & VARDesc & "!</font><br>"
                             Case "J", ">"
                                 Dim z As Boolean

@@ -7,6 +7,7 @@ Public Class ReportTests
         Reports.Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
         Reports.Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
         Reports.Store("NOFILE", "")
+        Reports.Store("RATE", "[FORM][%]P[]RATE[][]0[/][/FORM]<table>[T][SQL]Select N From T2011 Where N<>'[==^WHO]' And Amt*[=RATE]>20000 Order By I[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
         Dim section As String = "<table>[T][SQL]Select N, T, Amt From T2011 Where B=1 And N<>'[=CODE]'[/SQL][F]C^-^N[/F][F1]0^0^0[/F1][F2]1^1^1[/F2][SUMCOLSPAN]2[/SUMCOLSPAN]{0}[/T]</table>"
         Reports.Store("SECT3", "[FORM][%].[]CODE[][]10[]20[]50[/][/FORM]<!--JS-->function f(){return 1;}<!--/JS-->" & String.Format(section, "[FINALSUM]FALSE[/FINALSUM]") & String.Format(section, "") & String.Format(section, ""))
     End Sub
@@ -46,6 +47,8 @@ Public Class ReportTests
         Assert.DoesNotContain("PIVOTCOLS", s)
         Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_MANDANTORY") & ":  <font color='blue'>CODE</font>!", Reports.Html("ID=SECT3&formison=1&CODE="))
         Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html(Run & "&MINAMT=abc"))
+        Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html("ID=RATE&formison=1&RATE=abc"))
+        Assert.Contains("<td>S1", Reports.Html("ID=RATE&formison=1&RATE=10&WHO=Hai's"))
     End Sub
 
     <Fact>
