@@ -29,11 +29,11 @@ Public Module CallCenter
         ' A new call replaces the previous one for this staff member, read or not, and marks it
         ' unread.
         SyncLock CallCenterSessions
-        If CallCenterSessions.ContainsKey(sNewKey) Then
-            CallCenterSessions(sNewKey) = e
-        Else
-            CallCenterSessions.Add(sNewKey, e)
-        End If
+            If CallCenterSessions.ContainsKey(sNewKey) Then
+                CallCenterSessions(sNewKey) = e
+            Else
+                CallCenterSessions.Add(sNewKey, e)
+            End If
         End SyncLock
     End Sub
 
@@ -47,21 +47,21 @@ Public Module CallCenter
         sNewKey = HashKey(staffID)
 
         SyncLock CallCenterSessions
-        If CallCenterSessions.ContainsKey(sNewKey) Then
-            e = CType(CallCenterSessions.Item(sNewKey), CallCenterRec)
-            If e.isRead = False Then
-                isSave = True
-                e.isRead = 1
-                custTel = e.custTel
-                callTime = e.callTime
-            End If
+            If CallCenterSessions.ContainsKey(sNewKey) Then
+                e = CType(CallCenterSessions.Item(sNewKey), CallCenterRec)
+                If e.isRead = False Then
+                    isSave = True
+                    e.isRead = 1
+                    custTel = e.custTel
+                    callTime = e.callTime
+                End If
 
-            If isSave Then
-                ' CallCenterRec is a Structure, so e is an unboxed copy; it must be stored back,
-                ' or the call stays unread and is handed out again.
-                CallCenterSessions(sNewKey) = e
+                If isSave Then
+                    ' CallCenterRec is a Structure, so e is an unboxed copy; it must be stored back,
+                    ' or the call stays unread and is handed out again.
+                    CallCenterSessions(sNewKey) = e
+                End If
             End If
-        End If
         End SyncLock
     End Sub
 
@@ -70,13 +70,13 @@ Public Module CallCenter
         Dim sRet As String = ""
 
         SyncLock CallCenterSessions
-        For Each de In CallCenterSessions
-            e = CType(de.Value, CallCenterRec)
-            sRet &= "<tr><td>" & System.Net.WebUtility.HtmlEncode(e.staffID) & _
-                "<td>" & System.Net.WebUtility.HtmlEncode(e.custTel) & _
-                "<td>" & DateTimeStrVN(e.callTime) & _
-                "<td>" & e.isRead
-        Next de
+            For Each de In CallCenterSessions
+                e = CType(de.Value, CallCenterRec)
+                sRet &= "<tr><td>" & System.Net.WebUtility.HtmlEncode(e.staffID) & _
+                    "<td>" & System.Net.WebUtility.HtmlEncode(e.custTel) & _
+                    "<td>" & DateTimeStrVN(e.callTime) & _
+                    "<td>" & e.isRead
+            Next de
         End SyncLock
 
         Return sRet
