@@ -54,35 +54,34 @@ Public Class Pie
         objBitmap = New Bitmap(WidthImage, HeightImage)
         Dim grap As Graphics = Graphics.FromImage(objBitmap)
         grap.FillRectangle(MyWhiteBrush, 0, 0, WidthImage, HeightImage)
-        ' lastPercent holds the start angle in degrees of the next slice.
-        Dim lastPercent As Integer = 0
+        Dim startAngle As Integer = 0
         For i As Integer = 0 To UBound(chart)
             MyBrush.Dispose()
             MyBrush = New SolidBrush(chartColor(i))
             ' The pie is inset 5 px in the WidthPie by HeightPie area. Sweeps are rounded to whole
             ' degrees, so a value whose sweep is fractional leaves a gap or overlap.
-            grap.FillPie(MyBrush, 5, 5, WidthPie - 10, HeightPie - 10, lastPercent, CInt(chart(i) * 3.6))
+            grap.FillPie(MyBrush, 5, 5, WidthPie - 10, HeightPie - 10, startAngle, CInt(chart(i) * 3.6))
 
             ' Mid-angle of the slice: the first slice, 0 to 36, gives 18 and a label at 116,116
             ' when WidthPie is 200.
-            Dim tmp As Integer = CInt(chart(i) * 3.6 / 2) + lastPercent
+            Dim midAngle As Integer = CInt(chart(i) * 3.6 / 2) + startAngle
             Dim x, y As Integer
-            If (tmp >= 0) And (tmp < 90) Then
-                x = CInt(tmp * 0.9) + (WidthPie / 2)
-                y = CInt(tmp * 0.9) + (WidthPie / 2)
-            ElseIf (tmp >= 90) And (tmp < 180) Then
-                x = Abs(tmp - 180) * 0.9
-                y = CInt(Abs(tmp - 180) * 0.9) + (WidthPie / 2)
-            ElseIf (tmp >= 180) And (tmp < 270) Then
-                x = Abs(tmp - 270) * 0.9
-                y = Abs(tmp - 270) * 0.9
-            ElseIf (tmp >= 270) Then
-                x = CInt(Abs(tmp - 360) * 0.9) + (WidthPie / 2)
-                y = Abs(tmp - 360) * 0.9
+            If (midAngle >= 0) And (midAngle < 90) Then
+                x = CInt(midAngle * 0.9) + (WidthPie / 2)
+                y = CInt(midAngle * 0.9) + (WidthPie / 2)
+            ElseIf (midAngle >= 90) And (midAngle < 180) Then
+                x = Abs(midAngle - 180) * 0.9
+                y = CInt(Abs(midAngle - 180) * 0.9) + (WidthPie / 2)
+            ElseIf (midAngle >= 180) And (midAngle < 270) Then
+                x = Abs(midAngle - 270) * 0.9
+                y = Abs(midAngle - 270) * 0.9
+            ElseIf (midAngle >= 270) Then
+                x = CInt(Abs(midAngle - 360) * 0.9) + (WidthPie / 2)
+                y = Abs(midAngle - 360) * 0.9
             End If
             grap.DrawString(CStr(chart(i)) & "%", MyFont, MyBrushText, x, y)
 
-            lastPercent = lastPercent + CInt(chart(i) * 3.6)
+            startAngle = startAngle + CInt(chart(i) * 3.6)
         Next i
 
         ' HeightPie - 5 is the bottom of the pie's box (5 + 190 = 195 by default), so the caption
