@@ -72,8 +72,8 @@ Public Module CallCenter
         SyncLock CallCenterSessions
             For Each de In CallCenterSessions
                 e = CType(de.Value, CallCenterRec)
-                sRet &= "<tr><td>" & System.Net.WebUtility.HtmlEncode(e.staffID) & _
-                    "<td>" & System.Net.WebUtility.HtmlEncode(e.custTel) & _
+                sRet &= "<tr><td>" & HttpUtility.HtmlEncode(e.staffID) & _
+                    "<td>" & HttpUtility.HtmlEncode(e.custTel) & _
                     "<td>" & DateTimeStrVN(e.callTime) & _
                     "<td>" & e.isRead
             Next de
