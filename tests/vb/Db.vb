@@ -8,10 +8,13 @@ Public Module Db
         Return c
     End Function
 
-    ''' <summary>A closed recordset on a new connection.</summary>
+    Private testConnection As ADODB.Connection
+
+    ''' <summary>A closed recordset on the tests' one connection, as a page shares one for its request.</summary>
     Public Function NewRS() As ADODB.Recordset
         Dim rs As New ADODB.Recordset()
-        rs.ActiveConnection = Connect()
+        If testConnection Is Nothing Then testConnection = Connect()
+        rs.ActiveConnection = testConnection
         Return rs
     End Function
 

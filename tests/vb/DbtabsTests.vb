@@ -44,7 +44,7 @@ Public Class DbtabsTests
         WebContext.NewContext("FKCol0=Category")
         more = ""
         BuildFKExpr("T.", more, "2", 0)
-        Db.Connect().Execute("Select I From Issue T" & more)
+        Db.Exec("Select I From Issue T" & more)
     End Sub
 
     <Fact>
@@ -58,10 +58,10 @@ Public Class DbtabsTests
         tail = ""
         BuildSearchQry(tail, "C^$CharIndex('[=]', Keywords)>0", "", "Issue", "oil")
         Assert.Equal(" Where (CharIndex(Upper(N'oil'), Upper(Issue.C))>0 Or CharIndex('oil', Keywords)>0)", tail)
-        Db.Connect().Execute("Select I From Issue" & tail)
+        Db.Exec("Select I From Issue" & tail)
         tail = ""
         BuildSearchQry(tail, "$CharIndex('[=]', Keywords)>0", "", "Issue", "Hai's")
-        Db.Connect().Execute("Select I From Issue" & tail)
+        Db.Exec("Select I From Issue" & tail)
     End Sub
 
     <Fact>
