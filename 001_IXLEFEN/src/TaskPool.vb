@@ -56,7 +56,7 @@ Public Class TaskPool
             Else
                 strRes = strRes & "<a class='editchildlink'"
             End If
-            strRes = strRes & " href='?pool=" & curPool & "&status=" & frmitem("status") & "&searchstr=" & frmitem("searchstr") & "'>" & mRS.rsvalue("N") & "</a>"
+            strRes = strRes & " href='?pool=" & curPool & "&status=" & HttpUtility.UrlEncode(frmitem("status")) & "&searchstr=" & HttpUtility.UrlEncode(frmitem("searchstr")) & "'>" & mRS.rsvalue("N") & "</a>"
             mRS.MoveNext()
         Loop
         If myPoolsCnt > 0 Then
@@ -93,7 +93,7 @@ Public Class TaskPool
         Else
             Priories = "||1||2||3||4||5"
         End If
-        sBld.Append("<form name='bosfrm'><table><tr><td>Search: <td colspan=2><input name='searchstr' size=40 value=""" & frmitem("searchstr") & """ onkeypress=""fsubmit(event)""> <font color='#999999'>(tiêu đề, nội dung, keywords, URL)</font><td align=right>&nbsp; /User tạo (ID/Name): <input name='userid' size=12 value='" & frmitem("userid") & "' onkeypress=""fsubmit(event)""> &nbsp; /Cửa hàng/kho: " & UISelect("userpos", miRS, "Select I, C + ' - ' + N From POS Order By C", frmitem("userpos"), "", 0, " onkeyPress=""nfocus(event, 'fromDate');""", "'document.bosfrm.submit()'") & "<tr><td>Từ ngày: <td>" & UIDate("fromDate", fromDate, " onkeyPress=""nfocus(event, 'toDate');""", "cfocus(\'toDate\');") & "đến ngày: " & UIDate("toDate", toDate, " onkeyPress=""nfocus(event, 'category');""", "cfocus(\'category\');") & "<td>Hạng mục: <td>" & UISelect("category", miRS, "Select Distinct Category.I, Category.C + ' - ' + Category.N, Category.C From Category Inner Join P2Category On (Category.I=P2Category.Category Or P2Category.Category Is Null) Inner Join Pool On FK=Pool.I Where Pool.C='" & Replace(mPool, "'", "''") & "' Order By Category.C", frmitem("category"), "$$", 0, " onkeyPress=""nfocus(event, 'priority');""", "") & "<tr><td>Mức ưu tiên: <td>" & UISelectStr("priority", Priories, Priories, frmitem("priority"), " onkeyPress=""nfocus(event, 'vuviec');""", "") & "<td>Vụ việc: <td>" & UISelect("vuviec", miRS, "Select I, C + ' - ' + N From VuViec Where VStatus=1 Order By C", frmitem("vuviec"), "$$", 0, " onkeyPress=""nfocus(event, 'recvuser');""", "") & "<tr><td>Owner:<td>" & UISelect("recvuser", miRS, "Select Distinct I, C + ' - ' + N, C From MD.Users Inner Join v_IssueRECV On Users.I=RecvUserID Order By Users.C", frmitem("recvuser"), "$$", 0, " onkeyPress=""nfocus(event, 'status');""", "") & "<td>Trạng thái: <td>" & UISelectStr("status", "||1||2||3||7||9||-9", "||1 - Chưa có owner||2 - Đang xử lý||3 - Hoàn thành||7 - Re-opened||9 - Treo||-9 - Hủy", IIf(_status <> "", _status, frmitem("status")), "onkeypress=""fsubmit(event)""", "") & "&nbsp; <img src='../img/Go.gif' id='goimg' class='imggo' onClick='document.bosfrm.submit()' Title = 'Ctrl-Enter'>" & inputHiddenVal("pool", mPool) & "</table></form>")
+        sBld.Append("<form name='bosfrm'><table><tr><td>Search: <td colspan=2><input name='searchstr' size=40 value=""" & HttpUtility.HtmlEncode(frmitem("searchstr")) & """ onkeypress=""fsubmit(event)""> <font color='#999999'>(tiêu đề, nội dung, keywords, URL)</font><td align=right>&nbsp; /User tạo (ID/Name): <input name='userid' size=12 value='" & HttpUtility.HtmlEncode(frmitem("userid")) & "' onkeypress=""fsubmit(event)""> &nbsp; /Cửa hàng/kho: " & UISelect("userpos", miRS, "Select I, C + ' - ' + N From POS Order By C", frmitem("userpos"), "", 0, " onkeyPress=""nfocus(event, 'fromDate');""", "'document.bosfrm.submit()'") & "<tr><td>Từ ngày: <td>" & UIDate("fromDate", fromDate, " onkeyPress=""nfocus(event, 'toDate');""", "cfocus(\'toDate\');") & "đến ngày: " & UIDate("toDate", toDate, " onkeyPress=""nfocus(event, 'category');""", "cfocus(\'category\');") & "<td>Hạng mục: <td>" & UISelect("category", miRS, "Select Distinct Category.I, Category.C + ' - ' + Category.N, Category.C From Category Inner Join P2Category On (Category.I=P2Category.Category Or P2Category.Category Is Null) Inner Join Pool On FK=Pool.I Where Pool.C='" & Replace(mPool, "'", "''") & "' Order By Category.C", frmitem("category"), "$$", 0, " onkeyPress=""nfocus(event, 'priority');""", "") & "<tr><td>Mức ưu tiên: <td>" & UISelectStr("priority", Priories, Priories, frmitem("priority"), " onkeyPress=""nfocus(event, 'vuviec');""", "") & "<td>Vụ việc: <td>" & UISelect("vuviec", miRS, "Select I, C + ' - ' + N From VuViec Where VStatus=1 Order By C", frmitem("vuviec"), "$$", 0, " onkeyPress=""nfocus(event, 'recvuser');""", "") & "<tr><td>Owner:<td>" & UISelect("recvuser", miRS, "Select Distinct I, C + ' - ' + N, C From MD.Users Inner Join v_IssueRECV On Users.I=RecvUserID Order By Users.C", frmitem("recvuser"), "$$", 0, " onkeyPress=""nfocus(event, 'status');""", "") & "<td>Trạng thái: <td>" & UISelectStr("status", "||1||2||3||7||9||-9", "||1 - Chưa có owner||2 - Đang xử lý||3 - Hoàn thành||7 - Re-opened||9 - Treo||-9 - Hủy", IIf(_status <> "", _status, frmitem("status")), "onkeypress=""fsubmit(event)""", "") & "&nbsp; <img src='../img/Go.gif' id='goimg' class='imggo' onClick='document.bosfrm.submit()' Title = 'Ctrl-Enter'>" & inputHiddenVal("pool", mPool) & "</table></form>")
 
         If frmitem("searchstr") = "" And mPool = "" Then
             InSidePool = sBld.ToString
@@ -196,10 +196,10 @@ Public Class TaskPool
         Do While Not mRS.EOF() And i < startrec + pagesize
             i = i + 1
             sBld.Append("<tr" & IIf(i Mod 2 = 0, " bgcolor='#E6e6e0'", "") & "><td>" & i)
-            sBld.Append("<td><a href=""javascript:navi('" & Common.aytosencode(CStr(mRS.rsvalue(0) & ";" & mPool), mHashKey) & "');"">" & mRS.rsvalue(1) & "</a>")
+            sBld.Append("<td><a href=""javascript:navi('" & Common.aytosencode(CStr(mRS.rsvalue(0) & ";" & mPool), mHashKey) & "');"">" & HttpUtility.HtmlEncode(mdef.StrNull(mRS.rsvalue(1))) & "</a>")
             sBld.Append("<td>" & DateTimeShortVN(mRS.rsvalue(2)))
             For j = 3 To mRS.colCount - 1
-                sBld.Append("<td>" & mRS.rsvalue(j))
+                sBld.Append("<td>" & HttpUtility.HtmlEncode(mdef.StrNull(mRS.rsvalue(j))))
             Next
             sBld.Append("<td>")
             If Not IsDBNull(mRS.rsvalue("iStatus")) Then
@@ -244,10 +244,10 @@ Public Class TaskPool
                 sToTime = ""
             End If
             sBld.Append("<td nowrap><a href=""javascript:editdeskcalendar('" & mRS.rsvalue("I") & "')"">" & LocalSetting.TimeStr(curPoint Mod 86400) & " - " & sToTime & "</a>")
-            sBld.Append("<td>" & mRS.rsvalue("IssueID"))
-            sBld.Append("<td>" & mRS.rsvalue("UserID"))
+            sBld.Append("<td>" & HttpUtility.HtmlEncode(mdef.StrNull(mRS.rsvalue("IssueID"))))
+            sBld.Append("<td>" & HttpUtility.HtmlEncode(mdef.StrNull(mRS.rsvalue("UserID"))))
             stext = AyDeCompress(StrNull(mRS.rsvalue("CalText")))
-            sBld.Append("<td>" & Replace(Left(stext, 400), vbCrLf, "<br>"))
+            sBld.Append("<td>" & Replace(HttpUtility.HtmlEncode(Left(stext, 400)), vbCrLf, "<br>"))
             If Len(stext) > 400 Then sBld.Append(" ....")
             sBld.Append("<td>") : If Not IsDBNull(mRS.rsvalue("CalStatus")) Then
                 curperson = mRS.rsvalue("CalStatus").ToString

@@ -13,7 +13,7 @@ Insert Into VuViec (c, n, vstatus, i) Values ('V1', 'Case one', 1, 1);
 Insert Into Issue (c, d, n, category, vuviec, slevel, priority, u_login, u_recv, istatus, partnumber, keywords, scnote, i) Values
  ('IS-001', 1830416400, 'Pump 3 leaks', 1, 1, 1, 2, 'an', NULL, NULL, 'P-3', 'pump', 'Nozzle drips after use', 1),
  ('IS-002', 1830506400, 'Screen frozen', 2, NULL, 1, 1, 'binh', 'an', 2, NULL, 'screen', NULL, 2),
- ('IS-003', 1830596400, 'Printer jam', 2, NULL, 1, 3, 'an', 'an', 3, NULL, NULL, NULL, 3),
+ ('IS-003', 1830596400, 'Printer & scanner jam', 2, NULL, 1, 3, 'an', 'an', 3, NULL, NULL, NULL, 3),
  ('IS-004', 1830672000, 'Pump 5 display', 1, NULL, 1, 1, 'binh', NULL, 1, NULL, NULL, NULL, 4),
  ('IS-005', 1830762000, 'Unsorted note', NULL, NULL, 1, 1, 'an', NULL, NULL, NULL, NULL, NULL, 5);
 Insert Into IssueLogs (fk, logtype, logdate, logtext, logstatus, sysu, frompool, sysd, i) Values
@@ -25,5 +25,5 @@ Insert Into PR2ATT Values (1, 21, 'Issue');
 Insert Into CAL (fk, caldate, date2, caltext, userid, calstatus, i) Values
  (1, 1830765600, 1830769200, 'Visit the station', 101, 1, 31),
  (1, 1830781800, NULL, 'Replace nozzle', 102, 2, 32),
- (1, 1830931200, NULL, 'Check again', 101, 3, 33),
+ (1, 1830931200, NULL, 'Check again & sign', 101, 3, 33),
  (1, 1832054400, NULL, 'Out of range', 101, 1, 34);

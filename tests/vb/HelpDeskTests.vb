@@ -27,6 +27,10 @@ Public Class HelpDeskTests
         html = Grid("pool=HD1&userid=n")
         Assert.Contains("IS-001", html)
         Assert.Contains("IS-002", html)
+        html = Grid("pool=HD1&searchstr=Pump's&userid=O'Hara")
+        Assert.Contains("value=""Pump&#39;s""", html)
+        Assert.Contains("value='O&#39;Hara'", html)
+        Assert.Contains("&searchstr=Pump%27s'", New TaskPool(Db.NewRS(), "HD1", "", "101", "key").ListPool())
         html = Grid("pool=HD1&searchstr=LEAKS")
         Assert.Contains("IS-001", html)
         Assert.DoesNotContain("IS-004", html)
@@ -47,6 +51,7 @@ Public Class HelpDeskTests
         Dim html As String = Grid("pool=HD1")
         Assert.Contains("Pump 5 display<td>Pump fault<td><td>1<td>binh<td><td>", html)
         Assert.Contains("Hoàn thành", html)
+        Assert.Contains(">IS-003</a><td>03/12/26 11:00<td>Printer &amp; scanner jam", html)
     End Sub
 
     <Fact>
@@ -56,7 +61,7 @@ Public Class HelpDeskTests
         Assert.True(html.IndexOf("<b>05/12/2026</b>") < html.IndexOf("Visit the station"))
         Assert.Contains("10:00 - 11:00</a><td>IS-001<td>an<td>Visit the station<td>Confirmed", html)
         Assert.Contains("14:30 - </a><td>IS-001<td>binh<td>Replace nozzle<td>Pending", html)
-        Assert.True(html.IndexOf("<b>07/12/2026</b>") < html.IndexOf("Check again"))
+        Assert.True(html.IndexOf("<b>07/12/2026</b>") < html.IndexOf("Check again &amp; sign"))
         Assert.DoesNotContain("Out of range", html)
     End Sub
 
