@@ -169,15 +169,15 @@ Public Module utils
             ElseIf Left(FKExpr, 9) = "$NUMBERFR" Then
                 ExprArr = Split(FKExpr, ",>")
                 Expr2Arr = tabAlias & ExprArr(1)
-                qry_Tail = qry_Tail & Expr2Arr & ">=" & mdef.RemNumSepr(_FKVal)
+                qry_Tail = qry_Tail & Expr2Arr & ">=" & Trim(Str(Val(mdef.RemNumSepr(_FKVal))))
             ElseIf Left(FKExpr, 9) = "$NUMBERTO" Then
                 ExprArr = Split(FKExpr, ",>")
                 Expr2Arr = tabAlias & ExprArr(1)
-                qry_Tail = qry_Tail & Expr2Arr & "<=" & mdef.RemNumSepr(_FKVal)
+                qry_Tail = qry_Tail & Expr2Arr & "<=" & Trim(Str(Val(mdef.RemNumSepr(_FKVal))))
             ElseIf Left(FKExpr, 2) = "$." Then
                 qry_Tail = qry_Tail & SQLInStr(Right(FKExpr, Len(FKExpr) - 2), _FKVal)
             Else
-                qry_Tail = qry_Tail & Replace(Right(FKExpr, Len(FKExpr) - 1), "@", _FKVal)
+                qry_Tail = qry_Tail & Replace(Right(FKExpr, Len(FKExpr) - 1), "@", SQLCharConvert(_FKVal))
             End If
         ElseIf _FKVal = "NULL" Then
             qry_Tail = qry_Tail & "(" & tabAlias & FKExpr & " IS NULL Or " & tabAlias & FKExpr & "='')"

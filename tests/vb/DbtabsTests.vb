@@ -20,7 +20,7 @@ Public Class DbtabsTests
     <Fact>
     Public Sub FilterClauseForEachFKColForm()
         Dim today As Long = BOSL.localsetting.DateParse(BOSL.localsetting.AyDate())
-        WebContext.NewContext("FKCol0=$DATEIN,>D1,>D2&FKCol1=$TODATE,>D&FKCol2=$FROMDATE,>D&FKCol3=$NUMBERFR,>Q&FKCol4=$NUMBERTO,>Q&FKCol5=$.N&FKCol6=$Q*@>0&FKCol7=POS")
+        WebContext.NewContext("FKCol0=$DATEIN,>D1,>D2&FKCol1=$TODATE,>D&FKCol2=$FROMDATE,>D&FKCol3=$NUMBERFR,>Q&FKCol4=$NUMBERTO,>Q&FKCol5=$.N&FKCol6=$Q*@>0&FKCol7=POS&FKCol8=$T.C=@")
         Dim cases As String()() = {
             New String() {"0", "1", " Where (T.D1 Is Null Or T.D1<=" & today & ") And (" & today & "<=T.D2 Or T.D2 Is Null)"},
             New String() {"0", "-1", " Where (" & today & ">T.D2)"},
@@ -30,7 +30,7 @@ Public Class DbtabsTests
             New String() {"3", "1,500", " Where T.Q>=1500"},
             New String() {"4", "2,000", " Where T.Q<=2000"},
             New String() {"5", "oil", " Where CharIndex(Upper(N'oil'), Upper(N))>0"},
-            New String() {"6", "3", " Where Q*3>0"},
+            New String() {"6", "3", " Where Q*N'3'>0"},
             New String() {"7", "NULL", " Where (T.POS IS NULL Or T.POS='')"},
             New String() {"7", "O'Hara", " Where T.POS=N'O''Hara'"}}
         For Each c In cases
@@ -41,6 +41,9 @@ Public Class DbtabsTests
         Dim more As String = " Where X=1"
         BuildFKExpr("T.", more, "5", 7)
         Assert.Equal(" Where X=1 And T.POS=N'5'", more)
+        more = ""
+        BuildFKExpr("T.", more, "Hai's", 8)
+        Db.Exec("Select I From Issue T" & more)
         WebContext.NewContext("FKCol0=Category")
         more = ""
         BuildFKExpr("T.", more, "2", 0)
