@@ -314,9 +314,9 @@ Public Class RPT2
                     Case "I"
                         VAL = "<input name=""" & k & """ " & FocusAfter(k) & " value='" & InputFN(RemNumSepr(fieldVal), 0) & "' size=7 maxlength=10 onChange='this.value=insertSepr(this.value)'>"
                     Case "P"
-                        VAL = "<input name=""" & k & """ " & FocusAfter(k) & " value='" & fieldVal & "' size=7 maxlength=5>%"
+                        VAL = "<input name=""" & k & """ " & FocusAfter(k) & " value='" & HttpUtility.HtmlAttributeEncode(fieldVal) & "' size=7 maxlength=5>%"
                     Case "."
-                        VAL = "<input name=""" & k & """ " & FocusAfter(k) & " value='" & fieldVal & "' size=" & syntaxStr(4) & " maxlength=" & syntaxStr(5) & ">"
+                        VAL = "<input name=""" & k & """ " & FocusAfter(k) & " value='" & HttpUtility.HtmlAttributeEncode(fieldVal) & "' size=" & syntaxStr(4) & " maxlength=" & syntaxStr(5) & ">"
                     Case "!"
                         VAL = UICheckBox("", k, "1", fieldVal, FocusAfter(k))
                     Case ":"
@@ -373,7 +373,7 @@ Public Class RPT2
                         ttMode = Replace(actbSubJS, ".", "_") : RetFunc = iifarr(syntaxStr, 12) : If pCnt > 10 Then topMost = IIf(syntaxStr(11) = "", 40, syntaxStr(11)) Else topMost = 40
                         VAL = "<input name='" & k & "' size=" & topMost & " onKeypress=""sbc__" & ttMode & "(event,'" & k & "','nextfocus(\'" & k & "\')');"" value=""" & fieldVal & """ autocomplete=""off""><img src='../img/browse1.gif' class='imggo' onClick=""sb__" & ttMode & "('" & k & "','nextfocus(\'" & k & "\')');"">"
                     Case "$"
-                        VAL = "<input name='" & k & "' type='hidden' value=""" & fieldVal & """>"
+                        VAL = "<input name='" & k & "' type='hidden' value=""" & HttpUtility.HtmlAttributeEncode(fieldVal) & """>"
                 End Select
                 If Not inputStore.arr_store(k, syntaxStr(0), actbSubJS, RetFunc, IsHiddenCtrl, ValName) Then errMsg = "Variable " & k & " duplicated" : Exit While
                 outPrn = Replace(outPrn, "[%]" & VAR & sy_CommonTagEnd, "<span id='i_" & k & "'>" & VAL & "</span>", , 1, CompareMethod.Text)

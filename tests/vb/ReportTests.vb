@@ -49,6 +49,7 @@ Public Class ReportTests
         Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html(Run & "&MINAMT=abc"))
         Assert.Contains(BOSL.localsetting.lanFetch("RPT_INPUT_NUMBER_FORMAT") & ":", Reports.Html("ID=RATE&formison=1&RATE=abc"))
         Assert.Contains("<td>S1", Reports.Html("ID=RATE&formison=1&RATE=10&WHO=Hai's"))
+        Assert.Contains("value='O&#39;Hara'", Reports.Html("ID=SECT3&CODE=O'Hara"))
     End Sub
 
     <Fact>
