@@ -685,13 +685,13 @@ namespace BRITENIX.Tools.VNPT
                         string wShiftCa = RS.EOF ? "" : RS.Fields["Ca"].Value is DBNull ? "" : RS.Fields["Ca"].Value.ToString();
                         WSHIFTCODE = wShiftC + (string.IsNullOrEmpty(wShiftCa) ? "" : "-" + wShiftCa);
                         RS.Close();
-                        string sql = "Select WDATE From WShift Where WDATE>" + wShiftDate + " And POS=" + POS;
-                        RS.Open(sql, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                         if (wShiftDate != "")
                         {
+                            string sql = "Select WDATE From WShift Where WDATE>" + wShiftDate + " And POS=" + POS;
+                            RS.Open(sql, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                             isOldWS = !RS.EOF;
+                            RS.Close();
                         }
-                        RS.Close();
                     }
                     catch (Exception ex)
                     {
@@ -1730,13 +1730,13 @@ namespace BRITENIX.Tools.VNPT
                         RS.Open(sqlC1, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                         string wShiftDate = RS.EOF ? "" : RS.Fields["WDATE"].Value.ToString();
                         RS.Close();
-                        string sql = "Select WDATE From WShift Where WDATE>" + wShiftDate + " And POS=" + POS;
-                        RS.Open(sql, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                         if (wShiftDate != "")
                         {
+                            string sql = "Select WDATE From WShift Where WDATE>" + wShiftDate + " And POS=" + POS;
+                            RS.Open(sql, Missing.Value, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified);
                             isOldWS = !RS.EOF;
+                            RS.Close();
                         }
-                        RS.Close();
                     }
                     catch (Exception ex)
                     {

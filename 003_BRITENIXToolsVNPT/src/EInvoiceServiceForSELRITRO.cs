@@ -509,15 +509,15 @@ namespace BRITENIX.Tools.VNPT
                             string curShiftDay = !RS.EOF ? RS.Fields["WDATE"].Value.ToString() : "";
                             RS.Close();
 
-                            sql = "Select WDATE From WShift Where WDATE>" + curShiftDay + " And POS=" + POS;
-
-                            RS.Open(sql, Missing.Value, CursorTypeEnum.adOpenUnspecified,
-                                           LockTypeEnum.adLockUnspecified, -1);
                             if (curShiftDay != "")
                             {
+                                sql = "Select WDATE From WShift Where WDATE>" + curShiftDay + " And POS=" + POS;
+
+                                RS.Open(sql, Missing.Value, CursorTypeEnum.adOpenUnspecified,
+                                               LockTypeEnum.adLockUnspecified, -1);
                                 isOldWS = !RS.EOF;
+                                RS.Close();
                             }
-                            RS.Close();
                         }
                         catch(Exception ex)
                         {

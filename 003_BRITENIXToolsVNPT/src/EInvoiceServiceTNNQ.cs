@@ -340,7 +340,7 @@ namespace BRITENIX.Tools.VNPT
                             string _sysU = "U";
                             long _companyID = long.Parse(batch);
 
-                            string updateInfoSQL = "Update T2011 Set U4 = 0, i12 = '" + SqlEscape(serial) + "', i11 = '" + SqlEscape(pattern) + "',i5 = " + SqlLong(invID) + " Where I In (" + trID + ") And ET = 3";
+                            string updateInfoSQL = "Update " + TrTab + " Set U4 = 0, i12 = '" + SqlEscape(serial) + "', i11 = '" + SqlEscape(pattern) + "',i5 = " + SqlLong(invID) + " Where I In (" + trID + ") And ET = 3";
                             BOSL.databasesys.SQLExec(ref RS, ref updateInfoSQL, ref _noError, ref _msg, ref _msg2, ref TrTab, ref _companyID, ref _sysU);
                             rslt = "CHECKOK| " + pattern + " |" + serial + "|" + "Đã cập nhật hóa đơn điện tử ";
                             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z") + " >> " + " Hóa đơn đã tồn tại ở trạng thái lưu hành \r\n " + updateInfoSQL);
@@ -642,10 +642,13 @@ namespace BRITENIX.Tools.VNPT
                         string wString = !RS.EOF && !(RS.Fields["Ca"].Value is DBNull) ? RS.Fields["Ca"].Value.ToString() : "";
                         WSHIFTCODE = wCode + (string.IsNullOrEmpty(wString) ? "" : "-" + wString);
                         RS.Close();
-                        sqlUpdate = "Select WDATE From WShift Where WDATE>" + wDate + " And POS=" + POS;
-                        RS.Open(sqlUpdate);
-                        if (wDate != "") isOldWS = !RS.EOF;
-                        RS.Close();
+                        if (wDate != "")
+                        {
+                            sqlUpdate = "Select WDATE From WShift Where WDATE>" + wDate + " And POS=" + POS;
+                            RS.Open(sqlUpdate);
+                            isOldWS = !RS.EOF;
+                            RS.Close();
+                        }
                     }
                     catch (Exception er)
                     {
@@ -1350,7 +1353,7 @@ namespace BRITENIX.Tools.VNPT
                             string _sysU = "U";
                             long _companyID = long.Parse(batch);
 
-                            string updateInfoSQL = "Update T2011 Set U4 = 0, i12 = '" + SqlEscape(serial) + "', i11 = '" + SqlEscape(pattern) + "',i5 = " + SqlLong(invID) + " Where I In (" + trID + ") And ET = 3";
+                            string updateInfoSQL = "Update " + TrTab + " Set U4 = 0, i12 = '" + SqlEscape(serial) + "', i11 = '" + SqlEscape(pattern) + "',i5 = " + SqlLong(invID) + " Where I In (" + trID + ") And ET = 3";
                             BOSL.databasesys.SQLExec(ref RS, ref updateInfoSQL, ref _noError, ref _msg, ref _msg2, ref TrTab, ref _companyID, ref _sysU);
                             rslt = "CHECKOK| " + pattern + " |" + serial + "|" + "Đã cập nhật hóa đơn điện tử ";
                             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z") + " >> " + " Hóa đơn đã tồn tại ở trạng thái lưu hành \r\n " + updateInfoSQL);
@@ -1446,6 +1449,9 @@ namespace BRITENIX.Tools.VNPT
             string remarks = "";
             string DSHHDVu = "";
             string xmlCreate = "";
+            string email = "";
+            string cusBankName = "";
+            string cusBankNumber = "";
 
             long docDate = 0;
 
@@ -1502,7 +1508,9 @@ namespace BRITENIX.Tools.VNPT
                             string docDateStr = RS.Fields["DocDate"].Value is DBNull ? "" : BRITENIX.Utilities.VNPT.WebUtils.DateTimeStrVN((RS.Fields["DocDate"].Value).ToString());
                             string invType = RS.Fields["INVType"].Value is DBNull ? "" : (RS.Fields["INVType"].Value).ToString();
                             string WShift1 = WSHIFT;
-                            string email = RS.Fields["email"].Value is DBNull ? "" : RS.Fields["email"].Value.ToString();
+                            email = RS.Fields["email"].Value is DBNull ? "" : RS.Fields["email"].Value.ToString();
+                            cusBankName = RS.Fields["CusBankName"].Value is DBNull ? "" : RS.Fields["CusBankName"].Value.ToString();
+                            cusBankNumber = RS.Fields["CusBankNo"].Value is DBNull ? "" : RS.Fields["CusBankNo"].Value.ToString();
                             string uPOS = posC;
                             docDate = RS.Fields["InvDate"].Value is DBNull ? 0 : long.Parse(RS.Fields["InvDate"].Value.ToString());
                             invKey = RS.Fields["InvKey"].Value is DBNull ? "" : BRITENIX.Utilities.VNPT.WebUtils.EINVEncode(long.Parse(RS.Fields["InvKey"].Value.ToString()), docDate, COMPANY);
@@ -1636,10 +1644,13 @@ namespace BRITENIX.Tools.VNPT
                         RS.Open(wSql1);
                         string wDate = !RS.EOF ? RS.Fields["WDATE"].Value.ToString() : "";
                         RS.Close();
-                        string wSql2 = "Select WDATE From WShift Where WDATE>" + wDate + " And POS=" + POS;
-                        RS.Open(wSql2);
-                        if (wDate != "") isOldWS = !RS.EOF;
-                        RS.Close();
+                        if (wDate != "")
+                        {
+                            string wSql2 = "Select WDATE From WShift Where WDATE>" + wDate + " And POS=" + POS;
+                            RS.Open(wSql2);
+                            isOldWS = !RS.EOF;
+                            RS.Close();
+                        }
                     }
                     catch (Exception er)
                     {
@@ -1715,10 +1726,10 @@ namespace BRITENIX.Tools.VNPT
                         .Replace("[NMua:Ten]", CName)
                         .Replace("[NMua:MST]", MST)
                         .Replace("[NMua:DChi]", DChi)
-                        .Replace("[NMua:STKNHang]", "")
-                        .Replace("[NMua:TNHang]", "")
-                        .Replace("[NMua:DCTDTu]", "")
-                        .Replace("[LTSuat]", "")
+                        .Replace("[NMua:STKNHang]", cusBankNumber)
+                        .Replace("[NMua:TNHang]", cusBankName)
+                        .Replace("[NMua:DCTDTu]", email)
+                        .Replace("[LTSuat]", VatPerc != "" ? "<LTSuat><TSuat>" + VatPerc + "</TSuat><ThTien>" + ThHoa + "</ThTien><TThue>" + ThVat + "</TThue></LTSuat>" : "")
                         .Replace("[DSHHDVu]", DSHHDVu)
                         .Replace("[TgTCThue]", ThHoa)
                         .Replace("[TgTThue]", ThVat)

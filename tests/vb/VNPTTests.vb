@@ -7,7 +7,7 @@ Public Class VNPTTests
         Dim wc As New WebClient()
         wc.DownloadString(Stub & "reset")
         wc.DownloadString(Stub & "account&acct=acct&acpass=acpw&user=user&pass=pw")
-        For Each r In New String() {"1/001&serial=AA/24E&size=10", "1/001&serial=BB/24E&size=1", "1/001&serial=CC/24E&size=5"}
+        For Each r In New String() {"1/001&serial=AA/24E&size=20", "1/001&serial=BB/24E&size=1", "1/001&serial=CC/24E&size=5"}
             wc.DownloadString(Stub & "range&pattern=" & r)
         Next
         Db.Exec("Delete From MD.Users", "Delete From POS", "Delete From MD.Company", "Delete From MD.P", "Delete From MD.Customer", "Delete From EINVSign", "Delete From EINVSeri", "Delete From EINVLog", "Delete From WShift", "Delete From T2011",
@@ -21,7 +21,7 @@ Public Class VNPTTests
                 "Insert Into EINVSeri (c, n, pos, einvtype) Values ('AA/24E', '1/001', 5, 'VNPT'), ('AA/24E', '1/001', 6, 'VNPT')",
                 "Insert Into WShift (c, ca, wdate, pos, i) Values ('CA1', 'A', 1830758400, 5, 2), ('CA2', 'A', 1830758400, 6, 3)",
                 "Insert Into T2011 (b, n, t, et, fin, d, wshift, dstid, srcid, waterid, waterclass, dir, amt, dispamt, i1, i3, i6, i13, i14, i15, i17, i) " &
-                "Select b, 'HD' || b, '411', 3, 1, 1830762000, 2, 5, 1, 1, '333001', -1, 100000 * l, 110000 * l, 20000, 0.1, 5 * l, 'Company A', '0101999', '5 Road', 'a@x.vn', b * 10 + l From generate_series(100, 112) b, generate_series(1, 3) l")
+                "Select b, 'HD' || b, '411', 3, 1, 1830762000, 2, 5, 1, 1, '333001', -1, 100000 * l, 110000 * l, 20000, 0.1, 5 * l, 'Company A', '0101999', '5 Road', 'a@x.vn', b * 10 + l From generate_series(100, 115) b, generate_series(1, 3) l")
     End Sub
 
     Private Shared Function Page(ByVal query As String, Optional ByVal pos As String = "5") As String
@@ -58,6 +58,12 @@ Public Class VNPTTests
             b += 1
         Next
         Assert.Equal("2", BOSG.mdef.GetSQLVal(Db.NewRS(), "Select Count(*) From EINVLog Where B=100"))
+        ' A shift that the shift table does not hold is not an old shift: the invoice is made.
+        b = 113
+        For Each v In New String() {"ES", "SEL", "TNNQ"}
+            Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=" & v & "&do=create&B=" & b & "&wshift=99"))
+            b += 1
+        Next
     End Sub
 
     <Fact>
@@ -69,7 +75,10 @@ Public Class VNPTTests
         Assert.StartsWith("OK|1|", Page("variant=TNNQ&do=cancelmtt&B=104"))
         ' The other variant's cash-register invoice leaves none of its template's placeholders.
         Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=TNNQ&do=createmtt&B=108&wshift=2"))
-        Assert.DoesNotContain("[NMua:", WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=TNNQ&do=export&B=108"))))
+        view = WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=TNNQ&do=export&B=108")))
+        Assert.DoesNotContain("[NMua:", view)
+        Assert.Contains("<DCTDTu><![CDATA[a@x.vn]]></DCTDTu>", view)
+        Assert.Matches("<LTSuat>\s*<TSuat>10</TSuat>\s*<ThTien>600000</ThTien>\s*<TThue>60000</TThue>", view)
         Assert.StartsWith("5|", Page("variant=ES&do=checkmtt&B=104"))
     End Sub
 
