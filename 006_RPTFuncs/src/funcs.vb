@@ -85,7 +85,7 @@ labelsum:
             xb1Set(0, xb1Cnt) = xbSet(0, i)
             xb1Set(2, xb1Cnt) = xbSet(2, i)
             Do While i < xbCnt
-                If xbSet(1, i) = xbSet(0, i + 1) - 1 Then
+                If xbSet(1, i) = xbSet(0, i + 1) - 1 AndAlso xbSet(2, i) = xbSet(2, i + 1) Then
                     i += 1
                 Else
                     Exit Do
@@ -107,7 +107,7 @@ labelsum:
             xb1Set(0, xb1Cnt) = xbSet(0, i)
             xb1Set(2, xb1Cnt) = xbSet(2, i)
             Do While i < xbCnt
-                If xbSet(1, i) = xbSet(0, i + 1) - 1 Then
+                If xbSet(1, i) = xbSet(0, i + 1) - 1 AndAlso xbSet(2, i) = xbSet(2, i + 1) Then
                     i += 1
                 Else
                     Exit Do
