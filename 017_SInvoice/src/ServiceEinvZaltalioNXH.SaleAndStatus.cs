@@ -183,12 +183,12 @@ namespace SInvoice
             String sysReCode = "";
             String sysMyTin = "";
             String authenEinv = "";
-            // One status record is appended per item, with no separator between records. The sys*
-            // fields are not reset per item, so a later item can carry an earlier item's series
-            // and number.
+            // One status record is appended per item, records separated by "</br>". The sys*
+            // fields start empty for each item.
             string[] phanBatch = delBatch.Split(',');
             foreach (string item in phanBatch)
             {
+                sysMgs = sysSeri = sysNumner = sysTemplateCode = sysReCode = "";
                 string token = "";
                 try
                 {
@@ -306,7 +306,7 @@ namespace SInvoice
                         RS.Close();
                 }
                 // Each record has the form status|message|series|number|template|reservationCode.
-                result = result + isInvoiceTransactionUuID.ToString() + "|" + sysMgs + "|"
+                result = result + (result == "" ? "" : "</br>") + isInvoiceTransactionUuID.ToString() + "|" + sysMgs + "|"
                     + sysSeri + "|" + sysNumner + "|" + sysTemplateCode + "|" + sysReCode;
             }
             return result;

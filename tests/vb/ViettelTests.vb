@@ -90,6 +90,11 @@ Public Class ViettelTests
         Dim b As String = sale(1), invoice As String = "K24TAA" & sale(5)
         Assert.Equal("0|" & invoice.Insert(6, "|"), Row(b))
         Assert.StartsWith("1|Hoá đơn điện tử |K24TAA|" & sale(5) & "|1/001|", Page("service=NXH&do=status&B=" & b))
+        ' Two batches, one a record each; batch 1 has no local document and carries nothing of the first.
+        Dim two As String() = Split(Page("service=NXH&do=status&B=" & b & ",1"), "</br>")
+        Assert.StartsWith("1|Hoá đơn điện tử |K24TAA|", two(0))
+        Assert.StartsWith("99|", two(1))
+        Assert.EndsWith("||||", two(1))
         ' Invoicing the batch again finds its invoice on the service instead of making a second one.
         Assert.StartsWith("||||||true||00||", Page("service=NXH&do=create&tt=411&B=" & b))
         Assert.Equal(1, New WebClient().DownloadString(Stub & "state").Split(New String() {"""" & CLng(sale(2)).ToString("D10") & """"}, StringSplitOptions.None).Length - 1)
