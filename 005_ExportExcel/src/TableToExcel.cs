@@ -194,10 +194,9 @@ namespace ExportExcel
                                     }
                                     break;
                                 case "b":
-                                    // Bold text directly inside a cell is skipped because the
-                                    // table copy already includes it. Only the direct parent is
-                                    // checked.
-                                    if (node.ParentNode.Name != "td")
+                                    // Bold text anywhere inside a cell is skipped because the
+                                    // table copy already includes it.
+                                    if (node.SelectSingleNode("ancestor::td|ancestor::th") == null)
                                     {
                                         // A blank row goes before each heading.
                                         sheet.Cells[maxRow, 1].Value = "";
@@ -211,7 +210,7 @@ namespace ExportExcel
                                     }
                                     break;
                                 case "font":
-                                    if (node.ParentNode.Name != "td")
+                                    if (node.SelectSingleNode("ancestor::td|ancestor::th") == null)
                                     {
                                         sheet.Cells[maxRow, 1].Value = "";
                                         maxRow++;
@@ -275,6 +274,7 @@ namespace ExportExcel
                     foreach (HtmlNode row in table.SelectNodes(".//tr"))
                     {
                         colIndex = 1;
+                        int brRows = 1;
                         if (row != null && row.InnerHtml.Trim() != "")
                         {
                             foreach (HtmlNode cell in row.SelectNodes("th|td"))
@@ -298,9 +298,9 @@ namespace ExportExcel
                                     {
                                         // Turns accounting text into a number. With separator ".",
                                         // "(1.234,5)" becomes "(1234,5)", then "-1234,5", then
-                                        // "-1234.5". The parse uses the current culture. If it
+                                        // "-1234.5". The parse reads "." as the decimal point. If it
                                         // fails, the text is kept as text.
-                                        if (double.TryParse((cell.InnerText.Replace(Num_HangNghin,"").Replace("(", "-").Replace(")", "").Replace(",", ".")), out indNum))
+                                        if (double.TryParse((cell.InnerText.Replace(Num_HangNghin,"").Replace("(", "-").Replace(")", "").Replace(",", ".")), System.Globalization.NumberStyles.Float | System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, out indNum))
                                         {
                                             sheet.Cells[rowIndex, colIndex].Value = indNum;
                                         }
@@ -327,19 +327,21 @@ namespace ExportExcel
                                 else if (cell.InnerHtml.Contains("<br>"))
                                 {
                                     // Each non-empty piece goes on its own row below the previous
-                                    // one. rowIndex stays advanced, so the rest of this HTML row
-                                    // is written further down.
+                                    // one, in this cell's column. The rest of this HTML row stays
+                                    // on its first row; the next one starts below the lowest piece.
                                     string[] journ = cell.InnerHtml.Split(new string[] { "<br>" }, StringSplitOptions.None);
+                                    int brRow = rowIndex;
                                     for (int k = 0; k < journ.Length; k++)
                                     {
                                         if (journ[k] != "" && journ[k] != null)
                                         {
-                                            sheet.Cells[rowIndex, colIndex].Value = journ[k];
-                                            sheet.Cells[rowIndex, colIndex].Style.Numberformat.Format = "@";
-                                            rowIndex = rowIndex + 1;
+                                            sheet.Cells[brRow, colIndex].Value = journ[k];
+                                            sheet.Cells[brRow, colIndex].Style.Numberformat.Format = "@";
+                                            brRow = brRow + 1;
                                         }
                                         
                                     }
+                                    brRows = Math.Max(brRows, brRow - rowIndex);
                                 }
                                 else
                                 {
@@ -421,7 +423,7 @@ namespace ExportExcel
                                     break;
                             }
                         }
-                        rowIndex++;
+                        rowIndex += brRows;
                         if (rowIndex > maxRow)
                         {
                             maxRow = rowIndex;

@@ -25,6 +25,24 @@ public class ExportExcelTests
         Assert.Equal(1234.5, sheet.Cells[5, 2].Value);
         Assert.Equal(-20.0, sheet.Cells[5, 3].Value);
         Assert.True(sheet.Cells[3, 1].Style.Font.Bold);
+        // A server whose culture writes decimals with a comma reads the same numbers.
+        var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("vi-VN");
+        try { Assert.Equal(1234.5, Read(new ExportExcel.TableToExcel().process(html, ".")).Cells[5, 2].Value); }
+        finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
+    }
+
+    [Fact]
+    public void CellLinesAndBoldHeaderCellsKeepTheirRows()
+    {
+        var html = "<table><tr><th><b>Pump</b></th><th>Note</th><th>Qty</th></tr>"
+                 + "<tr><td>P1</td><td>line one<br>line two</td><td>5</td></tr><tr><td>P2</td><td>x</td><td>6</td></tr></table>";
+        var sheet = Read(new ExportExcel.TableToExcel().process(html, ","));
+        Assert.Equal("Pump", sheet.Cells[1, 1].Value);
+        Assert.Equal("5", sheet.Cells[2, 3].Value);
+        Assert.Equal("line two", sheet.Cells[3, 2].Value);
+        Assert.Equal("P2", sheet.Cells[4, 1].Value);
+        Assert.Null(sheet.Cells[7, 1].Value);
     }
 
     [Fact]
