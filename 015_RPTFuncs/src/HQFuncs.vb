@@ -80,7 +80,7 @@ Public Function Prepare2(ByRef Selector As String, ByRef Conn As Connection, ByR
             Conn.Execute("Delete From zARTemp Where U=" & UID)
             sql1 = ""
             For i = 1 To UCount
-                sql1 = sql1 & "Select '" & Replace(U(i), "'", "''") & "','" & Replace(UPOS1(i), "'", "''") & "'," & UDR(i) / UC(i) & "," & UID & " From Dual UNION "
+                sql1 = sql1 & "Select '" & Replace(U(i), "'", "''") & "','" & Replace(UPOS1(i), "'", "''") & "'," & Str(UDR(i) / UC(i)) & "," & UID & " From Dual UNION "
                 If i Mod 100 = 0 Then
                     Conn.Execute("Insert Into zARTemp(SUB,C,AMT,U) " & Left(sql1, Len(sql1) - 6))
                     sql1 = ""
