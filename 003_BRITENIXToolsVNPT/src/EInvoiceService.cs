@@ -1475,7 +1475,7 @@ namespace BRITENIX.Tools.VNPT
         }
 
         #region createXMLTSuat
-        private void createXMLTSuat(ref string xmlLTSuat, string tsuat, string total, string vATAmount)
+        internal static void createXMLTSuat(ref string xmlLTSuat, string tsuat, string total, string vATAmount)
         {
             string xmlTemplate = @"<LTSuat>
 										<TSuat>[TSuat]</TSuat>

@@ -1452,6 +1452,7 @@ namespace BRITENIX.Tools.VNPT
             string email = "";
             string cusBankName = "";
             string cusBankNumber = "";
+            string xmlLTSuat = "";
 
             long docDate = 0;
 
@@ -1608,6 +1609,7 @@ namespace BRITENIX.Tools.VNPT
                             ThVat = thVat7.ToString().Replace(",", ".");
                             sTot = Math.Round(tot7).ToString().Replace(",", ".");
                             SoTienBangChu = BRITENIX.Utilities.VNPT.WebUtils.numberToWord(sTot);
+                            if (VatPerc != "") EInvoiceService.createXMLTSuat(ref xmlLTSuat, VatPerc, ThHoa, ThVat);
 
                             sbLog.Append(DateTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt 'GMT'z") + " >> " + "Lấy xong thông tin hàng hóa từ chứng từ ZALTALIO\r\n");
                         }
@@ -1729,7 +1731,7 @@ namespace BRITENIX.Tools.VNPT
                         .Replace("[NMua:STKNHang]", cusBankNumber)
                         .Replace("[NMua:TNHang]", cusBankName)
                         .Replace("[NMua:DCTDTu]", email)
-                        .Replace("[LTSuat]", VatPerc != "" ? "<LTSuat><TSuat>" + VatPerc + "</TSuat><ThTien>" + ThHoa + "</ThTien><TThue>" + ThVat + "</TThue></LTSuat>" : "")
+                        .Replace("[LTSuat]", xmlLTSuat)
                         .Replace("[DSHHDVu]", DSHHDVu)
                         .Replace("[TgTCThue]", ThHoa)
                         .Replace("[TgTThue]", ThVat)
