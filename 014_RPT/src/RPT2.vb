@@ -715,6 +715,7 @@ Public Class RPT2
             readFormats(processedPrn, ColCalcF, ColCalcF1, ColCalcF2, DataF, DataF1, DataF2, SumReqSyntax, SumReq, sumLevel, sumColSpan, finalNotGo, IgnoredColNo)
             isPivot = InStr(processedPrn, "[PIVOTSQL]") > 0
             If isPivot Then buildPivotParams(processedPrn, excMsg, debugSQL, pivotparams, pivotCnt, pivots, fset)
+            If excMsg <> "" Then Exit Sub
             outHTML.Append(fset)
             'begin processInfo
             i1 = InStr(processedPrn, "{@FUNC:") : If i1 > 0 Then i2 = InStr(i1 + 7, processedPrn, "}") : thisF = Mid(processedPrn, i1 + 7, i2 - i1 - 7) Else thisF = ""

@@ -7,6 +7,7 @@ Public Class ReportTests
         Reports.Store("PARTS", "[FORM][%]T[]DOCTYPE[][]0[/][/FORM]<table>[T][SQL]Select N, (%NX_TRTYPES) From T2011 Where B=1 Order By I[/SQL][F]C^N^N^N^N[/F][F1]0^0^0^0^0[/F1][F2]1^1^1^1^1[/F2][/T]</table>")
         Reports.Store("BAD", "[FORM][/FORM]<table>[T][SQL]Select N From T2011; Delete From T2011[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
         Reports.Store("NOFILE", "")
+        Reports.Store("PIVOTBAD", "[FORM][/FORM]<table>[T][SQL]Select N, T, Amt From T2011 Where B=1[/SQL][F]C^C^N[/F][F1]0^0^0[/F1][F2]1^1^1[/F2][PIVOTSQL]Select Nope From MD.P[/PIVOTSQL][PIVOTPARAMS]0^1^2[/PIVOTPARAMS][SUMCOLSPAN]1[/SUMCOLSPAN][/T]</table>")
         Reports.Store("RATE", "[FORM][%]P[]RATE[][]0[/][/FORM]<table>[T][SQL]Select N From T2011 Where N<>'[==^WHO]' And Amt*[=RATE]>20000 Order By I[/SQL][F]C[/F][F1]0[/F1][F2]1[/F2][/T]</table>")
         Dim section As String = "<table>[T][SQL]Select N, T, Amt From T2011 Where B=1 And N<>'[=CODE]'[/SQL][F]C^-^N[/F][F1]0^0^0[/F1][F2]1^1^1[/F2][SUMCOLSPAN]2[/SUMCOLSPAN]{0}[/T]</table>"
         Reports.Store("SECT3", "[FORM][%].[]CODE[][]10[]20[]50[/][/FORM]<!--JS-->function f(){return 1;}<!--/JS-->" & String.Format(section, "[FINALSUM]FALSE[/FINALSUM]") & String.Format(section, "") & String.Format(section, ""))
@@ -91,6 +92,7 @@ Public Class ReportTests
         Assert.Equal("<p>No Permissions!", Reports.Html("ID=NOSUCH"))
         Assert.Contains("<p>Report File template NOFILE was not found on disk/database!", Reports.Html("ID=NOFILE"))
         Assert.Contains("The report's statement was refused.", Reports.Html("ID=BAD&formison=1"))
+        Assert.Contains("<pre>Select Nope From MD.P</pre>", Reports.Html("ID=PIVOTBAD&formison=1"))
         Assert.Contains("location.href='../login.aspx'", WebContext.Answer(New ReportPage(), Run).Response.Output.ToString())
     End Sub
 End Class
