@@ -1355,6 +1355,7 @@ namespace SInvoice
                         {
 
                             if (RS2.State != 0) RS2.Close();
+                            throw;
                         }
                     }
                     else

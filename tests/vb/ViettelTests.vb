@@ -71,6 +71,9 @@ Public Class ViettelTests
     Public Sub StandInErrorCodeIsReported()
         Assert.StartsWith("||||||false||2||", Page("service=EINV&do=create&tt=411&B=503&template=9/009&seri=ZZ"))
         Assert.Equal("3|ZZ|", Row(503))
+        ' A batch that the data query finds no line of is answered with the failure, not an empty text.
+        Db.Exec("Update T2011 Set WaterID=99 Where B=506")
+        Assert.StartsWith("||||||false||99||Chứng từ không tồn tại", Page("service=TNNQ&do=createidlog&tt=411&B=506&sql=EINV_VIETTEL"))
     End Sub
     Const Items As String = "[{""productId"":""9"",""donGia"":20000,""soluong"":5,""perVAT"":10,""tienHang"":100000,""dispamt"":110000,""thueBVMT"":0}]"
 
