@@ -577,16 +577,16 @@ namespace BRITENIX.Tools.VNPT
                                 Double prodAmount = RS.Fields["TTIEN"].Value is DBNull ? 0 : Double.Parse(RS.Fields["TTIEN"].Value.ToString());
                                 itemcVAT = RS.Fields["VatPerc"].Value is DBNull ? "" : RS.Fields["VatPerc"].Value.ToString() != "INVC" ? Math.Round(Decimal.Parse(RS.Fields["VatPerc"].Value.ToString())).ToString() : "-1";
                                 string itemSelection = RS.Fields["rowType"].Value is DBNull ? "0" : RS.Fields["rowType"].Value.ToString();// add ngày 19/09/2019
-                                Product product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmountTru.ToString(),
+                                Product product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmountTru.ToString().Replace(",", "."),
                                     itemSelection, "", "", "");
                                 if (isDecreeNo123)
                                 {
-                                    product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmount.ToString(),
-                                        itemSelection, prodAmountTru.ToString(), prodAmountCong.ToString(), itemcVAT);
+                                    product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmount.ToString().Replace(",", "."),
+                                        itemSelection, prodAmountTru.ToString().Replace(",", "."), prodAmountCong.ToString().Replace(",", "."), itemcVAT);
                                 }
                                 if (!string.IsNullOrEmpty(copyPAmountToPTotal))
                                 {
-                                    product.Total = prodAmountTru.ToString();
+                                    product.Total = prodAmountTru.ToString().Replace(",", ".");
                                 }
                                 string extKeyValues = "";
                                 try
@@ -1612,16 +1612,16 @@ namespace BRITENIX.Tools.VNPT
                                 Double prodAmount = RS.Fields["TTIEN"].Value is DBNull ? 0 : Double.Parse(RS.Fields["TTIEN"].Value.ToString());
                                 itemcVAT = RS.Fields["VatPerc"].Value is DBNull ? "" : RS.Fields["VatPerc"].Value.ToString() != "INVC" ? Math.Round(Decimal.Parse(RS.Fields["VatPerc"].Value.ToString())).ToString() : "-1";
                                 string itemSelection = RS.Fields["rowType"].Value is DBNull ? "0" : RS.Fields["rowType"].Value.ToString();// add ngày 19/09/2019
-                                Product product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmountTru.ToString(),
+                                Product product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmountTru.ToString().Replace(",", "."),
                                     itemSelection, "", "", "");
                                 if (isDecreeNo123)
                                 {
-                                    product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmount.ToString(),
-                                        itemSelection, prodAmountTru.ToString(), prodAmountCong.ToString(), itemcVAT);
+                                    product = new Product(prodCode, prodName, prodUnit, prodQty, prodPrice, prodAmount.ToString().Replace(",", "."),
+                                        itemSelection, prodAmountTru.ToString().Replace(",", "."), prodAmountCong.ToString().Replace(",", "."), itemcVAT);
                                 }
                                 if (!string.IsNullOrEmpty(copyPAmountToPTotal))
                                 {
-                                    product.Total = prodAmountTru.ToString();
+                                    product.Total = prodAmountTru.ToString().Replace(",", ".");
                                 }
                                 string extKeyValues = "";
                                 try
@@ -1650,10 +1650,10 @@ namespace BRITENIX.Tools.VNPT
                                     .Replace("[HHDVu:DGia]", prodPrice)
                                     .Replace("[HHDVu:TLCKhau]", "0")
                                     .Replace("[HHDVu:STCKhau]", "0")
-                                    .Replace("[HHDVu:ThTien]", prodAmountTru.ToString())
+                                    .Replace("[HHDVu:ThTien]", prodAmountTru.ToString().Replace(",", "."))
                                     .Replace("[HHDVu:TSuat]", itemcVAT)
-                                    .Replace("[HHDVu:TThue]", prodAmountCong.ToString())
-                                    .Replace("[HHDVu:TSThue]", prodAmount.ToString());
+                                    .Replace("[HHDVu:TThue]", prodAmountCong.ToString().Replace(",", "."))
+                                    .Replace("[HHDVu:TSThue]", prodAmount.ToString().Replace(",", "."));
                                 HHDVu = HHDVu + itemXml + "\n";
                                 STT++;
                                 RS.MoveNext();

@@ -485,7 +485,7 @@ namespace BRITENIX.Tools.VNPT
                                         String pPrice = RS.Fields["Price"].Value is System.DBNull ? "" : RS.Fields["Price"].Value.ToString().Replace(",",".");
                                         double pTotalP= RS.Fields["THHOA"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["THHOA"].Value.ToString());
                                         String rowType = RS.Fields["rowType"].Value is System.DBNull ? "0" : RS.Fields["rowType"].Value.ToString();
-                                        Product p      = new Product(pCode, pName, pUnit, pQty,pPrice, pTotalP.ToString(), rowType, "","","");
+                                        Product p      = new Product(pCode, pName, pUnit, pQty,pPrice, pTotalP.ToString().Replace(",", "."), rowType, "","","");
                                         lsPro.Add(p);
                                         tt += pTotalP;                                        
                                         sttT += RS.Fields["TVAT"].Value is System.DBNull ? 0 : double.Parse(RS.Fields["TVAT"].Value.ToString());

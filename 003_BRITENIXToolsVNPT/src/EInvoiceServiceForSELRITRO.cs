@@ -426,7 +426,7 @@ namespace BRITENIX.Tools.VNPT
 
                                 if (extRow == "")
                                 {
-                                    Product prod = new Product(pCode, pName, pUnit, pQty, pPrice, pTHHoa.ToString(), rowType, "", "", "");
+                                    Product prod = new Product(pCode, pName, pUnit, pQty, pPrice, pTHHoa.ToString().Replace(",", "."), rowType, "", "", "");
 
                                     products.Add(prod);
                                 }

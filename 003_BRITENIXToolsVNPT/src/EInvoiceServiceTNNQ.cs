@@ -552,14 +552,14 @@ namespace BRITENIX.Tools.VNPT
                                 double totalAmount = RS.Fields["TTIEN"].Value is DBNull ? 0 : double.Parse(RS.Fields["TTIEN"].Value.ToString());
                                 string prodVatPerc = RS.Fields["VatPerc"].Value is DBNull ? "" : (RS.Fields["VatPerc"].Value.ToString() != "INVC" ? Math.Round(decimal.Parse(RS.Fields["VatPerc"].Value.ToString())).ToString() : "-1");
                                 string pType = RS.Fields["rowType"].Value is DBNull ? "0" : RS.Fields["rowType"].Value.ToString();
-                                Product product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, prodTotal.ToString(), pType, "", "", "");
+                                Product product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, prodTotal.ToString().Replace(",", "."), pType, "", "", "");
                                 if (isDecreeNo123)
                                 {
-                                    product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, totalAmount.ToString(), pType, prodTotal.ToString(), prodVat.ToString(), prodVatPerc);
+                                    product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, totalAmount.ToString().Replace(",", "."), pType, prodTotal.ToString().Replace(",", "."), prodVat.ToString().Replace(",", "."), prodVatPerc);
                                 }
                                 if (!string.IsNullOrEmpty(copyPAmountToPTotal))
                                 {
-                                    product.Total = prodTotal.ToString();
+                                    product.Total = prodTotal.ToString().Replace(",", ".");
                                 }
 
                                 var txh = "";
@@ -1545,14 +1545,14 @@ namespace BRITENIX.Tools.VNPT
                                 double totalAmount = RS.Fields["TTIEN"].Value is DBNull ? 0 : double.Parse(RS.Fields["TTIEN"].Value.ToString());
                                 VatPerc = RS.Fields["VatPerc"].Value is DBNull ? "" : (RS.Fields["VatPerc"].Value.ToString() != "INVC" ? Math.Round(decimal.Parse(RS.Fields["VatPerc"].Value.ToString())).ToString() : "-1");
                                 string pType = RS.Fields["rowType"].Value is DBNull ? "0" : RS.Fields["rowType"].Value.ToString();
-                                Product product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, prodTotal.ToString(), pType, "", "", "");
+                                Product product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, prodTotal.ToString().Replace(",", "."), pType, "", "", "");
                                 if (isDecreeNo123)
                                 {
-                                    product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, totalAmount.ToString(), pType, prodTotal.ToString(), prodVat.ToString(), VatPerc);
+                                    product = new Product(ProdCode, ProdName, prodUnit, prodQuan, prodPrice, totalAmount.ToString().Replace(",", "."), pType, prodTotal.ToString().Replace(",", "."), prodVat.ToString().Replace(",", "."), VatPerc);
                                 }
                                 if (!string.IsNullOrEmpty(copyPAmountToPTotal))
                                 {
-                                    product.Total = prodTotal.ToString();
+                                    product.Total = prodTotal.ToString().Replace(",", ".");
                                 }
 
                                 var txh = "";
@@ -1594,10 +1594,10 @@ namespace BRITENIX.Tools.VNPT
                                                 .Replace("[HHDVu:DGia]", prodPrice)
                                                 .Replace("[HHDVu:TLCKhau]", "0")
                                                 .Replace("[HHDVu:STCKhau]", "0")
-                                                .Replace("[HHDVu:ThTien]", prodTotal.ToString())
+                                                .Replace("[HHDVu:ThTien]", prodTotal.ToString().Replace(",", "."))
                                                 .Replace("[HHDVu:TSuat]", VatPerc)
-                                                .Replace("[HHDVu:TThue]", prodVat.ToString())
-                                                .Replace("[HHDVu:TSThue]", totalAmount.ToString());
+                                                .Replace("[HHDVu:TThue]", prodVat.ToString().Replace(",", "."))
+                                                .Replace("[HHDVu:TSThue]", totalAmount.ToString().Replace(",", "."));
 
                                 DSHHDVu += DSHHDVu_T + "\n";
 

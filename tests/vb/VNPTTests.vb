@@ -59,11 +59,20 @@ Public Class VNPTTests
         Next
         Assert.Equal("2", BOSG.mdef.GetSQLVal(Db.NewRS(), "Select Count(*) From EINVLog Where B=100"))
         ' A shift that the shift table does not hold is not an old shift: the invoice is made.
-        b = 113
-        For Each v In New String() {"ES", "SEL", "TNNQ"}
-            Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=" & v & "&do=create&B=" & b & "&wshift=99"))
-            b += 1
-        Next
+        ' A line amount with a fraction is sent with a "." also where the server's culture writes ",".
+        Db.Exec("Update T2011 Set Amt=Amt+0.5 Where B Between 113 And 115")
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("vi-VN")
+        Try
+            b = 113
+            For Each v In New String() {"ES", "SEL", "TNNQ"}
+                Assert.StartsWith("OKH|1/001|AA/24E|", Page("variant=" & v & "&do=create&B=" & b & "&wshift=99"))
+                Assert.Contains("<Total>100000.5</Total>", WebUtility.HtmlDecode(WebUtility.HtmlDecode(Page("variant=ES&do=export&B=" & b))))
+                b += 1
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
